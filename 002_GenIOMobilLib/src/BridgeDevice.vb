@@ -1,0 +1,108 @@
+Imports System.ComponentModel
+Imports System.Net.Sockets
+Public Class BridgeDevice
+    Implements INotifyPropertyChanged
+    Private _ID As String
+    Public Event PropertyChanged As PropertyChangedEventHandler Implements INotifyPropertyChanged.PropertyChanged
+    Public Property ID As String
+        Get
+            Return _ID
+        End Get
+        Set(value As String)
+            _ID = value
+            RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("ID"))
+        End Set
+    End Property
+    Private _UploadedBytes As Integer
+    Public Property UploadedBytes As Integer
+        Get
+            Return _UploadedBytes
+        End Get
+        Set(value As Integer)
+            _UploadedBytes = value
+            RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("UploadedBytes"))
+        End Set
+    End Property
+    Public Property DownloadedBytes As Integer
+        Get
+            Return _DownloadedBytes
+        End Get
+        Set(value As Integer)
+            _DownloadedBytes = value
+            RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("DownloadedBytes"))
+        End Set
+    End Property
+    Private _DownloadedBytes As Integer
+    Public Property Ip As String
+    Public Property Port As Integer
+    Private WithEvents oDev As IDevice
+    Private Const BUFFER_SIZE As Integer = 4096
+    Private buffer(BUFFER_SIZE) As Byte
+
+    Private Client As TcpClient
+    Private NetStream As NetworkStream
+    Private NetWriter As IO.BinaryWriter
+    Public Sub New()
+
+    End Sub
+    Public Function SetDevice(ByVal Dev As IDevice) As Boolean
+        oDev = Dev
+        Return True
+    End Function
+    Private Sub oDev_IncommingData(Data As List(Of Byte)) Handles oDev.IncommingData
+        If Client Is Nothing Then Exit Sub
+        If Client.Connected = False Then Exit Sub
+        NetWriter.Write(Data.ToArray())
+        UploadedBytes += Data.Count
+    End Sub
+    Public Sub OnServerIncommingData(ByVal Result As System.IAsyncResult)
+        Dim NumberBytesReceived As Integer
+        Try
+            NumberBytesReceived = NetStream.EndRead(Result)
+            If NumberBytesReceived > 0 Then
+                Dim Texto As String = Text.Encoding.ASCII.GetString(buffer, 0, NumberBytesReceived)
+                If ID Is Nothing Then
+                    If Texto.Contains("BOARDID=") Then
+                        ID = Texto.Substring(Texto.IndexOf("=") + 1, 5)
+                    End If
+                Else
+                    If oDev IsNot Nothing AndAlso oDev.IsConnected Then
+                        oDev.Write(buffer.Take(NumberBytesReceived).ToArray)
+                        DownloadedBytes += NumberBytesReceived
+                    End If
+
+                End If
+                NetStream.BeginRead(buffer, 0, BUFFER_SIZE, AddressOf OnServerIncommingData, Me)
+            Else
+                Exit Sub
+            End If
+        Catch ex As Exception
+            Globals.Log.Error(ex.Message)
+        End Try
+    End Sub
+    Public Sub Close()
+        If Client Is Nothing Then Exit Sub
+        If Client.Connected = False Then Exit Sub
+        oDev.Close()
+        Client.Close()
+    End Sub
+    Public Async Function Connect() As Task
+        Try
+
+            Client = New TcpClient
+            Dim MyTask1 As Task = Client.ConnectAsync(Ip, Port)
+            Dim MyTask2 As Task = Task.Delay(1000)
+            Dim MyTask As Task = Await Task.WhenAny(MyTask1, MyTask2)
+            If MyTask.Equals(MyTask2) Then
+                Globals.Log.Error("Timeout Connection")
+                Exit Function
+            End If
+            Globals.Log.Info("Socket Connected")
+            NetStream = Client.GetStream
+            NetWriter = New IO.BinaryWriter(NetStream)
+            NetStream.BeginRead(buffer, 0, BUFFER_SIZE, AddressOf OnServerIncommingData, Me)
+        Catch ex As SocketException
+            'UnConnected
+        End Try
+    End Function
+End Class

@@ -1,0 +1,100 @@
+Imports DataStore
+Imports CoreCommon.Common
+Imports MasterSlaveInterface
+
+
+Public Class InstallationSetup
+
+  'If master
+  Property InstallationId As Integer
+  Property Name As String
+  Property Power As Integer
+  Property LimitPower As Integer
+  Property MinFixedPower As Integer
+  Property Connection As IInstallation.CONNECTIONS
+  Property MaxPowerFactor As Single
+  Property MinPowerFactor As Single
+
+  'If slave
+  Property Ip As String
+  Property NetWorkMask As String
+  Property Gateway As String
+
+End Class
+
+Public Class InstallationsManager
+
+  Public Shared Installations As New Dictionary(Of Integer, Installation)
+  Public Shared MasterInstallations As New Dictionary(Of Integer, MasterInstallation)
+
+  ''' <summary>
+  ''' Load and LoadMaster both set this, so whichever ran last decides it.
+  ''' </summary>
+  Public Shared CurrentInstallation As Integer
+
+  Public Shared Function Load(Optional InstallationId As Integer? = Nothing) As Boolean
+
+    Dim db As New DataStore.Models.DbStore()
+
+    Logger.SetLogger()
+
+    Dim Dbi = db.GetInstallations(InstallationId)
+    For Each installationdb In Dbi
+      Dim inst As New Installation(installationdb)
+      ' Dictionary.Add throws on a key already present, so loading an installation twice fails
+      ' partway and keeps the entries added before it.
+      Installations.Add(installationdb.InstallationId, inst)
+    Next
+
+    CurrentInstallation = InstallationId
+
+    Log.Info($"{Dbi.Count} Installations Loaded.")
+
+    Return True
+  End Function
+
+  ''' <summary>
+  ''' Only starts installations added by Load, never those from LoadMaster. An exception from one
+  ''' Start skips the rest; otherwise this always returns True.
+  ''' </summary>
+  Public Shared Function Start() As Boolean
+    For Each inst In Installations.Values
+      inst.Start()
+      Log.Info($"Installation {inst.Setup.Name} Started.")
+    Next
+    Return True
+  End Function
+
+  Public Shared Function LoadMaster(Optional InstallationId As Integer? = Nothing) As Boolean
+    Dim db As New DataStore.Models.DbStore()
+    Dim Dbi = db.GetInstallations(InstallationId)
+
+    Logger.SetLogger()
+
+    For Each installationdb In Dbi
+      Dim inst As New MasterInstallation(installationdb)
+      ' Duplicate keys throw here, as in Load.
+      MasterInstallations.Add(installationdb.InstallationId, inst)
+    Next
+
+    CurrentInstallation = InstallationId
+
+    Log.Info($"{Dbi.Count} Installations Loaded.")
+
+    Return True
+  End Function
+
+  Public Shared Function StartMaster() As Boolean
+
+    Log.Info("Starting Master Installation")
+
+    For Each inst In MasterInstallations.Values
+      inst.Start()
+
+      Log.Info($"Master Installation {inst.Setup.Name} Started.")
+    Next
+
+    Return True
+  End Function
+
+End Class
