@@ -394,7 +394,7 @@ Public Class Installation
                         NPStatus.ConsumedPower = bal.RealSuppliedPower
                     End If
                 Next
-                NPStatus.Status = MasterSlaveInterface.GalroroStatus.SLAVE_STATUS.ACTIVE
+                NPStatus.Status = MasterSlaveInterface.GalroroStatus.SLAVE_STATUS.RUNNING
                 Try
                     Dim Response As MasterSlaveInterface.NPResponse = Await New MasterSlaveInterface.RequestManager().PostJsonAsync(Of MasterSlaveInterface.NPResponse)(New Net.Http.HttpClient(), $"http://{MasterIp}:{MasterPort}/api/galrorostatus", NPStatus, False, "Bearer")
                     ' A missing response counts as a timeout and raises a user error. A

@@ -146,7 +146,7 @@ Public Class MasterInstallation
                     np.State.ConsumedPower = 0
                     np.State.GrantedPower = np.Setup.MinFixedPower
 
-                    np.SetState(MasterSlaveInterface.GalroroStatus.SLAVE_STATUS.ONLINE_STB)
+                    np.SetState(MasterSlaveInterface.GalroroStatus.SLAVE_STATUS.FAILED)
                     ErrorsManager.Add(np.Setup.Ip, UserError.ERROR_CODES.NO_COMMUNICATION_EMSLAVE, UserError.ERROR_LEVELS.ERROR, Nothing)
                     BalanceablePower = BalanceablePower - np.Setup.MinFixedPower
                 Else
@@ -272,7 +272,7 @@ Public Class MasterInstallation
             ' A null response is treated as a timeout, and the station drops to standby.
             If res Is Nothing Then
                 Log.Error($"Timeout on posting parameters to Galroro {reqSlaves(inx).Setup.Ip}.")
-                reqSlaves(inx).SetState(MasterSlaveInterface.GalroroStatus.SLAVE_STATUS.ONLINE_STB)
+                reqSlaves(inx).SetState(MasterSlaveInterface.GalroroStatus.SLAVE_STATUS.FAILED)
                 ErrorsManager.Add(reqSlaves(inx).Setup.Ip, UserError.ERROR_CODES.NO_COMMUNICATION_EMSLAVE, UserError.ERROR_LEVELS.ERROR, Nothing)
             Else
                 If Not res.Success Then
