@@ -35,7 +35,7 @@ Public Class APIManager
         oDevPayload.AddRange(Data)
 
         'Serial dev request -> Add to standard payload
-        oCmd = New GenIOCommand(CMD_CODES.APP_REQCHARGEPOINTSETUP, oDevPayload.ToArray)
+        oCmd = New GenIOCommand(GenIOCommand.GENIO_COMMANDS.API_CALL, oDevPayload.ToArray)
 
         'Open channel always wait for answer
         StartTimeout(DEFAULT_TO)
@@ -47,7 +47,7 @@ Public Class APIManager
         Try
             ' Answers need at least three bytes: code, then board id. Shorter data throws and is
             ' swallowed, and answers for other boards are ignored, so the timeout keeps running.
-            If Data(0) = CMD_CODES.APP_CHARGEPOINTSETUP Then
+            If Data(0) = GenIOCommand.GENIO_COMMANDS.API_ANSWER Then
                 If BitConverter.ToUInt16(Data.ToArray, 1) = BoardId Then
                     StopTimeout()
                     RaiseEvent OnAPIAnswer(Me, Data.Skip(3).ToList)

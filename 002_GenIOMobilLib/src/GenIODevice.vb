@@ -1,6 +1,5 @@
 Imports System.ComponentModel
 Imports System.IO.Ports
-Imports GenIOTranslations
 
 Public Class GenIODevice
 Implements INotifyPropertyChanged

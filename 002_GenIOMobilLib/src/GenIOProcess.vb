@@ -68,7 +68,7 @@ Public MustInherit Class GenIOProcess
                            Else
                                TimeOutsCounter = 0
                            End If
-                       End Sub, Token)
+                       End Sub)
         tsk.Start()
 
 

@@ -15,8 +15,8 @@ Public Module Globals
         AppFolder = AppStartPath
         ' Directory.CreateDirectory does nothing when the folder already exists, so SetEnvironment
         ' can run again without error.
-        Directory.CreateDirectory(AppFolder & "\Boards")
-        Directory.CreateDirectory(AppFolder & "\Parameters")
+        Directory.CreateDirectory(Combine(AppFolder, "boards"))
+        Directory.CreateDirectory(Combine(AppFolder, "Parameters"))
 
         Language = LanguageId
 

@@ -12,4 +12,13 @@ Public Interface IProtocol
     Property HasDummyData As Boolean
     Property DummyData As String
 
+    ''' <summary>
+    ''' Protocols a serial channel can be set to; the value goes on the wire as one byte.
+    ''' </summary>
+    Enum PROTOCOLS As Byte
+        DORRERIX
+        DORRERIX_EX
+        MODBUS
+    End Enum
+
 End Interface

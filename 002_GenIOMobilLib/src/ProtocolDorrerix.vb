@@ -16,7 +16,7 @@ Public Class ProtocolDorrerix
     Private State As Integer = 0
 
 
-    Private OutAddress As UInt16 = 1
+    Protected OutAddress As UInt16 = 1
     Private InAddress As UInt16
     Private InLen As UInt16
     Private InCrc As Byte
@@ -133,6 +133,9 @@ Public Class ProtocolDorrerix
                     Case 15
                         If (InCrc = d) Then
                             State += 1
+                        Else
+                            State = 0
+                            Return False
                         End If
                         Exit Select
 

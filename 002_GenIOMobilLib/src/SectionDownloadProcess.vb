@@ -326,7 +326,7 @@ Public Class SectionDownloadProcess
                     'Operazione non permessa
                     Log.Error(My.Resources.GenIOMsg.LogSecDownNotAllow)
                     UIMessage = (My.Resources.GenIOMsg.LogSecDownNotAllow)
-                    Status = PROCESS_STATE.NOT_ALLOWED
+                    State = DOWNLOAD_SECTION_STATES.NOT_ALLOWED
                     [Stop]()
                 Else
                     'Operazione permessa 
@@ -338,7 +338,7 @@ Public Class SectionDownloadProcess
                     ' State changes before the request goes out, so the reply is handled by the
                     ' RECEIVING branch.
                     State = DOWNLOAD_SECTION_STATES.RECEIVING
-                    Cmd = New GenIOCommand(&H35, ActiveSection, PacketsRead)
+                    Cmd = New GenIOCommand(CByte(&H35), ActiveSection, PacketsRead)
                     StartTimeout()
                     oDevice.Write(GenIOCommandsManager.Instance().DoPackage(Cmd))
 
@@ -359,7 +359,7 @@ Public Class SectionDownloadProcess
                     ' Packet indexes run from 0 to PacketsToRead - 1. The last packet is written
                     ' as received, without checking it against LastPacketSize.
                     If (PacketsRead < InfoSect.PacketsToRead) Then
-                        Cmd = New GenIOCommand(&H35, ActiveSection, PacketsRead)
+                        Cmd = New GenIOCommand(CByte(&H35), ActiveSection, PacketsRead)
                         StartTimeout()
                         oDevice.Write(GenIOCommandsManager.Instance().DoPackage(Cmd))
                     Else

@@ -255,7 +255,7 @@ Public Class SectionUploadProcess
         Static ToTx As GenIOCommand = Nothing
 
 
-        ' Any incoming data stops the timer started in Run.
+        ' Any incoming data stops the pending timer; each packet sent starts a new one.
         StopTimeout()
 
         Select Case State
@@ -315,12 +315,13 @@ Public Class SectionUploadProcess
                     ' Packets are read sequentially from the reader, so the packet index and the
                     ' file position advance together. Only an acknowledged packet moves both on.
                     ToTx = New GenIOCommand(181, ActiveSection, PacketsWritten, Br.ReadBytes(CInt(Tmp)))
+                    StartTimeout()
                     Me.oDevice.Write(GenIOCommandsManager.Instance.DoPackage(ToTx))
 
                 End If
 
 
-            Case UPLOAD_SECTION_STATES.SENDING
+            Case UPLOAD_SECTION_STATES.SENDING, UPLOAD_SECTION_STATES.REPLAY
 
                 ' Data(4) is the device result for the packet: 1 accepted, 0 rejected, any other
                 ' value a signature error.
@@ -340,14 +341,14 @@ Public Class SectionUploadProcess
 
                         State = UPLOAD_SECTION_STATES.SENDING
                         ToTx = New GenIOCommand(181, ActiveSection, PacketsWritten, Br.ReadBytes(CInt(Tmp)))
+                        StartTimeout()
                         Me.oDevice.Write(GenIOCommandsManager.Instance.DoPackage(ToTx))
                     Else
-                        [Stop]()
-
                         Log.Info(GenIOMsg.LogSectUploadCompleted)
                         UIMessage = GenIOMsg.LogSecUpCompleted
                         State = UPLOAD_SECTION_STATES.IDLE
                         CloseFile()
+                        [Stop]()
 
                     End If
 
@@ -355,16 +356,17 @@ Public Class SectionUploadProcess
 
                     ' Resends the stored command unchanged. Nothing is read from the file, so its
                     ' position stays on the next packet.
-                    Me.oDevice.Write(GenIOCommandsManager.Instance.DoPackage(ToTx))
                     State = UPLOAD_SECTION_STATES.REPLAY
+                    StartTimeout()
+                    Me.oDevice.Write(GenIOCommandsManager.Instance.DoPackage(ToTx))
 
                 Else 'Errore Firma File
 
-                    [Stop]()
                     Log.Error(GenIOMsg.LogSectSignatureError)
                     UIMessage = GenIOMsg.LogSectSignatureError
                     State = UPLOAD_SECTION_STATES.IDLE
                     CloseFile()
+                    [Stop]()
 
                 End If
 

@@ -1,6 +1,5 @@
 Imports System.IO.Ports
 Imports NLog
-Imports GenIOTranslations
 
 
 ''' <summary>

@@ -1,6 +1,5 @@
 Imports System.ComponentModel
 Imports System.IO.Ports
-Imports GenIOTranslations
 
 Public Class USBDevice
     Inherits DeviceBase
@@ -17,8 +16,8 @@ Public Class USBDevice
     Public Event OnConnectionFail(ByVal Sender As Object)
     Public Event OnConnectionClosed(ByVal Sender As Object, ByVal Origin As CLOSE_ORIGIN)
     Public Event PropertyChanged As System.ComponentModel.PropertyChangedEventHandler Implements System.ComponentModel.INotifyPropertyChanged.PropertyChanged
-    Protected Event IncommingData As IDevice.IncommingDataEventHandler
-    Protected Event ConnectionError As IDevice.ConnectionErrorEventHandler
+    Public Event IncommingData As IDevice.IncommingDataEventHandler Implements IDevice.IncommingData
+    Public Event ConnectionError As IDevice.ConnectionErrorEventHandler Implements IDevice.ConnectionError
 #End Region
 
 #Region "'Public Properties'"
