@@ -15,7 +15,7 @@ Public Class CGE300 : Implements IEnergyAnalyzer
     Public Property Phase2 As New IEnergyAnalyzer.EAMeasures Implements IEnergyAnalyzer.Phase2
     Public Property Phase3 As New IEnergyAnalyzer.EAMeasures Implements IEnergyAnalyzer.Phase3
 
-    Public ReadOnly Property Id As Byte Implements IDevice.Id
+    Public ReadOnly Property Id As Byte Implements ICardSubscriptor.Id
         Get
             Return Setup.Id
         End Get
@@ -81,7 +81,7 @@ Public Class CGE300 : Implements IEnergyAnalyzer
         End If
     End Sub
 
-    Public Function GenerateProfileCard() As CardProfile Implements IDevice.GenerateProfileCard
+    Public Function GenerateProfileCard() As CardProfile Implements ICardSubscriptor.GenerateProfileCard
         Dim ProfileCard As New CardProfile With {
          .Owner = Setup.Id,
          .DeviceType = CardProfile.DEVICE_TYPES.METER,
@@ -102,7 +102,7 @@ Public Class CGE300 : Implements IEnergyAnalyzer
         Return ProfileCard
     End Function
 
-    Public Function ProcessCard(Card As Card) As Task(Of Boolean) Implements IDevice.ProcessCard
+    Public Function ProcessCard(Card As Card) As Task(Of Boolean) Implements ICardSubscriptor.ProcessCard
         Select Case Card.Type
             Case Card.CARD_TYPES.ANSWER
                 Dim CardAnswer As CardAnswer = Card
@@ -222,7 +222,7 @@ Public Class CGE300 : Implements IEnergyAnalyzer
     End Function
 
 
-    Public Function SendCard(Card As Card) As Boolean Implements IDevice.SendCard
+    Public Function SendCard(Card As Card) As Boolean Implements ICardSubscriptor.SendCard
 
         Return True
 

@@ -1,4 +1,3 @@
-Imports BriroRo.IOCPPCommand
 Imports System.IO
 ''' <summary>
 ''' Remote stop command: EncodeBin builds the request frame and DecodeBin takes the status byte from

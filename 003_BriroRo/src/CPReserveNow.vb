@@ -1,4 +1,3 @@
-Imports BriroRo.IOCPPCommand
 Imports System.IO
 Imports System.Text
 ''' <summary>

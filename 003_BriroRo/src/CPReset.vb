@@ -1,4 +1,3 @@
-Imports BriroRo.IOCPPCommand
 Imports System.IO
 ''' <summary>
 ''' Reset command. The request frame is three bytes: the leading constant, the command code and the

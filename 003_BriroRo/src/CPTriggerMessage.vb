@@ -1,4 +1,3 @@
-Imports BriroRo.IOCPPCommand
 Imports System.IO
 ''' <summary>
 ''' Trigger-message command. The request frame is four bytes: leading constant, command code,

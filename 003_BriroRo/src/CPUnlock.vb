@@ -1,4 +1,3 @@
-Imports BriroRo.IOCPPCommand
 Imports System.IO
 ''' <summary>
 ''' Unlock-connector command. The request frame is three bytes: leading constant, command code and

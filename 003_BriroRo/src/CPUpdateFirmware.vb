@@ -1,4 +1,3 @@
-Imports BriroRo.IOCPPCommand
 ''' <summary>
 ''' Update-firmware command whose request exists only as JSON data.
 ''' </summary>

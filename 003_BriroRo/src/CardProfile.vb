@@ -61,6 +61,7 @@ Public Class CardProfile
             br.ReadByte() 'Seq
             DeviceType = br.ReadByte()
             Address = br.ReadUInt16
+            Channel = br.ReadByte()
             Protocol = br.ReadByte()
             PollingTime = br.ReadUInt16()
             Dim PayloadLen As UInt16 = br.ReadUInt16

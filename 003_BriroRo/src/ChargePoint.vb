@@ -1,5 +1,4 @@
 Imports BriroRo.Common
-Imports BriroRo.OCPPCommands
 Imports DataStore.Models
 Imports NLog
 Imports WebSocket4Net
@@ -20,7 +19,7 @@ Public Class ChargePoint
     End Enum
     Public Setup As ChargePointSetup
     Public Property Connectors As List(Of Connector)
-    Public ReadOnly Property Id As Byte
+    Public ReadOnly Property Id As Byte Implements ICardSubscriptor.Id
         Get
             Return Setup.Id
         End Get
@@ -425,7 +424,7 @@ Public Class ChargePoint
     End Sub
 #End Region
 
-    Public Function GenerateProfileCard() As CardProfile
+    Public Function GenerateProfileCard() As CardProfile Implements ICardSubscriptor.GenerateProfileCard
         Dim Profile As New CardProfile With {
               .Owner = Setup.Id,
               .DeviceType = CardProfile.DEVICE_TYPES.CHARGE_POINT,
@@ -789,7 +788,7 @@ Public Class ChargePoint
                                 Connectors(MetVal.Request.ConnectorId - 1).EnergyBucket.ConsumedPower = Single.Parse(MetVal.Request.MeterValue(0).SampledValue(SampledValueIndex).Value)
                             Case CType(CPSampledValue.MEASURANDS.ENERGY_ACTIVE_IMPORT_REGISTER, Byte)
                                 Connectors(MetVal.Request.ConnectorId - 1).Energy = Integer.Parse(MetVal.Request.MeterValue(0).SampledValue(SampledValueIndex).Value)
-                            Case CType(CPSampledValue.MEASURANDS.CURRENT_IMPORT_L1, Byte)
+                            Case CType(CPSampledValue.MEASURANDS.CURRENT_IMPORT, Byte)
                                 Connectors(MetVal.Request.ConnectorId - 1).InstantPower = Integer.Parse(MetVal.Request.MeterValue(0).SampledValue(SampledValueIndex).Value)
                         End Select
                     Next
@@ -894,7 +893,7 @@ Public Class ChargePoint
 
 #Region "Bus Command Processor"
 
-    Public Async Function ProcessCard(Card As Card) As Task(Of Boolean)
+    Public Async Function ProcessCard(Card As Card) As Task(Of Boolean) Implements ICardSubscriptor.ProcessCard
         Try
             If LinuxManager.DateTimeIsValid Then
                 LastCardFrom = DateTime.Now

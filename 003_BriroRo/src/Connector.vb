@@ -146,7 +146,7 @@ Public Class Connector
     ''' reading a LastMeterRegister that has no value.
     ''' </summary>
     Function MustPersistMeter() As Boolean
-        If Not LastMeterRegister.HasValue OrElse DateDiff(DateInterval.Minute, LastMeterRegister, DateTime.Now) >= 10 Then
+        If Not LastMeterRegister.HasValue OrElse DateDiff(DateInterval.Minute, LastMeterRegister.Value, DateTime.Now) >= 10 Then
             LastMeterRegister = DateTime.Now
             Return True
         Else

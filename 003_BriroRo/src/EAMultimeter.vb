@@ -1,4 +1,4 @@
-Imports BriroRo.IEnergyAnalyzer
+Imports EAMeasures = BriroRo.IEnergyAnalyzer.EAMeasures
 
 ''' <summary>
 ''' Merges the building, solar and optional partial meters into the per-phase currents in Phase1
@@ -132,6 +132,38 @@ Public Class EAMultimeter
     Public Event OnTimeout As OnTimeoutEventHandler
     Public Delegate Sub OnSolarTimeoutEventHandler(Sender As Object)
     Public Event OnSolarTimeout As OnSolarTimeoutEventHandler
+    ''' <summary>
+    ''' Builds a CGE300 for each stored meter of the installation but CUSTOM, puts it in its slot by
+    ''' type and connection, and wires its events to this multimeter.
+    ''' </summary>
+    Public Sub LoadMeters(InstallationId As Integer)
+        For Each row In New DataStore.Models.DbStore().GetAllEnergyAnalyzers(InstallationId)
+            If row.Type = IEnergyAnalyzer.MODELS.CUSTOM.ToString() Then Continue For
+            Dim Meter As New CGE300(row)
+            Select Case Meter.Setup.Type
+                Case IEnergyAnalyzer.MODELS.SOLAR
+                    SolarMeter = Meter
+                    AddHandler Meter.OnMeasuresUpdated, AddressOf SolarMeter_OnMeasuresUpdated
+                    AddHandler CType(Meter, IEnergyAnalyzer).OnTimeOut, AddressOf Meter_OnSolarTimeOut
+                    Continue For
+                Case IEnergyAnalyzer.MODELS.ELECTRIC_BUILDING, IEnergyAnalyzer.MODELS.ELECTRIC_BUILDING_EV
+                    BuildingMeter = Meter
+                Case Else
+                    Select Case CType(Meter.Setup.Connection, IInstallation.CONNECTIONS)
+                        Case IInstallation.CONNECTIONS.R
+                            PartialMeterR = Meter
+                        Case IInstallation.CONNECTIONS.S
+                            PartialMeterS = Meter
+                        Case IInstallation.CONNECTIONS.T
+                            PartialMeterT = Meter
+                        Case IInstallation.CONNECTIONS.TRIPHASIC
+                            PartialTriphasicMeter = Meter
+                    End Select
+            End Select
+            AddHandler Meter.OnMeasuresUpdated, AddressOf BuildingMeter_OnMeasuresUpdated
+            AddHandler CType(Meter, IEnergyAnalyzer).OnTimeOut, AddressOf Meter_OnTimeOut
+        Next
+    End Sub
     ''' <summary>
     ''' The timeout event is raised before publishing. The meter that raised the timeout does
     ''' not wait for this Async Sub to finish.

@@ -1,5 +1,5 @@
 Imports DataStore
-Imports CoreCommon.Common
+Imports BriroRo.Common
 Imports MasterSlaveInterface
 
 

@@ -2,7 +2,7 @@ Imports System.Net.Security
 Imports System.Runtime.CompilerServices
 Imports System.Security.Authentication
 Imports System.Threading
-Imports BriroRo.IOCPPCommand
+Imports COMMANDS = BriroRo.IOCPPCommand.COMMANDS
 Imports Newtonsoft.Json
 Imports SuperSocket.ClientEngine
 Imports WebSocket4Net
@@ -171,7 +171,7 @@ Public Class OCPPProviderClient
                 Message = JsonConvert.SerializeObject(CType(OCPPObject, CPStatusNotification).Request)
             Case COMMANDS.METER_VALUES
                 Message = JsonConvert.SerializeObject(CType(OCPPObject, CPMeterValues).Request)
-                Message = Translate(Message)
+                Message = ToolTypes.Translate(Message)
             Case COMMANDS.FIRMWARE_STATUS
                 Message = JsonConvert.SerializeObject(CType(OCPPObject, CPFirmwareStatusNotification).Request)
             Case COMMANDS.DIAGNOSTIC_STATUS

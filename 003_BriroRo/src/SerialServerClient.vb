@@ -39,7 +39,7 @@ Public Class SerialServerClient
     Public Event OnIdCardReceived(ByVal Sender As Object, Card As CardDeviceId)
     Public Event OnDisconnected(ByVal sender As Object) Implements ICardsChannel.OnDisconnected
     Public Event OnCardReceived(ByVal sender As Object, Card As List(Of Byte)) Implements ICardsChannel.OnCardReceived
-    Public Event OnCardAnswerReceived(ByVal sender As Object, Card As List(Of Byte), TicketId As Integer) Implements ICardsChannel.OnCardAnswerReceived
+    Public Event OnCardAnswerReceived(ByVal sender As Object, Card As CardAnswer) Implements ICardsChannel.OnCardAnswerReceived
 
 #End Region
 
@@ -128,11 +128,11 @@ Public Class SerialServerClient
         Return True
     End Function
 
-    Private Sub oDev_ConnectionError(Sender As Object) Handles oDev.OnConnectionError
+    Private Sub oDev_ConnectionError(Sender As Object) Handles oDev.ConnectionError
         RaiseEvent OnDisconnected(Me)
     End Sub
 
-    Private Sub oDev_IncommingData(data As List(Of Byte)) Handles oDev.OnIncommingData
+    Private Sub oDev_IncommingData(data As List(Of Byte)) Handles oDev.IncommingData
 
         ' Handles every frame in this chunk while Decode returns True. Payload byte 0 is the card
         ' type, byte 1 the owner, byte 2 the sequence.
@@ -166,7 +166,7 @@ Public Class SerialServerClient
                 Case Else
                     ' An STB_COMMAND card drops every queued card, including the one waiting for
                     ' its ACK.
-                    If oProtocol.Payload(0) = Card.CARD_TYPES.STB_COMMAND Then
+                    If oProtocol.Payload(0) = Card.CARD_TYPES.STM_COMMAND Then
                         ' Errore nella acquisizione di una carta. Vuol dire che la scheda si è resettata
                         ' quindi elimino tutti i comandi inviat senza risposta
                         TxCards.Clear()
@@ -176,7 +176,7 @@ Public Class SerialServerClient
                     ' Quando ricevo una scheda che non è un ACK mi rispondono con lo stesso protocollo. Se ho appena ricevuto
                     ' un ACK e aspetto un ACK non devo mandarne per forza data indietro
                     ' Non postare un ack su un IDENTITY CARD: gia lo fa lui
-                    If oProtocol.Payload(0) <> Card.CARD_TYPES.DEVICE_ID Then
+                    If oProtocol.Payload(0) <> Card.CARD_TYPES.IDENTIFICATION Then
                         RaiseEvent OnCardReceived(Me, oProtocol.Payload)
                         AckSend(oProtocol.Payload(1), oProtocol.Payload(2))
                     Else
@@ -225,7 +225,7 @@ Public Class SerialServerClient
     Public Function ResetSend() As Boolean
         TxCards.Clear()
         Dim oCard As New CardSTMCommand
-        oCard.Owner = Card.CARD_OWNERS.BACKGROUND_APPLICATION
+        oCard.Owner = Card.GALRORO_OWNER
         oCard.TicketId = TicketManager.GetTicket
         oCard.Action = CardSTMCommand.ACTIONS.RESET
         ' Payload due to Security Check

@@ -26,16 +26,16 @@ Public Class TCPDevice
     'Events
     Public Event OnConnectionStablished(ByVal Sender)
     Public Event OnConnectionFail(ByVal Sender)
-    Public Event OnIOError(ByVal Sender, ByVal Operation As ASYNC_OPERATIONS)
-    Public Event OnConnectionClosed(ByVal Sender, ByVal Origin As CLOSE_ORIGIN)
+    Public Event OnIOError(ByVal Sender As Object, ByVal Operation As ASYNC_OPERATIONS)
+    Public Event OnConnectionClosed(ByVal Sender As Object, ByVal Origin As CLOSE_ORIGIN)
     Public Event PropertyChanged As PropertyChangedEventHandler Implements INotifyPropertyChanged.PropertyChanged
-    Public Event OnIncommingData(Data As List(Of Byte)) Implements IDevice.OnIncommingData
-    Public Event OnConnectionError(Sender) Implements IDevice.OnConnectionError
+    Public Event OnIncommingData(Data As List(Of Byte)) Implements IDevice.IncommingData
+    Public Event OnConnectionError(Sender) Implements IDevice.ConnectionError
 
 
     Public Property Ip As String = "0.0.0.0"
     Public Property TCPPort As Integer = 0
-    Public ReadOnly Property IsConnected As Boolean
+    Public ReadOnly Property IsConnected As Boolean Implements IDevice.IsConnected
         Get
             ' ReadCallBack sets oTcpClient to Nothing when the connection ends, so the null check
             ' comes first.
@@ -73,7 +73,7 @@ Public Class TCPDevice
     End Property
 
     ' Methods
-    Public Function Connect() As Boolean
+    Public Function Connect() As Boolean Implements IDevice.Connect
         Return Connect(Ip, TCPPort)
     End Function
     Public Function Connect(ByVal Ip As String, ByVal TCPPort As UShort) As Boolean
@@ -122,7 +122,7 @@ Public Class TCPDevice
         WRITE
     End Enum
 
-    Public Function Write(ByVal Data As String) As Boolean
+    Public Function Write(ByVal Data As String) As Boolean Implements IDevice.Write
 
         ' On .NET Core, Encoding.Default is UTF-8.
         Dim OBytes() As Byte = Text.Encoding.Default.GetBytes(Data)
@@ -130,7 +130,7 @@ Public Class TCPDevice
 
     End Function
 
-    Public Function Write(ByVal Bytes() As Byte) As Boolean
+    Public Function Write(ByVal Bytes() As Byte) As Boolean Implements IDevice.Write
 
         If oTcpClient IsNot Nothing AndAlso oTcpClient.Connected Then
             AsyncOp = ASYNC_OPERATIONS.WRITE
@@ -147,7 +147,7 @@ Public Class TCPDevice
 
     End Function
 
-    Public Function Close() As Boolean
+    Public Function Close() As Boolean Implements IDevice.Close
 
         If oTcpClient IsNot Nothing AndAlso oTcpClient.Connected Then
 

@@ -746,7 +746,7 @@ Public Class TelnetClient
             Exit Sub
         End If
 
-        If Signer.ValidateSignature(Signer.APP_TYPES.APPLICATION, Signer.ARQUITECTURES.STM32F4XX, Firmware) <> Signer.SIGN_ERRORS.NO_ERROR Then
+        If Signer.ValidateSignature(Signer.APP_TYPES.APPLICATION, Signer.ARQUITECTURES.STM32F4XX, Firmware) <> Signer.ERRORS.NO_ERROR Then
             SendNewLine($"<ERROR: Signature Failed on {Firmware}>")
             Exit Sub
         End If
@@ -771,17 +771,17 @@ Public Class TelnetClient
         If State <> oldState Then
             oldState = State
             Select Case State
-                Case SectionUploadProcess.UPLOAD_SECTION_STATES.WAIT_SECTION_OK
+                Case SectionUploadProcess.UPLOAD_SECTION_STATES.IDLE
                     Exit Sub
-                Case SectionUploadProcess.UPLOAD_SECTION_STATES.SECTION_NOT_AVAILABLE
+                Case SectionUploadProcess.UPLOAD_SECTION_STATES.NOT_ALLOWED
                     SendLine("Section number is not available on device")
-                Case SectionUploadProcess.UPLOAD_SECTION_STATES.SENDING_GBL_INIT
+                Case SectionUploadProcess.UPLOAD_SECTION_STATES.REQUESTING
                     SendLine("Requesting Section Access...")
-                Case SectionUploadProcess.UPLOAD_SECTION_STATES.SENDING_DATA
+                Case SectionUploadProcess.UPLOAD_SECTION_STATES.SENDING
                     SendLine("Sending data file...")
                 Case SectionUploadProcess.UPLOAD_SECTION_STATES.TIMEOUT
                     SendLine("ERROR: Communication Timeout")
-                Case SectionUploadProcess.UPLOAD_SECTION_STATES.RETRY_SEND_DATA
+                Case SectionUploadProcess.UPLOAD_SECTION_STATES.REPLAY
                     SendLine("Retrying packet to send...")
             End Select
 

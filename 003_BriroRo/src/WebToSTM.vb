@@ -35,7 +35,7 @@ Public Class WebToSTM
     Return Task.FromResult(True)
   End Function
 
-  Public Function SendCard(Card As Card) As Boolean
+  Public Function SendCard(Card As Card) As Boolean Implements ICardSubscriptor.SendCard
     Dim _Manager = CardsManager.GetManager(CHANNELS.SERIAL_SERVER)
     Return _Manager.SendCard(Card)
   End Function
