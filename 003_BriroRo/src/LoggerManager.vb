@@ -57,7 +57,7 @@ Public Class LoggerManager
         logfile.CreateDirs = True
         ' Separate from the fifteen-day cleanup in Clear.
         logfile.MaxArchiveDays = 7
-        logfile.FileName = LoggerFile
+        logfile.FileName = Path.GetFullPath(LoggerFile)
 
         loggerConfig.AddTarget(logconsole)
         Select Case Level

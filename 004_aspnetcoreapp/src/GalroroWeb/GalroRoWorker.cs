@@ -169,7 +169,7 @@ namespace GalroroWeb
                 return;
             }
 
-            manager = new CardsManager(Common.CHANNELS.CH0);
+            manager = new CardsManager(Common.CHANNELS.RS485_0);
             if (RuntimeInformation.IsOSPlatform(OSPlatform.Windows))
             {
                 manager.PortName = _configuration["Channel0:windows"];
@@ -180,7 +180,7 @@ namespace GalroroWeb
             }
             if (manager.PortName != "") CardsManager.Managers.Add(manager);
 
-            manager = new CardsManager(Common.CHANNELS.CH1);
+            manager = new CardsManager(Common.CHANNELS.RS485_1);
             if (RuntimeInformation.IsOSPlatform(OSPlatform.Windows))
             {
                 manager.PortName = _configuration["Channel1:windows"];
@@ -191,7 +191,7 @@ namespace GalroroWeb
             }
             if (manager.PortName != "") CardsManager.Managers.Add(manager);
 
-            manager = new CardsManager(Common.CHANNELS.CH2);
+            manager = new CardsManager(Common.CHANNELS.RS485_2);
             if (RuntimeInformation.IsOSPlatform(OSPlatform.Windows))
             {
                 manager.PortName = _configuration["Channel2:windows"];
@@ -202,7 +202,7 @@ namespace GalroroWeb
             }
             if (manager.PortName != "") CardsManager.Managers.Add(manager);
 
-            manager = new CardsManager(Common.CHANNELS.CH3);
+            manager = new CardsManager(Common.CHANNELS.RS485_3);
             if (RuntimeInformation.IsOSPlatform(OSPlatform.Windows))
             {
                 manager.PortName = _configuration["Channel3:windows"];
@@ -213,7 +213,7 @@ namespace GalroroWeb
             }
             if (manager.PortName != "") CardsManager.Managers.Add(manager);
 
-            manager = new CardsManager(Common.CHANNELS.CH4);
+            manager = new CardsManager(Common.CHANNELS.RS485_4);
             if (RuntimeInformation.IsOSPlatform(OSPlatform.Windows))
             {
                 manager.PortName = _configuration["Channel4:windows"];
