@@ -8,7 +8,7 @@ Imports System.Linq
 Public Class LoggerManager
     Private Const LOGGER_DAYS As Integer = 15
     Private Shared _LogPath As String
-    Private Shared Property LogPath() As String
+    Friend Shared Property LogPath() As String
         Get
             LogPath = _LogPath
         End Get
