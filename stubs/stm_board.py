@@ -1208,6 +1208,10 @@ class Board:
             if ours:
                 self.acked.set()
             return
+        if self.args.drop_acks > 0 and seq != 0:  # a queued card: the program sends it again after its timeout
+            self.args.drop_acks -= 1
+            self.log_card("RX", c, "(ACK withheld)")
+            return
         dup = self.last_rx == data
         self.last_rx = bytes(data)
         self.log_card("RX", c, "(repeated: ACK only)" if dup else "")
@@ -1449,6 +1453,7 @@ def main():
     ap.add_argument("--ack-timeout", type=float, default=2.0, help="s to wait for the program's ACK (default 2)")
     ap.add_argument("--retries", type=int, default=1, help="resends without ACK before a card is dropped (default 1)")
     ap.add_argument("--max-missed", type=int, default=3, help="dropped cards in a row before polling pauses")
+    ap.add_argument("--drop-acks", type=int, default=0, help="withhold the ACK of the first N queued cards (seq > 0) received")
     ap.add_argument("--cpu-load", type=int, help="append this CPU load byte to each ACK (>90 makes the program wait 3 s)")
     ap.add_argument("--log", help="also append the log to this file")
     ap.add_argument("-q", "--quiet", action="store_true", help="leave ACKs and plain poll answers out of the log")
