@@ -63,8 +63,8 @@ Public Class BalancerMonophasic : Inherits Balancer
     End Function
     Public Overrides Function UpdateProfiles() As Boolean
         If CanBalance Then
-            ' Only points on channels 0 to 3 get a profile.
-            For idx As Integer = 0 To 3
+            ' Points on channels 0 to 4 get a profile.
+            For idx As Integer = 0 To 4
                 Dim Fases As List(Of ChargePoint)
                 Fases = BalancedPoints.Where(Function(b) b.Setup.Channel = idx).ToList
                 If Fases.Count Then
@@ -161,17 +161,16 @@ Public Class BalancerMonophasic : Inherits Balancer
     End Sub
     ''' <summary>
     ''' This lowers the two connectors of a box alternately by 1 A, connector 0 first, until
-    ''' their sum fits MaxBoxCurrent. It needs exactly two connectors and returns the number of
-    ''' 1 A steps taken.
+    ''' their sum fits MaxBoxCurrent or both are at their minimum. It needs exactly two connectors
+    ''' and returns the number of 1 A steps taken.
     ''' </summary>
     Public Function AdjustMaxPowerDuo(ByVal CP As ChargePoint, ByVal IsTriphasic As Boolean) As Integer
         Dim cont As Integer
         If Not IsTriphasic Then 'Monofasica
             If CP.Connectors(0).IsCharging AndAlso CP.Connectors(1).IsCharging Then
-                ' The loop ends only when the pair fits, so the two minimum set points
-                ' together must fit within MaxBoxCurrent. The condition reads PilotPower, so
-                ' it ends only if the PilotPowerNoTrend write lowers PilotPower.
-                While CP.Connectors(0).EnergyBucket.PilotPower + CP.Connectors(1).EnergyBucket.PilotPower > CP.Setup.MaxBoxCurrent
+                ' The loop ends when the pair fits or both connectors are at their minimum, so
+                ' two minimums above MaxBoxCurrent stay at their minimums.
+                While CP.Connectors(0).EnergyBucket.PilotPower + CP.Connectors(1).EnergyBucket.PilotPower > CP.Setup.MaxBoxCurrent AndAlso (CP.Connectors(0).EnergyBucket.PilotPower > CP.Connectors(0).Setup.MinCurrentSetPoint OrElse CP.Connectors(1).EnergyBucket.PilotPower > CP.Connectors(1).Setup.MinCurrentSetPoint)
                     If CP.Connectors(0).EnergyBucket.PilotPower > CP.Connectors(0).Setup.MinCurrentSetPoint Then
                         CP.Connectors(0).EnergyBucket.PilotPowerNoTrend = CP.Connectors(0).EnergyBucket.PilotPower - 1
                         cont += 1
@@ -187,7 +186,7 @@ Public Class BalancerMonophasic : Inherits Balancer
         Else
             If CP.Connectors(0).IsCharging AndAlso CP.Connectors(1).IsCharging Then
                 ' For a triphasic box only this phase's requested pilot is trimmed.
-                While CP.Connectors(0).EnergyBucket.RequestedPilotPower(Setup.ConnectedToPhase) + CP.Connectors(1).EnergyBucket.RequestedPilotPower(Setup.ConnectedToPhase) > CP.Setup.MaxBoxCurrent
+                While CP.Connectors(0).EnergyBucket.RequestedPilotPower(Setup.ConnectedToPhase) + CP.Connectors(1).EnergyBucket.RequestedPilotPower(Setup.ConnectedToPhase) > CP.Setup.MaxBoxCurrent AndAlso (CP.Connectors(0).EnergyBucket.RequestedPilotPower(Setup.ConnectedToPhase) > CP.Connectors(0).Setup.MinCurrentSetPoint OrElse CP.Connectors(1).EnergyBucket.RequestedPilotPower(Setup.ConnectedToPhase) > CP.Connectors(1).Setup.MinCurrentSetPoint)
                     If CP.Connectors(0).EnergyBucket.RequestedPilotPower(Setup.ConnectedToPhase) > CP.Connectors(0).Setup.MinCurrentSetPoint Then
                         CP.Connectors(0).EnergyBucket.RequestedPilotPower(Setup.ConnectedToPhase) -= 1
                         cont += 1
@@ -364,6 +363,7 @@ Public Class BalancerMonophasic : Inherits Balancer
         'Poniendo el pilotaje como estan, todas las Dependientes realizan correctamente el ciclo de petición incial de aumento de corriente (Si pueden) durante el primer ciclo del balancer
         'Para que dé tiempo, en las pollings o con muchas cargas necesita entre 20 y 25 segundos
         UnbalanceablesAvailablePower = BalanceablePower - UnmanagedPower - Triphasic.UnmanagedPower - Triphasic.GrantedPower
+        UnbalanceablesMgr.DoBalance(UnbalanceablesAvailablePower)
         BalanceablePower = BalanceablePower - Me.UnmanagedPower
         If BalanceablePower < 0 Then BalanceablePower = 0
         InstallationSuppliedPower = BuildingPower + Me.RealSuppliedPower
@@ -423,12 +423,12 @@ Public Class BalancerMonophasic : Inherits Balancer
                     ' current with the monophasic ones.
                     Divisor = ChargingConnectors + Triphasic.ChargingConnectors - ChargingConnectorsSchuko - Triphasic.ChargingConnectorsSchuko
                     If Divisor > 0 Then
-                        ' Spare current above everyone's minimum is split in whole amps. For
+                        ' Spare current above everyone's minimum and the unbalanceable boxes' pilots is split in whole amps. For
                         ' example, BalanceablePower 40 and MinimalCPSPower 18 with three
                         ' non-Schuko connectors at a 6 A minimum gives a spare of 22, Balancy
                         ' 7 and Remain 1, so the pilots become 14, 13 and 13.
-                        Balancy = (BalanceablePower - MinimalCPSPower) \ Divisor
-                        Remain = ((BalanceablePower - MinimalCPSPower) Mod Divisor)
+                        Balancy = (BalanceablePower - UnbalanceablesMgr.Power - Triphasic.UnbalanceablesMgr.Power - MinimalCPSPower) \ Divisor
+                        Remain = ((BalanceablePower - UnbalanceablesMgr.Power - Triphasic.UnbalanceablesMgr.Power - MinimalCPSPower) Mod Divisor)
                     End If
                     For Each CP As ChargePoint In BalancedPoints
                         For Each Conn As Connector In CP.Connectors
@@ -676,6 +676,9 @@ Public Class BalancerMonophasic : Inherits Balancer
             If MustTokenize() Then
                 If TokensEnabled = False OrElse TokenConditionsHasChanged() Then
                     StartTokenizer()
+                Else
+                    ' A share may have given every connector its minimum again: those without a token go back to 0.
+                    TokenizedConnectors.Where(Function(c) Not c.HasToken).ToList().ForEach(Sub(c) c.EnergyBucket.PilotPower = 0)
                 End If
             Else
                 StopTokenizer()

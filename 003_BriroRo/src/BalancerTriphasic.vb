@@ -64,8 +64,8 @@ Public Class BalancerTriphasic : Inherits Balancer
     End Function
     Public Overrides Function UpdateProfiles() As Boolean
         If CanBalance Then
-        ' Channels 0 to 3 are visited in order, so profiles go out channel by channel.
-        For I As Integer = 0 To 3
+        ' Channels 0 to 4 are visited in order, so profiles go out channel by channel.
+        For I As Integer = 0 To 4
             Dim BalancedPointsInChannel As List(Of ChargePoint) = BalancedPoints.Where(Function(b) (b.Setup.Channel = I)).ToList()
             If BalancedPointsInChannel.Count Then
                 For Each BalancedPoint As ChargePoint In BalancedPointsInChannel
@@ -287,6 +287,9 @@ Public Class BalancerTriphasic : Inherits Balancer
             If MustTokenize() Then
                 If Not TokensEnabled OrElse TokenConditionsHasChanged() Then
                     StartTokenizer()
+                Else
+                    ' A share may have given every connector its minimum again: those without a token go back to 0.
+                    TokenizedConnectors.Where(Function(c) Not c.HasToken).ToList().ForEach(Sub(c) c.EnergyBucket.PilotPower = 0)
                 End If
             Else
                 StopTokenizer()
