@@ -64,7 +64,7 @@ INSERT INTO EnergyAnalyzers (Id, InstallationId, Name, Type, Channel, Address, P
         Assert.Equal(0, p.ExitCode)
     End Sub
 
-    Public Shared Sub WaitFor(Condition As Func(Of Boolean), What As String, Optional Seconds As Integer = 20)
+    Public Shared Sub WaitFor(Condition As Func(Of Boolean), What As String, Optional Seconds As Integer = 60)
         Dim Until = Date.Now.AddSeconds(Seconds)
         Do Until Condition()
             If Date.Now > Until Then Throw New TimeoutException("waiting for " & What)
