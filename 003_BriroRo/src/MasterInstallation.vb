@@ -175,6 +175,8 @@ Public Class MasterInstallation
                 Dim NPOnChargeList As New List(Of GalroroSlave)
                 TotalUnusedPower = 0
                 For Each np In GalroroSlaves
+                    ' A silent station gets only the MinFixedPower reserved for it above.
+                    If np.InTimeout Then np.Parameters.NominalPower = np.Setup.MinFixedPower : np.Parameters.UnusedPower = 0 : Continue For
                     ' Each station's share of the balanceable power follows its rated size. For
                     ' example, with ratings 32 and 16 (MaxPowerAllPoints 48) and 24 balanceable,
                     ' the shares are 16 and 8, and no share exceeds the station's MaxPower.
@@ -213,12 +215,12 @@ Public Class MasterInstallation
                 End While
 
                 bFound = True
-                ' Stations not on charge get only what the on-charge stations could not absorb.
+                ' Other stations, silent ones aside, get only what the on-charge stations could not absorb.
                 While TotalUnusedPower > 0 And bFound
 
                     bFound = False
                     For Each np In GalroroSlaves
-                        If Not NPOnChargeList.Contains(np) Then
+                        If Not NPOnChargeList.Contains(np) AndAlso Not np.InTimeout Then
                             If TotalUnusedPower > 0 And np.Parameters.NominalPower < np.Setup.MaxPower Then np.Parameters.NominalPower += 1 : TotalUnusedPower -= 1 : bFound = True
                         End If
                     Next

@@ -34,7 +34,7 @@ namespace GalroroWeb
             _appLifetime.ApplicationStopped.Register(OnStopped);
             Common.AppVersion = Assembly.GetEntryAssembly().GetName().Version.ToString();
             
-            GalroroUp();
+            if (_configuration.GetValue<bool>("MasterSlave:IsMaster")) MasterGalroroUp(); else GalroroUp();
             Versions.EMVersion = string.Format("Electron Manager, Prinomex - {0}", Assembly.GetEntryAssembly().GetName().Version);
             return Task.CompletedTask;
 

@@ -41,6 +41,7 @@ namespace aspnetcoreapp
         {
             services.AddRazorPages(options =>
             {
+                if (Configuration.GetValue<bool>("MasterSlave:IsMaster")) options.RootDirectory = "/PagesMaster";
             });
             services.AddSignalR(hubOptions =>
             {

@@ -1,0 +1,167 @@
+Imports System.Net
+Imports System.Net.Sockets
+Imports System.Reflection
+Imports BriroRo
+Imports DataStore.Models
+Imports MasterSlaveInterface
+Imports Xunit
+
+''' <summary>
+''' A master sharing its grid connection among slaves, its Modbus TCP building meter, and a slave
+''' left without its master. Each test has its own database; the meter is a loopback listener
+''' answering function 04 with MeterWords.
+''' </summary>
+Public Class MasterSlaveTests
+    Implements IDisposable
+
+    Private ReadOnly Meter As New TcpListener(IPAddress.Loopback, 0)
+    Private MeterWords As UShort() = {7, 0}
+    Private ReadOnly Requests As New Concurrent.ConcurrentQueue(Of Byte())
+
+    Public Sub New()
+        If Common.Log Is Nothing Then Common.Log = NLog.LogManager.GetLogger("MasterSlaveTests")
+        MasterSlaveInterface.Logger.SetLogger()
+        SPLMaster.SPLModbusWord = 12
+        Meter.Start()
+        ServeMeter()
+        puntsContext.SqliteConnectionString = $"Data Source={IO.Path.Combine(IO.Path.GetTempPath(), $"em-ms-{Guid.NewGuid():N}.db")}"
+        Call New DbMigrations().Migrate()
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Meter.Stop()
+    End Sub
+
+    Private Async Sub ServeMeter()
+        Try
+            Using Client = Await Meter.AcceptTcpClientAsync(), Stream = Client.GetStream()
+                Dim Request(11) As Byte
+                While Await Stream.ReadAsync(Request, 0, 12) = 12
+                    Requests.Enqueue(Request.ToArray())
+                    Dim Reply As New List(Of Byte)(Request.Take(4))
+                    Reply.AddRange({0, CByte(3 + 2 * MeterWords.Length), Request(6), 4, CByte(2 * MeterWords.Length)})
+                    For Each Word In MeterWords
+                        Reply.AddRange({CByte(Word >> 8), CByte(Word And &HFF)})
+                    Next
+                    Await Stream.WriteAsync(Reply.ToArray(), 0, Reply.Count)
+                End While
+            End Using
+        Catch ex As Exception
+        End Try
+    End Sub
+
+    ''' <summary>Saved one by one: the model knows no foreign keys.</summary>
+    Private Shared Sub Seed(ParamArray Rows As Object())
+        Using Db As New puntsContext
+            For Each Row In Rows
+                Db.Add(Row)
+                Db.SaveChanges()
+            Next
+        End Using
+    End Sub
+
+    ''' <summary>Reads the meter once and returns the amps it gave.</summary>
+    Private Function ReadMeter(SPL As SPLMaster, Words As UShort()) As Integer
+        MeterWords = Words
+        Dim Got As New TaskCompletionSource(Of Integer)
+        Dim Handler As SPLMaster.OnPowerUpdatedEventHandler = Sub(s, v) Got.TrySetResult(v)
+        AddHandler SPL.OnPowerUpdated, Handler
+        Assert.True(SPL.ReadSPL())
+        Assert.True(Got.Task.Wait(3000))
+        RemoveHandler SPL.OnPowerUpdated, Handler
+        Return Got.Task.Result
+    End Function
+
+    ''' <summary>
+    ''' A 34 A master whose meter reads 7 kW on 3 x 400 V (10 A), so 24 A are left to share.
+    ''' Slaves listen on port 1, where nothing answers, so posting parameters fails at once.
+    ''' </summary>
+    Private Function StartMaster(ParamArray Slaves As Galroros()) As MasterInstallation
+        Dim Inst As New Installations With {.InstallationId = 11, .Name = "Master", .Power = 34, .LimitPower = 34, .Connection = "TRIPHASIC", .MaxPowerFactor = 100, .MinPowerFactor = 10}
+        Seed(New EnergyAnalyzers With {.Id = 1, .InstallationId = 11, .Type = "CUSTOM", .IpAddress = "127.0.0.1", .Protocol = "MODBUS", .PollingInterval = 1000, .Connection = "TRIPHASIC"})
+        For Each Slave In Slaves
+            Slave.InstallationId = 11 : Slave.Port = 1 : Slave.MinFixedPower = 6
+        Next
+        Seed(Slaves)
+        Dim Master As New MasterInstallation(Inst) With {.MasterToSlaveInterval = 1, .SlaveTimeoutInterval = 30}
+        Master.SPL.SPL.Port = CType(Meter.LocalEndpoint, IPEndPoint).Port
+        Assert.True(Master.SPL.ReadSPL())
+        Assert.Equal(10, ReadMeter(Master.SPL, {7, 0}))
+        Return Master
+    End Function
+
+    Private Shared Function Scan(Master As MasterInstallation) As Task
+        Return CType(GetType(MasterInstallation).GetMethod("ScanGalroros", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(Master, Nothing), Task)
+    End Function
+
+    <Fact>
+    Public Sub SPLMaster_TurnsTheMetersKilowattsIntoAmps()
+        Dim SPL As New SPLMaster(New EnergyAnalyzers With {.IpAddress = "127.0.0.1", .Connection = "TRIPHASIC", .PollingInterval = 1000})
+        SPL.SPL.Port = CType(Meter.LocalEndpoint, IPEndPoint).Port
+        Assert.True(SPL.ReadSPL())
+        Assert.Equal(10, ReadMeter(SPL, {7, 0}))
+        Assert.Equal(New Byte() {0, 1, 0, 0, 0, 6, 1, 4, 0, 12, 0, 2}, Requests.Last())
+        SPL.Setup.Connection = IInstallation.CONNECTIONS.R
+        Assert.Equal(30, ReadMeter(SPL, {7, 0}))
+        ReadMeter(SPL, {0, 1})
+        Assert.Equal(65536, SPL.Value)
+    End Sub
+
+    <Fact>
+    Public Async Function Master_SharesByMaxPowerAndHandsThePoolToSlavesOnCharge() As Task
+        Dim Master = StartMaster(New Galroros With {.Ip = "127.0.0.2", .MaxPower = 32}, New Galroros With {.Ip = "127.0.0.3", .MaxPower = 16})
+        Assert.True(Master.UpdateGalroroState(New GalroroStatus With {.Ip = "127.0.0.2", .TotalPoints = 2, .PointsOnCharge = 1, .ConsumedPower = 10, .Status = GalroroStatus.SLAVE_STATUS.RUNNING}))
+        Assert.True(Master.UpdateGalroroState(New GalroroStatus With {.Ip = "127.0.0.3", .TotalPoints = 1, .Status = GalroroStatus.SLAVE_STATUS.RUNNING}))
+        Assert.False(Master.UpdateGalroroState(New GalroroStatus With {.Ip = "127.0.0.9", .TotalPoints = 5}))
+        Assert.Equal(10, Master.GalroroSlaves(0).State.ConsumedPower)
+        Assert.Equal(GalroroStatus.SLAVE_STATUS.RUNNING, Master.GalroroSlaves(1).State.Status)
+
+        Await Scan(Master)
+        ' Shares 16 and 8. The first wants 10 + 7 for its idle point, so it keeps 16; the second
+        ' wants 7 and leaves 1 A in the pool, which goes to the first.
+        Assert.Equal(24, Master.BalanceablePower)
+        Assert.Equal({17.0F, 7.0F}, Master.GalroroSlaves.Select(Function(s) s.Parameters.NominalPower))
+    End Function
+
+    <Fact>
+    Public Async Function Master_ReservesTheMinimumOfASilentSlaveAndSharesTheRest() As Task
+        Dim Master = StartMaster(New Galroros With {.Ip = "127.0.0.2", .MaxPower = 32}, New Galroros With {.Ip = "127.0.0.3", .MaxPower = 16}, New Galroros With {.Ip = "127.0.0.4", .MaxPower = 32})
+        Master.UpdateGalroroState(New GalroroStatus With {.Ip = "127.0.0.2", .TotalPoints = 2, .PointsOnCharge = 1, .ConsumedPower = 10})
+        Master.UpdateGalroroState(New GalroroStatus With {.Ip = "127.0.0.3", .TotalPoints = 1})
+        Master.UpdateGalroroState(New GalroroStatus With {.Ip = "127.0.0.4", .TotalPoints = 2, .PointsOnCharge = 2, .ConsumedPower = 20})
+        Dim Silent = Master.GalroroSlaves(2)
+        Silent.LastStateTimeStamp = Now.AddMinutes(-1)
+
+        Await Scan(Master)
+        ' 24 - 6 reserved = 18, shared 12 and 6 by MaxPower 32 and 16; the silent one gets its 6.
+        Assert.True(Silent.InTimeout)
+        Assert.Equal(GalroroStatus.SLAVE_STATUS.FAILED, Silent.State.Status)
+        Assert.Equal(18, Master.BalanceablePower)
+        Assert.Equal({12.0F, 6.0F, 6.0F}, Master.GalroroSlaves.Select(Function(s) s.Parameters.NominalPower))
+    End Function
+
+    <Fact>
+    Public Sub Slave_FallsBackToItsMinimumOnceWhenTheMasterIsSilent()
+        Seed(New Installations With {.InstallationId = 12, .Name = "Slave", .Power = 40, .LimitPower = 40, .MinFixedPower = 10, .Connection = "TRIPHASIC", .MaxPowerFactor = 100, .MinPowerFactor = 10},
+             New Points With {.Id = 1, .BoxId = "MS-CP1", .InstallationId = 12, .Protocol = "DORRERIX", .PollingInterval = 2500, .MaxBoxCurrent = 32, .Enabled = True},
+             New Connectors With {.BoxId = "MS-CP1", .ConnectorId = 1, .Connection = "R", .MinCurrentSetpoint = 6, .MaxCurrentSetpoint = 32})
+        InstallationsManager.Load(12)
+        Dim Slave = InstallationsManager.Installations(12)
+        Slave.Start()
+        Slave.IsSlave = True : Slave.MasterIp = "127.0.0.1" : Slave.MasterTimeoutInterval = 30 : Slave.SlaveToMasterInterval = 3600
+        Slave.LastMasterAccessTimeStamp = Now.AddMinutes(-1)
+        Dim Phase1 = Slave.Balancers(IInstallation.PHASES.PHASE1)
+        Dim Tick = Sub() GetType(Installation).GetMethod("OnElapsedSecond", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(Slave, Nothing)
+
+        Tick()
+        ' 40 A available, 10 A left to the chargers.
+        Assert.True(Slave.MasterInTimeout)
+        Assert.Equal(30, Phase1.BuildingPower)
+        Phase1.ForceBuildingPower(0)
+        Tick()
+        Assert.Equal(0, Phase1.BuildingPower)
+
+        Slave.MasterIsActive()
+        Assert.False(Slave.MasterInTimeout)
+    End Sub
+End Class
