@@ -89,9 +89,9 @@ Public Class MasterInstallation
         Dim r = GalroroSlaves.Where(Function(n) n.Setup.Ip = State.Ip).FirstOrDefault
         If r IsNot Nothing Then
             Log.Info($"----- GET STATUS FROM {r.Setup.Ip} -----")
-            Log.Info($"EM Nominal: {GalroroSlaves(0).State.MaxPower} A")
-            Log.Info($"EM Granted: {GalroroSlaves(0).State.GrantedPower} A")
-            Log.Info($"EM Consumed: {GalroroSlaves(0).State.ConsumedPower} A")
+            Log.Info($"EM Nominal: {State.MaxPower} A")
+            Log.Info($"EM Granted: {State.GrantedPower} A")
+            Log.Info($"EM Consumed: {State.ConsumedPower} A")
             r.LastStateTimeStamp = DateTime.Now
             r.InTimeout = False
             r.UpdateState(State)

@@ -6,6 +6,9 @@ Imports DataStore.Models
 Imports MasterSlaveInterface
 Imports Xunit
 
+' The database, InstallationsManager and the meter word are static: test classes run one after the other.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
 ''' <summary>
 ''' A master sharing its grid connection among slaves, its Modbus TCP building meter, and a slave
 ''' left without its master. Each test has its own database; the meter is a loopback listener
