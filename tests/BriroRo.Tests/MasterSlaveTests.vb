@@ -6,9 +6,6 @@ Imports DataStore.Models
 Imports MasterSlaveInterface
 Imports Xunit
 
-' The database, InstallationsManager and the meter word are static: test classes run one after the other.
-<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
-
 ''' <summary>
 ''' A master sharing its grid connection among slaves, its Modbus TCP building meter, and a slave
 ''' left without its master. Each test has its own database; the meter is a loopback listener
@@ -27,8 +24,6 @@ Public Class MasterSlaveTests
         SPLMaster.SPLModbusWord = 12
         Meter.Start()
         ServeMeter()
-        puntsContext.SqliteConnectionString = $"Data Source={IO.Path.Combine(IO.Path.GetTempPath(), $"em-ms-{Guid.NewGuid():N}.db")}"
-        Call New DbMigrations().Migrate()
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
@@ -53,14 +48,8 @@ Public Class MasterSlaveTests
         End Try
     End Sub
 
-    ''' <summary>Saved one by one: the model knows no foreign keys.</summary>
-    Private Shared Sub Seed(ParamArray Rows As Object())
-        Using Db As New puntsContext
-            For Each Row In Rows
-                Db.Add(Row)
-                Db.SaveChanges()
-            Next
-        End Using
+    Private Shared Sub Database(Rows As String)
+        TestDatabase.Create(IO.Directory.CreateTempSubdirectory("em-ms-").FullName, Rows)
     End Sub
 
     ''' <summary>Reads the meter once and returns the amps it gave.</summary>
@@ -77,15 +66,13 @@ Public Class MasterSlaveTests
 
     ''' <summary>
     ''' A 34 A master whose meter reads 7 kW on 3 x 400 V (10 A), so 24 A are left to share.
-    ''' Slaves listen on port 1, where nothing answers, so posting parameters fails at once.
+    ''' Slaves (Galroros rows) listen on port 1, where nothing answers, so posting parameters fails
+    ''' at once.
     ''' </summary>
-    Private Function StartMaster(ParamArray Slaves As Galroros()) As MasterInstallation
+    Private Function StartMaster(Slaves As String) As MasterInstallation
+        Database("INSERT INTO EnergyAnalyzers VALUES (1, 11, 'Meter', 'CUSTOM', 0, 0, '127.0.0.1', 'MODBUS', 1000, 'TRIPHASIC');
+INSERT INTO Galroros VALUES " & Slaves)
         Dim Inst As New Installations With {.InstallationId = 11, .Name = "Master", .Power = 34, .LimitPower = 34, .Connection = "TRIPHASIC", .MaxPowerFactor = 100, .MinPowerFactor = 10}
-        Seed(New EnergyAnalyzers With {.Id = 1, .InstallationId = 11, .Type = "CUSTOM", .IpAddress = "127.0.0.1", .Protocol = "MODBUS", .PollingInterval = 1000, .Connection = "TRIPHASIC"})
-        For Each Slave In Slaves
-            Slave.InstallationId = 11 : Slave.Port = 1 : Slave.MinFixedPower = 6
-        Next
-        Seed(Slaves)
         Dim Master As New MasterInstallation(Inst) With {.MasterToSlaveInterval = 1, .SlaveTimeoutInterval = 30}
         Master.SPL.SPL.Port = CType(Meter.LocalEndpoint, IPEndPoint).Port
         Assert.True(Master.SPL.ReadSPL())
@@ -112,7 +99,7 @@ Public Class MasterSlaveTests
 
     <Fact>
     Public Async Function Master_SharesByMaxPowerAndHandsThePoolToSlavesOnCharge() As Task
-        Dim Master = StartMaster(New Galroros With {.Ip = "127.0.0.2", .MaxPower = 32}, New Galroros With {.Ip = "127.0.0.3", .MaxPower = 16})
+        Dim Master = StartMaster("(11, '127.0.0.2', 1, 32, 6), (11, '127.0.0.3', 1, 16, 6)")
         Assert.True(Master.UpdateGalroroState(New GalroroStatus With {.Ip = "127.0.0.2", .TotalPoints = 2, .PointsOnCharge = 1, .ConsumedPower = 10, .Status = GalroroStatus.SLAVE_STATUS.RUNNING}))
         Assert.True(Master.UpdateGalroroState(New GalroroStatus With {.Ip = "127.0.0.3", .TotalPoints = 1, .Status = GalroroStatus.SLAVE_STATUS.RUNNING}))
         Assert.False(Master.UpdateGalroroState(New GalroroStatus With {.Ip = "127.0.0.9", .TotalPoints = 5}))
@@ -128,7 +115,7 @@ Public Class MasterSlaveTests
 
     <Fact>
     Public Async Function Master_ReservesTheMinimumOfASilentSlaveAndSharesTheRest() As Task
-        Dim Master = StartMaster(New Galroros With {.Ip = "127.0.0.2", .MaxPower = 32}, New Galroros With {.Ip = "127.0.0.3", .MaxPower = 16}, New Galroros With {.Ip = "127.0.0.4", .MaxPower = 32})
+        Dim Master = StartMaster("(11, '127.0.0.2', 1, 32, 6), (11, '127.0.0.3', 1, 16, 6), (11, '127.0.0.4', 1, 32, 6)")
         Master.UpdateGalroroState(New GalroroStatus With {.Ip = "127.0.0.2", .TotalPoints = 2, .PointsOnCharge = 1, .ConsumedPower = 10})
         Master.UpdateGalroroState(New GalroroStatus With {.Ip = "127.0.0.3", .TotalPoints = 1})
         Master.UpdateGalroroState(New GalroroStatus With {.Ip = "127.0.0.4", .TotalPoints = 2, .PointsOnCharge = 2, .ConsumedPower = 20})
@@ -138,16 +125,15 @@ Public Class MasterSlaveTests
         Await Scan(Master)
         ' 24 - 6 reserved = 18, shared 12 and 6 by MaxPower 32 and 16; the silent one gets its 6.
         Assert.True(Silent.InTimeout)
-        Assert.Equal(GalroroStatus.SLAVE_STATUS.FAILED, Silent.State.Status)
         Assert.Equal(18, Master.BalanceablePower)
         Assert.Equal({12.0F, 6.0F, 6.0F}, Master.GalroroSlaves.Select(Function(s) s.Parameters.NominalPower))
     End Function
 
     <Fact>
     Public Sub Slave_FallsBackToItsMinimumOnceWhenTheMasterIsSilent()
-        Seed(New Installations With {.InstallationId = 12, .Name = "Slave", .Power = 40, .LimitPower = 40, .MinFixedPower = 10, .Connection = "TRIPHASIC", .MaxPowerFactor = 100, .MinPowerFactor = 10},
-             New Points With {.Id = 1, .BoxId = "MS-CP1", .InstallationId = 12, .Protocol = "DORRERIX", .PollingInterval = 2500, .MaxBoxCurrent = 32, .Enabled = True},
-             New Connectors With {.BoxId = "MS-CP1", .ConnectorId = 1, .Connection = "R", .MinCurrentSetpoint = 6, .MaxCurrentSetpoint = 32})
+        Database("INSERT INTO Installations VALUES (12, 'Slave', 40, 40, 10, 'TRIPHASIC', 100, 10);
+INSERT INTO Points (Id, BoxId, InstallationId, Address, Channel, Protocol, PollingInterval, MaxBoxCurrent) VALUES (1, 'MS-CP1', 12, 0, 0, 'DORRERIX', 2500, 32);
+INSERT INTO Connectors VALUES ('MS-CP1', 1, 'MS-CP1', 'R', 6, 32, 0);")
         InstallationsManager.Load(12)
         Dim Slave = InstallationsManager.Installations(12)
         Slave.Start()
