@@ -105,11 +105,23 @@ Public Class SerialServerLinkTests
     Public Sub TheIdentificationSetsTheSTMVersionAndTheClockOnce()
         Assert.Equal("1.00", Versions.STMVersion)
         Assert.True(LinuxManager.DateTimeIsValid)
-        Assert.Single(File.ReadAllLines(Link.StubsLog), Function(l) l.StartsWith("date -s "))
+        Dim ClockSettings = Function() File.ReadAllLines(Link.StubsLog).Count(Function(l) l.StartsWith("date -s "))
+        Dim Before = ClockSettings()
+        Assert.True(Before >= 1)
+        Dim Identifications = Link.Log().Split(vbLf).Count(Function(l) l.Contains("TX IDENTIFICATION"))
         Link.Send("ident")
-        BoardLinkFixture.WaitFor(Function() Link.Log().Split(vbLf).Count(Function(l) l.Contains("TX IDENTIFICATION")) = 2, "a second identification")
+        BoardLinkFixture.WaitFor(Function() Link.Log().Split(vbLf).Count(Function(l) l.Contains("TX IDENTIFICATION")) > Identifications, "a second identification")
         Threading.Thread.Sleep(500)
-        Assert.Single(File.ReadAllLines(Link.StubsLog), Function(l) l.StartsWith("date -s "))
+        Assert.Equal(Before, ClockSettings())
+    End Sub
+
+    <Fact>
+    Public Sub TheWebSetsTheBoardsClockAndTheSystemClock()
+        Dim Cards = Link.Log().Split(vbLf).Count(Function(l) l.Contains("RX STM_COMMAND"))
+        Call New WebToSTM().SetDateAndTime(2030, 1, 2, 3, 4, 5)
+        BoardLinkFixture.WaitFor(Function() Link.Log().Split(vbLf).Count(Function(l) l.Contains("RX STM_COMMAND")) > Cards, "the STM command")
+        Assert.Contains("SET_DATE_TIME", Link.Log().Split(vbLf).Last(Function(l) l.Contains("RX STM_COMMAND")))
+        Assert.Contains("date -s 2030-01-02 03:04:05", File.ReadAllText(Link.StubsLog))
     End Sub
 
     <Fact>
