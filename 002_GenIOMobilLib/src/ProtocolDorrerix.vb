@@ -61,9 +61,9 @@ Public Class ProtocolDorrerix
                         ' Checksum is seeded with the customer mask and XORed over the
                         ' still-masked payload, matching Encode.
                         InCrc = Customer.GetMask
-                        ' A zero length skips straight to the checksum byte.
+                        ' A zero length stands for 256, as Encode sends it.
                         If InLen = 0 Then
-                            State += 1
+                            InLen = 256
                         End If
                         Exit Select
                     Case 3

@@ -228,10 +228,12 @@ Public Class SectionDownloadProcess
     ''' <remarks></remarks>
     Public Overrides Sub IsTimeout(Ntries As Integer)
         ' Closing the writer also closes its FileStream and flushes the packets already received.
-        ' The partial file stays on disk.
+        ' The partial file stays on disk. TIMEOUT is set before Stop, so listeners see the reason.
         CloseFile()
         Log.Error(My.Resources.GenIOMsg.LogSecDownTimeout)
         UIMessage = (My.Resources.GenIOMsg.LogSecDownTimeout)
+        State = DOWNLOAD_SECTION_STATES.TIMEOUT
+        [Stop]()
     End Sub
 
     ''' <summary>

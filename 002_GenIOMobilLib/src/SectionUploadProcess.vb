@@ -296,6 +296,8 @@ Public Class SectionUploadProcess
                 ElseIf InfoSect.Size < New System.IO.FileInfo(FileName).Length Then
                     Log.Error(GenIOMsg.LogSectMaxFile)
                     UIMessage = GenIOMsg.LogSectMaxFile
+                    State = UPLOAD_SECTION_STATES.NOT_ALLOWED
+                    [Stop]()
                 Else
 
                     UIMessage = GenIOMsg.SecUploading

@@ -198,7 +198,7 @@ Public Class StatusProcess
                             With oDevice
                                 If newsize <> .Incidences.Count Then ' Reconfiguro errores
                                     .Incidences.Clear()
-                                    For i As Integer = 0 To Data(1) - 1
+                                    For i As Integer = 0 To newsize - 1
                                         .Incidences.Add(New Incidence(i))
                                     Next
                                 End If
@@ -347,6 +347,8 @@ Public Class StatusProcess
         Catch ex As Exception
             Log.Error("Communication Errors")
             Log.Error(ex)
+            ' A reply that cannot be read is passed over as a timeout is, so polling goes on.
+            Run()
         End Try
     End Sub
 
@@ -472,8 +474,8 @@ Public Class StatusProcess
 
             If Data.Count > bytebuffer + 1 Then
                 Dim sReference As String = ""
-                For i As Integer = 0 To 7
-                    ' The reference is 8 bytes, one character per byte.
+                For i As Integer = 0 To Math.Min(7, Data.Count - bytebuffer - 1)
+                    ' The reference is up to 8 bytes, one character per byte, and ends with the reply.
                     sReference &= ChrW(Data(bytebuffer + i))
                 Next
                 bytebuffer += 8
