@@ -81,6 +81,14 @@ Public Class TelnetClient
 
 
     Public Sub Start()
+        Globals.Log = LogManager.GetCurrentClassLogger                  'Log in this file is GenIOMobilLib's Globals.Log
+        If CardsManager.GetManager(Common.CHANNELS.SERIAL_SERVER).Subscriptors.Any(Function(s) s.Id = Id) Then 'Answers go to Id 254: one session at a time
+            SendLine("Another console session is open. Try again later.")
+            Channel.Shutdown(SocketShutdown.Both)
+            Channel.Close()
+            RaiseEvent OnSocketClosed(Me)
+            Return
+        End If
         _IsConnected = True
         CardsManager.GetManager(Common.CHANNELS.SERIAL_SERVER).Register(Me)
         UIShow()                                                        'Paint the User
@@ -111,11 +119,11 @@ Public Class TelnetClient
                 s = s.Replace(Chr(0), "")
                 s = s.Replace(Chr(10), "")
                 UICommand &= s
-                If UICommand.IndexOf(Chr(13)) >= 0 Then                         'Command Ended
+                While UICommand.IndexOf(Chr(13)) >= 0                           'Command Ended
                     Dim Command = UICommand.Substring(0, UICommand.IndexOf(Chr(13)))
-                    UICommand = ""
+                    UICommand = UICommand.Substring(UICommand.IndexOf(Chr(13)) + 1)
                     UIProcess(Command)
-                End If
+                End While
                 Array.Clear(Buffer, 0, BUFFER_SIZE)
                 Channel.BeginReceive(Buffer, 0, BUFFER_SIZE, SocketFlags.None, AddressOf OnChannelRead, Me)
             Catch ex As Exception
@@ -587,8 +595,10 @@ Public Class TelnetClient
 
                     Case CardSTMAnswer.ACTIONS.UPLOAD_STM_FIRM
                         SendNewLine("Request Update Fimware Accepted by STM. Starting Process...")
-                        Threading.Thread.Sleep(4000)
-                        UpdateSTMFirmware()
+                        Task.Run(Sub()                                  'Off the card channel's thread, which acknowledges the answer and is then closed
+                                     Threading.Thread.Sleep(4000)
+                                     UpdateSTMFirmware()
+                                 End Sub)
                         UIState = UI_STATES.WELCOME
 
                     Case CardSTMAnswer.ACTIONS.TEST_UARTS
@@ -757,7 +767,10 @@ Public Class TelnetClient
 
         Dim fi As New FileInfo(Firmware)
         UpdSec = New SectionUploadProcess(Dev, Firmware, CInt(fi.Length), SECTION_TO_UPLOAD)
-        UpdSec.Start()
+        If Not UpdSec.Start() Then                                      'Port not opened: the card channel is opened again
+            SendNewLine($"<ERROR: Port {CardsManager.GetManager(Common.CHANNELS.SERIAL_SERVER).PortName} cannot be opened>")
+            UpdSec_OnProcessFinished(UpdSec)
+        End If
 
 
     End Sub
