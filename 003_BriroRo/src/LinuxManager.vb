@@ -34,11 +34,11 @@ Public Class LinuxManager
         RunCommand("date", "-s", Time.ToString("yyyy-MM-dd HH:mm:ss", Globalization.CultureInfo.InvariantCulture))
     End Sub
 
-    ''' <summary>The machine's IPv4 addresses without loopback, as TelnetClient.DisplayIpAddress lists them</summary>
+    ''' <summary>The machine's IPv4 addresses, loopback included</summary>
     Public Shared Function GetIPAddress() As List(Of Net.IPAddress)
         Return Net.NetworkInformation.NetworkInterface.GetAllNetworkInterfaces().
             SelectMany(Function(n) n.GetIPProperties().UnicastAddresses).Select(Function(u) u.Address).
-            Where(Function(a) a.AddressFamily = Net.Sockets.AddressFamily.InterNetwork AndAlso Not Net.IPAddress.IsLoopback(a)).ToList()
+            Where(Function(a) a.AddressFamily = Net.Sockets.AddressFamily.InterNetwork).ToList()
     End Function
 
     ''' <summary>

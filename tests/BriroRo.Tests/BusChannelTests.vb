@@ -98,6 +98,7 @@ Public Class BusChannelTests
 
     <Fact>
     Public Sub Meter_IsPolledInModbusRtuAndCGE300ReadsItsFigures()
+        CardsManager.Managers.Clear()
         CardsManager.Managers.Add(Manager)
         Try
             Dim Meter As New CGE300(New DataStore.Models.EnergyAnalyzers With {.Id = 2, .Name = "M", .Type = "ELECTRIC_BUILDING", .Channel = 0,

@@ -70,12 +70,11 @@ Public Class LinuxManagerTests
     End Sub
 
     <Fact>
-    Public Sub GetIPAddress_HoldsThisMachinesIPv4AddressesWithoutLoopback()
+    Public Sub GetIPAddress_HoldsThisMachinesIPv4Addresses()
         Dim List = LinuxManager.GetIPAddress()
-        Assert.NotEmpty(List)
+        Assert.Contains(Net.IPAddress.Loopback, List)
         For Each a In List
             Assert.Equal(Net.Sockets.AddressFamily.InterNetwork, a.AddressFamily)
-            Assert.False(Net.IPAddress.IsLoopback(a))
             ' Only an address of this machine can be bound.
             Using s As New Net.Sockets.Socket(Net.Sockets.AddressFamily.InterNetwork, Net.Sockets.SocketType.Stream, Net.Sockets.ProtocolType.Tcp)
                 s.Bind(New Net.IPEndPoint(a, 0))
@@ -107,6 +106,7 @@ Public Class LinuxManagerTests
         Dim Firmware = Path.Combine(Dir, "galroro_f.bin")
         File.WriteAllBytes(Firmware, Signed(Body))
         Dim Manager As New CardsManager With {.PortName = Path.Combine(Dir, "ttyNone")}
+        CardsManager.Managers.Clear()
         CardsManager.Managers.Add(Manager)
         Try
             Assert.Equal(LinuxManager.STM_UPDATE_STATES.ERROR, LinuxManager.UpdateSTMInSilence())

@@ -53,8 +53,10 @@ INSERT INTO Connectors VALUES ('CP001', 1, 'CP001 left', 'R', 6, 32, 0), ('CP005
         Assert.True(Threading.SpinWait.SpinUntil(Function() File.Exists(Link), 10000), "board stand-in did not start")
 
         Manager = New CardsManager With {.PortName = Link}
+        CardsManager.Managers.Clear()
         CardsManager.Managers.Add(Manager)
         Assert.True(Manager.Start())
+        InstallationsManager.Installations.Clear()
         InstallationsManager.Load(1)
 
         Listener.Start()
