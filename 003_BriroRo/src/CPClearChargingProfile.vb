@@ -98,6 +98,7 @@ Public Class CPClearChargingProfile
         Public Property ConnectorId As Byte?
 
         <Newtonsoft.Json.JsonProperty("chargingProfilePurpose", NullValueHandling:=Newtonsoft.Json.NullValueHandling.Ignore)>
+        <Newtonsoft.Json.JsonConverter(GetType(Newtonsoft.Json.Converters.StringEnumConverter))>
         Public Property ChargingProfilePurpose As CPChargingProfile.CHARGE_PROFILE_PURPOSE?
 
         <Newtonsoft.Json.JsonProperty("stackLevel", NullValueHandling:=Newtonsoft.Json.NullValueHandling.Ignore)>

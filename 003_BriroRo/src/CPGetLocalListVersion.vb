@@ -45,8 +45,8 @@ Public Class CPGetLocalListVersion
     Public Class GetLocalListVersionResponse
 
         ''' <summary>Current version number of the local authentication list in the Charge Point</summary>
-        <JsonProperty("version")>
-        Public Property Version() As UInt32
+        <JsonProperty("listVersion")>
+        Public Property Version() As Int32
 
     End Class
 
@@ -91,7 +91,7 @@ Public Class CPGetLocalListVersion
 
     ''' <summary>
     ''' Needs at least 7 bytes. Three are skipped, then Version is read as a little-endian
-    ''' UInt32; for example, 42, 0, 0, 0 gives version 42. Shorter data throws
+    ''' Int32; for example, 42, 0, 0, 0 gives version 42. Shorter data throws
     ''' EndOfStreamException. Always returns True.
     ''' </summary>
     Public Function DecodeBin(Data As List(Of Byte)) As Boolean Implements IOCPPCommand.DecodeBin
@@ -101,7 +101,7 @@ Public Class CPGetLocalListVersion
                 .ReadByte()
                 .ReadByte()
                 .ReadByte()
-                Response.Version = .ReadUInt32
+                Response.Version = .ReadInt32
             End With
             'content reading on completion
             Reader.Close()

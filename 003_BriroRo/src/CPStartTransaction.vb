@@ -89,7 +89,7 @@ Public Class CPStartTransaction
     <JsonProperty("idTag")>
     Property IdTag As String
     <JsonProperty("meterStart")>
-    Property MeterStart As UInt16
+    Property MeterStart As UInt32
     <JsonProperty("reservationId", NullValueHandling:=NullValueHandling.Ignore)>
     Property ReservationId As UInt16?
     <JsonProperty("timestamp")>

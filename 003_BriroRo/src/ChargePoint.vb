@@ -782,14 +782,14 @@ Public Class ChargePoint
                     End If
 
                     Connectors(MetVal.Request.ConnectorId - 1).ChargingEnd = MetVal.Request.MeterValue(0).Timestamp
-                    For SampledValueIndex As Integer = 0 To 2
+                    For SampledValueIndex As Integer = 0 To Math.Min(2, MetVal.Request.MeterValue(0).SampledValue.Count - 1)
                         Select Case CType(MetVal.Request.MeterValue(0).SampledValue(SampledValueIndex).Measurand, Byte?)
                             Case CType(CPSampledValue.MEASURANDS.POWER_ACTIVE_IMPORT, Byte)
                                 Connectors(MetVal.Request.ConnectorId - 1).EnergyBucket.ConsumedPower = Single.Parse(MetVal.Request.MeterValue(0).SampledValue(SampledValueIndex).Value)
                             Case CType(CPSampledValue.MEASURANDS.ENERGY_ACTIVE_IMPORT_REGISTER, Byte)
-                                Connectors(MetVal.Request.ConnectorId - 1).Energy = Integer.Parse(MetVal.Request.MeterValue(0).SampledValue(SampledValueIndex).Value)
+                                Connectors(MetVal.Request.ConnectorId - 1).Energy = CInt(Double.Parse(MetVal.Request.MeterValue(0).SampledValue(SampledValueIndex).Value, Globalization.CultureInfo.InvariantCulture))
                             Case CType(CPSampledValue.MEASURANDS.CURRENT_IMPORT, Byte)
-                                Connectors(MetVal.Request.ConnectorId - 1).InstantPower = Integer.Parse(MetVal.Request.MeterValue(0).SampledValue(SampledValueIndex).Value)
+                                Connectors(MetVal.Request.ConnectorId - 1).InstantPower = CInt(Double.Parse(MetVal.Request.MeterValue(0).SampledValue(SampledValueIndex).Value, Globalization.CultureInfo.InvariantCulture))
                         End Select
                     Next
                     If False = IsConnectedByOCPP Then

@@ -80,6 +80,7 @@ Public Class OCPPChargePointClient
                         RaiseEvent OnOCPPChargePointRequestReceived(Me, BoxId, Command)
 
                     Case IOCPPCommand.COMMANDS.STOP_TRANSACTION
+                        JSON = ToolTypes.Untranslate(JSON)
                         Dim Request = DirectCast(Newtonsoft.Json.JsonConvert.DeserializeObject(JSON, GetType(CPStopTransaction.StopTransactionRequest)), CPStopTransaction.StopTransactionRequest)
                         Dim Command = New CPStopTransaction()
                         Command.TicketId = Array(1)
@@ -92,8 +93,9 @@ Public Class OCPPChargePointClient
                         Command.Request = Request
                         RaiseEvent OnOCPPChargePointRequestReceived(Me, BoxId, Command)
                     Case IOCPPCommand.COMMANDS.METER_VALUES
-                        ' Only MeterValues payloads pass through ToolTypes.Untranslate before
-                        ' deserializing. The other actions are read as received.
+                        ' MeterValues and StopTransaction (its transactionData) payloads pass
+                        ' through ToolTypes.Untranslate before deserializing. The other actions are
+                        ' read as received.
                         JSON = ToolTypes.Untranslate(JSON)
                         Dim Request = DirectCast(Newtonsoft.Json.JsonConvert.DeserializeObject(JSON, GetType(CPMeterValues.MeterValuesRequest)), CPMeterValues.MeterValuesRequest)
                         Dim Command = New CPMeterValues()
@@ -293,12 +295,19 @@ Public Class OCPPChargePointClient
                     Try
                         Data = Buffers.ArrayPool(Of Byte).Shared.Rent(4096)
                         Result = Await Socket.ReceiveAsync(Data, Threading.CancellationToken.None)
+                        Dim Bytes = Data.Take(Result.Count).ToList()
+                        ' A message longer than the buffer arrives in parts, read on to its end.
+                        Do Until Result.EndOfMessage
+                            Result = Await Socket.ReceiveAsync(Data, Threading.CancellationToken.None)
+                            Bytes.AddRange(Data.Take(Result.Count))
+                        Loop
                         ' Checking Aborting here stops decoding of any data that arrives after
                         ' Close was called.
                         If Result.MessageType <> Net.WebSockets.WebSocketMessageType.Close And Not Aborting Then
                             ' The rented array may be longer than requested and may hold old
-                            ' bytes, so only the first Result.Count bytes belong to this message.
-                            Message = Text.Encoding.Default.GetString(Data.ToList().Take(Result.Count).ToArray())
+                            ' bytes, so only the first Result.Count bytes of each part belong to
+                            ' this message.
+                            Message = Text.Encoding.Default.GetString(Bytes.ToArray())
                             Log.Info($"External Websocket Message Received from {BoxId}")
                             Log.Info(Message)
                             ' An exception from Decode is caught below and ends the loop. One

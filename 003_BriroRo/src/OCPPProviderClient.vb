@@ -167,6 +167,7 @@ Public Class OCPPProviderClient
                 Message = JsonConvert.SerializeObject(CType(OCPPObject, CPStartTransaction).Request)
             Case COMMANDS.STOP_TRANSACTION
                 Message = JsonConvert.SerializeObject(CType(OCPPObject, CPStopTransaction).Request)
+                Message = ToolTypes.Translate(Message)
             Case COMMANDS.STATUS_NOTIFICATION
                 Message = JsonConvert.SerializeObject(CType(OCPPObject, CPStatusNotification).Request)
             Case COMMANDS.METER_VALUES
