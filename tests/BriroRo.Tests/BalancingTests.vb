@@ -50,7 +50,7 @@ Public Class BalancingTests
         SecondElapsed.SetValue(Nothing, Nothing)
         CardsManager.Managers.Clear()
         CardsManager.Managers.Add(New CardsManager())
-        InstallationsManager.Installations.Clear()
+        TestDatabase.ForgetInstallations()
         InstallationsManager.Load(1)
         InstallationsManager.Start()
         Return InstallationsManager.Installations(1)

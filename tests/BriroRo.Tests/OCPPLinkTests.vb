@@ -49,7 +49,7 @@ INSERT INTO Points (Id, BoxId, InstallationId, Address, Channel, Protocol, Serve
 INSERT INTO Connectors VALUES ('CPA', 1, 'CPA-1', 'R', 6, 16, 0), ('CPB', 1, 'CPB-1', 'S', 6, 16, 0), ('CPC', 1, 'CPC-1', 'T', 6, 16, 0);")
         CardsManager.Managers.Clear()
         CardsManager.Managers.Add(New CardsManager())
-        InstallationsManager.Installations.Clear()
+        TestDatabase.ForgetInstallations()
         InstallationsManager.Load(1)
 
         Listener.Prefixes.Add($"http://127.0.0.1:{Port}/")
@@ -100,7 +100,7 @@ INSERT INTO Connectors VALUES ('CPA', 1, 'CPA-1', 'R', 6, 16, 0), ('CPB', 1, 'CP
         Next
         Central.Dispose()
         Listener.Stop()
-        InstallationsManager.Installations.Clear()
+        TestDatabase.ForgetInstallations()
         CardsManager.Managers.Clear()
         ' UpdateFirmware leaves a location pending for the program's firmware check.
         Installation.UpdStart = Nothing

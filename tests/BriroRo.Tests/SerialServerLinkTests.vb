@@ -43,9 +43,10 @@ INSERT INTO EnergyAnalyzers (Id, InstallationId, Name, Type, Channel, Address, P
         Board = Process.Start(New ProcessStartInfo("python3", $"{Path.Combine(Stubs, "stm_board.py")} --link {Link} --control {Control} --log {BoardLog} --drop-acks 1") With {.RedirectStandardInput = True, .RedirectStandardOutput = True})
         WaitFor(Function() File.Exists(Link), "the board's port")
 
+        LinuxManager.DateTimeIsValid = False
         CardsManager.Managers.Clear()
         CardsManager.Managers.Add(New CardsManager() With {.PortName = Link})
-        InstallationsManager.Installations.Clear()
+        TestDatabase.ForgetInstallations()
         InstallationsManager.Load(1)
         CardsManager.StartActiveManagers()
         Common.ShutDown()
@@ -75,7 +76,7 @@ INSERT INTO EnergyAnalyzers (Id, InstallationId, Name, Type, Channel, Address, P
     Public Sub Dispose() Implements IDisposable.Dispose
         CardsManager.GetManager(Common.CHANNELS.SERIAL_SERVER).Close()
         CardsManager.Managers.Clear()
-        InstallationsManager.Installations.Clear()
+        TestDatabase.ForgetInstallations()
         Board.Kill()
     End Sub
 End Class

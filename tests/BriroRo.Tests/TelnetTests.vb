@@ -56,7 +56,7 @@ INSERT INTO Connectors VALUES ('CP001', 1, 'CP001 left', 'R', 6, 32, 0), ('CP005
         CardsManager.Managers.Clear()
         CardsManager.Managers.Add(Manager)
         Assert.True(Manager.Start())
-        InstallationsManager.Installations.Clear()
+        TestDatabase.ForgetInstallations()
         InstallationsManager.Load(1)
 
         Listener.Start()
@@ -70,7 +70,7 @@ INSERT INTO Connectors VALUES ('CP001', 1, 'CP001 left', 'R', 6, 32, 0), ('CP005
         Console.Close()                                     ' the client stops itself when its peer leaves
         Threading.SpinWait.SpinUntil(Function() Not Manager.Subscriptors.Contains(Client), 5000)
         Listener.Stop()
-        InstallationsManager.Installations.Clear()
+        TestDatabase.ForgetInstallations()
         CardsManager.Managers.Remove(Manager)
         Manager.Close()
         Board.Kill()

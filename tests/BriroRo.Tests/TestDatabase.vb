@@ -1,4 +1,5 @@
 Imports System.IO
+Imports BriroRo
 Imports DataStore.Models
 Imports Microsoft.Data.Sqlite
 
@@ -19,4 +20,15 @@ Public Module TestDatabase
         puntsContext.SqliteConnectionString = $"Data Source={File}"
         Return File
     End Function
+
+    ''' <summary>
+    ''' Drops the loaded installations, and the clock's calls to them and their balancers, so that
+    ''' nothing of an earlier test's installation runs on.
+    ''' </summary>
+    Public Sub ForgetInstallations()
+        For Each Field In GetType(Clock).GetFields(Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static)
+            If GetType([Delegate]).IsAssignableFrom(Field.FieldType) Then Field.SetValue(Nothing, Nothing)
+        Next
+        InstallationsManager.Installations.Clear()
+    End Sub
 End Module
