@@ -248,12 +248,14 @@ Public Class Installation
             If MustReport Then
                 Try
                     rfile = IO.Path.Combine(ReportPath, $"em{DateTime.Now.ToString("yyyyMMdd_HHmmss")}.csv")
+                    IO.Directory.CreateDirectory(ReportPath)
                     If ReportDetailed Then
                         StatisticsManager.GenerateDetailedTransactions(rfile, DateTime.Now.AddDays(-ReportDaysSummary), DateTime.Now)
                     Else
                         StatisticsManager.GenerateTransactions(rfile, DateTime.Now.AddDays(-ReportDaysSummary), DateTime.Now)
                     End If
-                    StatisticsManager.Send(rfile)
+                    ' A failed upload to a configured host is retried like any other failure.
+                    If Not StatisticsManager.Send(rfile) AndAlso StatisticsManager.Host <> "" Then Throw New Exception(StatisticsManager.TransactionResult.TransactionError)
                     MustReport = False
                     Common.Log.Info($"Report file {rfile} Generated")
                 Catch ex As Exception

@@ -25,8 +25,9 @@ Public Class LoggerManager
         Dim loggerConfig As New LoggingConfiguration()
 
         ' Text before the first "$" becomes the folder Clear scans, e.g. "logs/${shortdate}.log"
-        ' gives "logs/".
+        ' gives "logs/"; without "$" it is the file's folder.
         Dim i As Integer = LoggerFile.IndexOf("$")
+        If i < 0 Then i = LoggerFile.Length - Path.GetFileName(LoggerFile).Length
         LogPath = LoggerFile.Substring(0, i)
 
 
@@ -109,6 +110,7 @@ Public Class LoggerManager
     Public Shared Sub Clear()
         'delete log file old
 
+        If Not Directory.Exists(LogPath) Then Exit Sub
         Dim swl As String() = Directory.GetFiles(LogPath, "*.log")
 
         Dim ll As New List(Of String)
@@ -116,7 +118,7 @@ Public Class LoggerManager
         For i As Integer = 0 To swl.Count - 1
             ' Names must begin with a yyyy-MM-dd date; in that format text order equals date
             ' order.
-            Dim fn As String = Path.GetFileName(swl(i)).Substring(0, 10)
+            Dim fn As String = Left(Path.GetFileName(swl(i)), 10)
             ' Files dated exactly at the cutoff are kept.
             If fn < Date.Now.AddDays(-LOGGER_DAYS).ToString("yyyy-MM-dd") Then
                 File.Delete(swl(i))
