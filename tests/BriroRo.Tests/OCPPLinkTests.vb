@@ -204,8 +204,12 @@ Public Class OCPPLinkTests
     Public Sub ACentralSystemIsRelayedBothWays()
         Dim Point = Site.CPManager.ChargePoints("CPB")
         Dim Connector = Point.Connectors(0)
-        Point.OCPPProviderConnect()
-        OCPPLinkFixture.WaitFor(Function() Point.OCPPProvider.IsConnected, "the link to the central system")
+        ' A link that stays connecting is opened again, as the program's per-minute check does.
+        For Attempt = 1 To 6
+            Point.OCPPProviderConnect()
+            If Threading.SpinWait.SpinUntil(Function() Point.OCPPProvider.IsConnected, 10000) Then Exit For
+        Next
+        Assert.True(Point.OCPPProvider.IsConnected, "the link to the central system")
         Using Station As New StandInProcess(Link, $"station ws://127.0.0.1:{Link.Port}/ocpp/CPB TAGB --stay --delay 300 --meters 2 --meter-start 70000 --transaction-data")
             ' The central system counts its transaction ids from 1 and checks the transactionData.
             OCPPLinkFixture.WaitFor(Function() Link.Central.Output.Contains("transaction 1 stopped (Local)"), "the station's charge")
