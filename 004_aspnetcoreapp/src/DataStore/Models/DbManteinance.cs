@@ -12,6 +12,7 @@ namespace DataStore.Models
         public void ClearBefore(DateTime t)
         {
             string before = t.ToString("yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture);
+            lock (puntsContext.WriteLock)
             using (var db = new puntsContext())
             using (var tx = db.Database.BeginTransaction())
             {
@@ -32,7 +33,8 @@ namespace DataStore.Models
                 var last = db.Transactions.Where(x => x.BoxId == boxId && x.Connector == connector)
                     .OrderByDescending(x => x.From).Select(x => (int?)x.TransactionId).FirstOrDefault();
                 if (last == null) return;
-                db.MeterValues.Where(m => m.BoxId == boxId && m.Connector == connector && m.TransactionId == last).ExecuteDelete();
+                lock (puntsContext.WriteLock)
+                    db.MeterValues.Where(m => m.BoxId == boxId && m.Connector == connector && m.TransactionId == last).ExecuteDelete();
             }
         }
     }

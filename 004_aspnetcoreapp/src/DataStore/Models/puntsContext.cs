@@ -7,8 +7,21 @@ namespace DataStore.Models
         // Set at start from DbConnectionString:linux|windows, e.g. "Data Source=/var/lib/galroro/punts.db".
         public static string SqliteConnectionString { get; set; }
 
+        // The program writes from timer, serial and websocket threads; SQLite takes one writer at a
+        // time and a second one at the same moment can fail with 'database is locked', so writes
+        // take turns.
+        internal static readonly object WriteLock = new object();
+
         public puntsContext()
         {
+        }
+
+        public override int SaveChanges(bool acceptAllChangesOnSuccess)
+        {
+            lock (WriteLock)
+            {
+                return base.SaveChanges(acceptAllChangesOnSuccess);
+            }
         }
 
         public puntsContext(DbContextOptions<puntsContext> options)
