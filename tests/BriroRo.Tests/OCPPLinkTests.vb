@@ -100,7 +100,6 @@ INSERT INTO Connectors VALUES ('CPA', 1, 'CPA-1', 'R', 6, 16, 0), ('CPB', 1, 'CP
         Next
         Central.Dispose()
         Listener.Stop()
-        TestDatabase.ForgetInstallations()
         CardsManager.Managers.Clear()
         ' UpdateFirmware leaves a location pending for the program's firmware check.
         Installation.UpdStart = Nothing

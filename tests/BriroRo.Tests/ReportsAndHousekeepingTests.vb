@@ -59,7 +59,7 @@ Public Class ReportsAndHousekeepingTests
             Next
             Db.SaveChanges()
         End Using
-        InstallationsManager.Installations.Clear()
+        TestDatabase.ForgetInstallations()
         InstallationsManager.Load(1)
         StatisticsManager.InstallationId = 1
         ' Keeps the firmware check of a Linux minute (TestSFTP runs the minute) off.

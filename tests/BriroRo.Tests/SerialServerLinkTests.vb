@@ -76,7 +76,6 @@ INSERT INTO EnergyAnalyzers (Id, InstallationId, Name, Type, Channel, Address, P
     Public Sub Dispose() Implements IDisposable.Dispose
         CardsManager.GetManager(Common.CHANNELS.SERIAL_SERVER).Close()
         CardsManager.Managers.Clear()
-        TestDatabase.ForgetInstallations()
         Board.Kill()
     End Sub
 End Class

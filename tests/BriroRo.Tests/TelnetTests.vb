@@ -70,7 +70,6 @@ INSERT INTO Connectors VALUES ('CP001', 1, 'CP001 left', 'R', 6, 32, 0), ('CP005
         Console.Close()                                     ' the client stops itself when its peer leaves
         Threading.SpinWait.SpinUntil(Function() Not Manager.Subscriptors.Contains(Client), 5000)
         Listener.Stop()
-        TestDatabase.ForgetInstallations()
         CardsManager.Managers.Remove(Manager)
         Manager.Close()
         Board.Kill()

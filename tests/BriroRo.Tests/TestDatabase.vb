@@ -22,8 +22,9 @@ Public Module TestDatabase
     End Function
 
     ''' <summary>
-    ''' Drops the loaded installations, and the clock's calls to them and their balancers, so that
-    ''' nothing of an earlier test's installation runs on.
+    ''' Drops the loaded installations, and the clock's calls to them and their balancers, right
+    ''' before a test loads its own; an earlier installation's balancers still called by its meters
+    ''' or points then find the new one.
     ''' </summary>
     Public Sub ForgetInstallations()
         For Each Field In GetType(Clock).GetFields(Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static)
