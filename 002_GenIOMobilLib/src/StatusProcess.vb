@@ -206,7 +206,7 @@ Public Class StatusProcess
                                     .Incidences(i).Name = oDevice.BoardInfo.GetErrors(Data(index + i * 7))
                                     ' High and low nibble of the code, e.g. 0x23 gives "2 3".
                                     .Incidences(i).GroupCode = ((Data(index + i * 7) And &HF0) >> 4).ToString() & " " & (Data(index + i * 7) And &HF).ToString()
-                                    .Incidences(i).Value = CUShort(BitConverter.ToInt16(Data.ToArray(), index + i * 7 + 5))
+                                    .Incidences(i).Value = BitConverter.ToUInt16(Data.ToArray(), index + i * 7 + 5)
                                     .Incidences(i).Operation = BitConverter.ToUInt32(Data.ToArray(), index + i * 7 + 1)
                                     If .Incidences(i).Operation > 5000000 Then .Incidences(i).Operation = 0
                                 Next
@@ -322,7 +322,7 @@ Public Class StatusProcess
                         For i As Integer = 0 To qPaquetes - 1
                             .Incidences(Incidence.ExtendedStackIndex).Name = oDevice.BoardInfo.GetErrors(Data(index + i * 7))
                             .Incidences(Incidence.ExtendedStackIndex).GroupCode = ((Data(index + i * 7) And &HF0) >> 4).ToString() & " " & (Data(index + i * 7) And &HF).ToString()
-                            .Incidences(Incidence.ExtendedStackIndex).Value = CUShort(BitConverter.ToInt16(Data.ToArray(), index + i * 7 + 5))
+                            .Incidences(Incidence.ExtendedStackIndex).Value = BitConverter.ToUInt16(Data.ToArray(), index + i * 7 + 5)
                             .Incidences(Incidence.ExtendedStackIndex).Operation = BitConverter.ToUInt32(Data.ToArray(), index + i * 7 + 1)
                             If .Incidences(Incidence.ExtendedStackIndex).Operation > 5000000 Then .Incidences(Incidence.ExtendedStackIndex).Operation = 0
 

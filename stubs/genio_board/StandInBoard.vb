@@ -87,7 +87,7 @@ Public Class StandInBoard
         Return Path.Combine(Folder, "section" & Id & ".bin")
     End Function
 
-    Public Sub AddFault(Code As Byte, Operation As UInteger, Value As Short)
+    Public Sub AddFault(Code As Byte, Operation As UInteger, Value As UShort)
         SyncLock Rx
             Dim f As New List(Of Byte) From {Code}
             f.AddRange(BitConverter.GetBytes(Operation))
