@@ -177,6 +177,29 @@ Public Class OCPPLinkTests
     End Sub
 
     <Fact>
+    Public Sub ANewChargeKeepsTheMeterValuesOfAFinishedOneAndDropsThoseOfOneLeftWithoutAStop()
+        ' A charge's transaction is found by its tag once its meter values are stored.
+        Dim Charge = Function(Tag As String, Finish As Boolean) As Integer
+                         Using Station As New StandInProcess(Link, $"station ws://127.0.0.1:{Link.Port}/ocpp/CPC {Tag} --delay 300 --meters {If(Finish, 2, 50)}")
+                             If Finish Then Assert.True(Station.Proc.WaitForExit(30000))
+                             Dim Id = 0
+                             OCPPLinkFixture.WaitFor(Function()
+                                                         Using Db As New puntsContext
+                                                             Id = Db.Transactions.Where(Function(t) t.BoxId = "CPC" AndAlso t.Tag = Tag).Select(Function(t) t.TransactionId).FirstOrDefault()
+                                                         End Using
+                                                         Return New DbStatistics().GetTransactionMeterValues(Id).Count > 0
+                                                     End Function, "the meter values of " & Tag)
+                             Return Id
+                         End Using
+                     End Function
+        Dim Finished = Charge("TAGF", True)
+        Dim Unfinished = Charge("TAGU", False)
+        Charge("TAGN", True)
+        Assert.NotEmpty(New DbStatistics().GetTransactionMeterValues(Finished))
+        Assert.Empty(New DbStatistics().GetTransactionMeterValues(Unfinished))
+    End Sub
+
+    <Fact>
     Public Sub AFrameOver4KBWithOneDecimalSampleIsAnswered()
         Dim Connector = Site.CPManager.ChargePoints("CPC").Connectors(0)
         Using Ws As New ClientWebSocket

@@ -25,14 +25,16 @@ namespace DataStore.Models
             }
         }
 
-        // On a new start at this box and connector: drops the meter values of its last transaction.
+        // On a new start at this box and connector: drops the meter values of its last transaction
+        // when that one never ended (a finished one has the meter row of its STOP_TRANSACTION event).
         public void DeleteLastTransactionMonitorData(string boxId, int connector)
         {
             using (var db = new puntsContext())
             {
                 var last = db.Transactions.Where(x => x.BoxId == boxId && x.Connector == connector)
                     .OrderByDescending(x => x.From).Select(x => (int?)x.TransactionId).FirstOrDefault();
-                if (last == null) return;
+                if (last == null || db.MeterValues.Any(m => m.BoxId == boxId && m.TransactionId == last
+                    && db.Events.Any(e => e.Id == m.EventId && e.Event == "STOP_TRANSACTION"))) return;
                 lock (puntsContext.WriteLock)
                     db.MeterValues.Where(m => m.BoxId == boxId && m.Connector == connector && m.TransactionId == last).ExecuteDelete();
             }
