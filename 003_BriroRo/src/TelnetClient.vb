@@ -82,15 +82,16 @@ Public Class TelnetClient
 
     Public Sub Start()
         Globals.Log = LogManager.GetCurrentClassLogger                  'Log in this file is GenIOMobilLib's Globals.Log
-        If CardsManager.GetManager(Common.CHANNELS.SERIAL_SERVER).Subscriptors.Any(Function(s) s.Id = Id) Then 'Answers go to Id 254: one session at a time
-            SendLine("Another console session is open. Try again later.")
+        Dim Manager = CardsManager.GetManager(Common.CHANNELS.SERIAL_SERVER)   'Nothing in the per-channel mode: no board, no console
+        If Manager Is Nothing OrElse Manager.Subscriptors.Any(Function(s) s.Id = Id) Then 'Answers go to Id 254: one session at a time
+            SendLine(If(Manager Is Nothing, "No serial server link (per-channel mode): the console is not available.", "Another console session is open. Try again later."))
             Channel.Shutdown(SocketShutdown.Both)
             Channel.Close()
             RaiseEvent OnSocketClosed(Me)
             Return
         End If
         _IsConnected = True
-        CardsManager.GetManager(Common.CHANNELS.SERIAL_SERVER).Register(Me)
+        Manager.Register(Me)
         UIShow()                                                        'Paint the User
         tmrPollSocket = New Threading.Timer(Sub(state) PollSocket(CType(state, Socket)), Channel, 5000, 5000)
         Channel.BeginReceive(Buffer, 0, BUFFER_SIZE, SocketFlags.None, AddressOf OnChannelRead, Me)

@@ -116,6 +116,30 @@ Public Class BusChannelTests
     End Sub
 
     <Fact>
+    Public Sub TelnetConsole_IsToldThereIsNoSerialServerLinkAndClosedWhileTheBusIsStillPolled()
+        Dim CP As New Owner(1, 300)
+        Manager.Register(CP)
+        CardsManager.Managers.Clear()
+        CardsManager.Managers.Add(Manager)
+        Dim Listener As New TcpListener(IPAddress.Loopback, 0)
+        Listener.Start()
+        Try
+            Assert.True(Manager.Start())
+            Using User As New TcpClient("127.0.0.1", CType(Listener.LocalEndpoint, IPEndPoint).Port)
+                User.ReceiveTimeout = 5000
+                Dim Session As New TelnetClient With {.Channel = Listener.AcceptSocket()}
+                Session.Start()
+                Assert.Contains("No serial server link", New StreamReader(User.GetStream()).ReadToEnd())
+            End Using
+            Dim Answers = CP.Answers.Count
+            Assert.True(Threading.SpinWait.SpinUntil(Function() CP.Answers.Count > Answers, 5000), "the bus is no longer polled")
+        Finally
+            Listener.Stop()
+            CardsManager.Managers.Remove(Manager)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub DeviceThatDoesNotReply_GetsATimeoutAnswer()
         Dim Missing As New Owner(7, 300)
         Manager.Register(Missing)
