@@ -55,7 +55,8 @@ Public Class LinuxManager
 
     ''' <summary>
     ''' Silent form of telnet menu 4 (TelnetClient.UpdateSTMFirmware), run at start: FirmwarePath's
-    ''' galroro_f.bin, if its signature holds, is flashed through the serial server's port and then
+    ''' galroro_f.bin, if its signature holds, is flashed through the serial server's port once the
+    ''' board accepts UPLOAD_STM_FIRM (ERROR without its answer in 10 s) and then
     ''' renamed to galroro_f.bin.done, so the next start does not flash it again. Returns when the
     ''' upload ends; the caller then reopens the card channels.
     ''' </summary>
@@ -70,6 +71,16 @@ Public Class LinuxManager
 
         GenIOMobilLib.Globals.Log = NLog.LogManager.GetCurrentClassLogger()
         Dim Manager = CardsManager.GetManager(Common.CHANNELS.SERIAL_SERVER)
+        Dim Accepted As New Threading.ManualResetEventSlim              'As menu 4: the board's answer arrives on the link, still open
+        Dim OnAnswer As ICardsChannel.OnCardReceivedEventHandler = Sub(s, Payload)
+                                                                       Dim Answer As New CardSTMAnswer
+                                                                       If Payload(0) = Card.CARD_TYPES.STM_ANSWER AndAlso Answer.DecodeBin(Payload) AndAlso Answer.Action = CardSTMAnswer.ACTIONS.UPLOAD_STM_FIRM Then Accepted.Set()
+                                                                   End Sub
+        AddHandler Manager.Channel.OnCardReceived, OnAnswer
+        Manager.SendCard(New CardSTMCommand With {.Owner = 254, .TicketId = TicketManager.GetTicket, .Action = CardSTMCommand.ACTIONS.UPLOAD_STM_FIRM, .Payload = New List(Of Byte)})
+        Dim Answered = Accepted.Wait(10000)
+        RemoveHandler Manager.Channel.OnCardReceived, OnAnswer
+        If Answered Then Threading.Thread.Sleep(4000)
         Manager.Close()
         Dim Dev As New GenIOMobilLib.GenIODevice
         Dev.SetCommAndBauds(Manager.PortName, 115200)
@@ -77,7 +88,7 @@ Public Class LinuxManager
         Dim Finished As New Threading.ManualResetEventSlim
         AddHandler Upload.OnProcessFinished, Sub(s) Finished.Set()
         Dim Result = STM_UPDATE_STATES.ERROR
-        If Upload.Start() Then
+        If Answered AndAlso Upload.Start() Then
             Finished.Wait()
             ' Every packet acknowledged; a refused section, a signature refused by the board or a
             ' timeout ends short of that.

@@ -13,9 +13,10 @@ Public Class LinuxManagerTests
     Private Const FTP As String = "ftp://emftp:emftp@127.0.0.1:2121"
     Private ReadOnly Dir As String = Directory.CreateTempSubdirectory("em-linux").FullName
     Private ReadOnly StubsLog As String = Path.Combine(Dir, "stubs.log")
+    Private ReadOnly Stubs As String
 
     Public Sub New()
-        Dim Stubs = Path.Combine(AppContext.BaseDirectory)
+        Stubs = Path.Combine(AppContext.BaseDirectory)
         Do Until Directory.Exists(Path.Combine(Stubs, "stubs", "bin"))
             Stubs = Path.GetDirectoryName(Stubs)
         Loop
@@ -102,17 +103,25 @@ Public Class LinuxManagerTests
     End Sub
 
     <Fact>
-    Public Sub UpdateSTMInSilence_PortThatCannotOpenEndsInErrorAndKeepsTheFile()
+    Public Sub UpdateSTMInSilence_AsksTheBoardFirstThenEndsInErrorOnAPortTheLibraryCannotOpenAndKeepsTheFile()
         Dim Firmware = Path.Combine(Dir, "galroro_f.bin")
         File.WriteAllBytes(Firmware, Signed(Body))
-        Dim Manager As New CardsManager With {.PortName = Path.Combine(Dir, "ttyNone")}
+        Dim Link = Path.Combine(Dir, "stm"), BoardLog = Path.Combine(Dir, "board.log")
+        Dim Board = Process.Start(New ProcessStartInfo("python3", {Path.Combine(Stubs, "..", "stm_board.py"), "--link", Link, "--log", BoardLog, "-q"}) With {.RedirectStandardInput = True, .RedirectStandardOutput = True})
+        Assert.True(Threading.SpinWait.SpinUntil(Function() File.Exists(Link), 10000), "board stand-in did not start")
+        Dim Manager As New CardsManager With {.PortName = Link}
         CardsManager.Managers.Clear()
         CardsManager.Managers.Add(Manager)
         Try
+            Assert.True(Manager.Start())
+            ' GenIODevice opens only ports the system lists, which the board's pty is not
             Assert.Equal(LinuxManager.STM_UPDATE_STATES.ERROR, LinuxManager.UpdateSTMInSilence())
             Assert.True(File.Exists(Firmware))
+            Assert.Matches("RX STM_COMMAND owner=254 .* UPLOAD_STM_FIRM", File.ReadAllText(BoardLog))
         Finally
             CardsManager.Managers.Remove(Manager)
+            Board.Kill()
+            Board.WaitForExit()
         End Try
     End Sub
 
