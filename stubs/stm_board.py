@@ -498,15 +498,15 @@ class ChargePointSim:
     def figures(self, c):
         """(power W, energy Wh, current A) the station reports for a connector."""
         charging = c.status == "Charging"
-        if c.current is not None:
-            cur = c.current
-        elif not charging:
+        if not charging:
             cur = 0.0
+        elif c.current is not None:
+            cur = c.current
         elif c.pilot is not None:
             cur = c.pilot if c.pilot_unit == "A" else c.pilot / (self.voltage * self.phases)
         else:
             cur = self.default_current
-        pw = c.power if c.power is not None else (cur * self.voltage * self.phases if charging else 0.0)
+        pw = (c.power if c.power is not None else cur * self.voltage * self.phases) if charging else 0.0
         return pw, c.energy, cur
 
     def queue_meter_values(self, c):

@@ -801,7 +801,7 @@ Public Class ChargePoint
                         MetVal.Request.MeterValue(0).SampledValue(LastIndex).Unit = CPSampledValue.UNITS.W
                     End If
 
-                    If False = Connectors(MetVal.Request.ConnectorId - 1).IsCharging Then
+                    If False = Connectors(MetVal.Request.ConnectorId - 1).IsCharging AndAlso MetVal.Request.TransactionId <> 0 Then
                         Log.Trace($"Connector {Setup.BoxId} / {Connectors(MetVal.Request.ConnectorId - 1).Setup.ConnectorId} Recovered (It was charging) on Galroro Reset ")
                         MyInstall.AddConnectorToBalancer(Connectors(MetVal.Request.ConnectorId - 1), IsConnectedByOCPP)
                     End If

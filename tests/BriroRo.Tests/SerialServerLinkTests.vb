@@ -144,6 +144,15 @@ Public Class SerialServerLinkTests
         Dim Id = Connector.TransactionId
         Link.Send("stop 1 1")
         BoardLinkFixture.WaitFor(Function() Connector.TransactionId = 0, "the stop")
+        ' The stop changes the pilot: AwaitCarReponse s later the program asks for meter values, which
+        ' the idle connector sends without a transaction. It stays out of its balancer.
+        Dim Stopped = Link.Log().Length
+        BoardLinkFixture.WaitFor(Function() Link.Log().Substring(Stopped).Contains("msg=MeterValues"), "the triggered meter values")
+        BoardLinkFixture.WaitFor(Function() Link.Log().Substring(Stopped).Contains("answer MeterValues"), "their answer")
+        Site.Balancers(IInstallation.PHASES.PHASE1).ForceCanBalance(True)
+        Threading.Thread.Sleep(2000)
+        Assert.Equal(0, Site.Balancers(IInstallation.PHASES.PHASE1).ChargingConnectors)
+        Assert.DoesNotContain("SetChargingProfile", Link.Log().Substring(Stopped))
 
         Dim Log = Link.Log()
         Assert.Contains("answer Authorize", Log)
