@@ -37,7 +37,8 @@ db master "INSERT INTO Installations VALUES (1, 'Master', 63, 63, 0, 'TRIPHASIC'
 INSERT INTO EnergyAnalyzers VALUES (1, 1, 'Grid meter', 'CUSTOM', 0, 0, '127.0.0.1', 'MODBUS', 1000, 'TRIPHASIC');
 INSERT INTO Galroros VALUES (1, '127.0.0.2', $PORT, 32, 6), (1, '127.0.0.3', $PORT, 16, 6);"
 for n in 2 3; do
-    db slave$n "INSERT INTO Installations VALUES (1, 'Slave 127.0.0.$n', 32, 32, 6, 'TRIPHASIC', 100, 10);
+    amps=$((n == 2 ? 32 : 16))
+    db slave$n "INSERT INTO Installations VALUES (1, 'Slave 127.0.0.$n', $amps, $amps, 6, 'TRIPHASIC', 100, 10);
 INSERT INTO Points (Id, BoxId, InstallationId, Address, Channel, Protocol, PollingInterval, MaxBoxCurrent) VALUES (1, 'CP$n', 1, 0, 0, 'DORRERIX', 2500, 32);
 INSERT INTO Connectors VALUES ('CP$n', 1, 'CP$n', 'R', 6, 32, 0);
 INSERT INTO UserSetups (InstallationId, Ip, IsSlave, MasterIp, MasterPort) VALUES (1, '127.0.0.$n', 1, '127.0.0.1', $PORT);"

@@ -88,6 +88,12 @@ INSERT INTO Connectors VALUES ('SLAVEA', 1, 'SLAVEA-1', 'R', 6, 32, 0);";
             }));
             post.EnsureSuccessStatusCode();
             Assert.Equal(12.5f, InstallationsManager.MasterInstallations[1].BuildingPower);
+
+            post = await _client.PostAsync("/", new FormUrlEncodedContent(new Dictionary<string, string>
+            {
+                ["building"] = "twelve", ["__RequestVerificationToken"] = token
+            }));
+            Assert.Contains("An error occurred while processing your request.", await post.Content.ReadAsStringAsync());
         }
 
         [Fact]

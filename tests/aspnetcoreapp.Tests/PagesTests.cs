@@ -24,6 +24,7 @@ namespace aspnetcoreapp.Tests
         {
             string page = await _client.GetStringAsync("/");
             Assert.Contains("Test site", page);
+            Assert.Contains("Power 63 A, limit 50 A", page);
             Assert.Contains("BOXA-1", page);
             Assert.Contains("BOXB-1", page);
         }

@@ -34,6 +34,7 @@ INSERT INTO Connectors VALUES ('BOXA', 1, 'BOXA-1', 'R', 6, 32, 0), ('BOXB', 1, 
 
         protected override void ConfigureWebHost(IWebHostBuilder builder)
         {
+            builder.UseEnvironment("Production"); // as the program starts: errors go to the Error page
             builder.ConfigureAppConfiguration(config => config.AddInMemoryCollection(new Dictionary<string, string>
             {
                 ["DbConnectionString:linux"] = $"Data Source={Folder}/punts.db",
