@@ -57,9 +57,14 @@ Public Class SerialDevice
     End Function
 
     Private Sub oPort_DataReceived(sender As Object, e As SerialDataReceivedEventArgs) Handles oPort.DataReceived
-        Dim Count = oPort.BytesToRead
-        Dim Buffer(Count - 1) As Byte
-        Count = oPort.Read(Buffer, 0, Count)
+        Dim Port = CType(sender, SerialPort), Count As Integer, Buffer() As Byte
+        Try
+            Count = Port.BytesToRead
+            ReDim Buffer(Count - 1)
+            Count = Port.Read(Buffer, 0, Count)
+        Catch ex As Exception When Not Port.IsOpen                      'Closed while this event was on its way
+            Return
+        End Try
         RaiseEvent IncommingData(Buffer.Take(Count).ToList())
     End Sub
 End Class
