@@ -104,6 +104,7 @@ Public Class OCPPProviderClient
             Me.URI = URI
             'Open a new session to central System via web socket.Use specification defined in configuration
             Channel = New WebSocket4Net.WebSocket(URI, "ocpp1.6", WebSocketVersion.Rfc6455)
+            Channel.Proxy = New DirectConnector
             Channel.EnableAutoSendPing = True
             ' Pings are sent every 5 seconds, so an idle link is still exercised.
             Channel.AutoSendPingInterval = 5
@@ -146,6 +147,33 @@ Public Class OCPPProviderClient
             Return False
         End Try
     End Function
+
+    ''' <summary>
+    ''' Opens the TCP connection of Channel (and of its reopens). The library's own connect ignores a
+    ''' connect that completes at once, as one to a central system on this machine can: Channel then
+    ''' never sends its handshake and stays Connecting. This reports every outcome, and on another
+    ''' thread, as the library counts a connect as started only once Connect has returned.
+    ''' </summary>
+    Private Class DirectConnector
+        Implements IProxyConnector
+
+        Public Event Completed As EventHandler(Of ProxyEventArgs) Implements IProxyConnector.Completed
+
+        Public Sub Connect(RemoteEndPoint As Net.EndPoint) Implements IProxyConnector.Connect
+            Dim Socket = If(TypeOf RemoteEndPoint Is Net.IPEndPoint,
+                            New Net.Sockets.Socket(RemoteEndPoint.AddressFamily, Net.Sockets.SocketType.Stream, Net.Sockets.ProtocolType.Tcp),
+                            New Net.Sockets.Socket(Net.Sockets.SocketType.Stream, Net.Sockets.ProtocolType.Tcp))
+            Task.Run(Async Function()
+                         Try
+                             Await Socket.ConnectAsync(RemoteEndPoint)
+                             RaiseEvent Completed(Me, New ProxyEventArgs(Socket))
+                         Catch ex As Exception
+                             Socket.Dispose()
+                             RaiseEvent Completed(Me, New ProxyEventArgs(ex))
+                         End Try
+                     End Function)
+        End Sub
+    End Class
 
 #End Region
 
