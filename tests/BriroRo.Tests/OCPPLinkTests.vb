@@ -10,8 +10,8 @@ Imports Xunit
 ''' <summary>
 ''' OCPP 1.6-J stations (Points with Address 0) joined as the program joins them: a websocket on
 ''' 127.0.0.1 whose accepted sockets go to OCPPChargePointClient and ChargePoint.SetOCPPChannel as
-''' SocketWare hands them. CPA and CPC are answered by the program itself; CPB has a ServerUri at
-''' the central system stand-in. Stations and the central system are stubs/ocpp's stand-ins.
+''' SocketWare hands them. CPA and CPC are answered by the program itself; CPB and CPD have a
+''' ServerUri at the central system stand-in. Stations and the central system are stubs/ocpp's stand-ins.
 ''' </summary>
 Public Class OCPPLinkFixture
     Implements IDisposable
@@ -45,8 +45,8 @@ Public Class OCPPLinkFixture
 INSERT INTO Installations VALUES (1, 'OCPP site', 63, 50, 0, 'TRIPHASIC', 100, 10);
 INSERT INTO Points (Id, BoxId, InstallationId, Address, Channel, Protocol, ServerUri, PollingInterval, MaxBoxCurrent) VALUES
  (1, 'CPA', 1, 0, 1, 'DORRERIX', NULL, 2500, 16), (2, 'CPB', 1, 0, 1, 'DORRERIX', 'ws://127.0.0.1:{CentralPort}/ocpp/', 2500, 16),
- (3, 'CPC', 1, 0, 1, 'DORRERIX', NULL, 2500, 16);
-INSERT INTO Connectors VALUES ('CPA', 1, 'CPA-1', 'R', 6, 16, 0), ('CPB', 1, 'CPB-1', 'S', 6, 16, 0), ('CPC', 1, 'CPC-1', 'T', 6, 16, 0);")
+ (3, 'CPC', 1, 0, 1, 'DORRERIX', NULL, 2500, 16), (4, 'CPD', 1, 0, 1, 'DORRERIX', 'ws://127.0.0.1:{CentralPort}/ocpp/', 2500, 16);
+INSERT INTO Connectors VALUES ('CPA', 1, 'CPA-1', 'R', 6, 16, 0), ('CPB', 1, 'CPB-1', 'S', 6, 16, 0), ('CPC', 1, 'CPC-1', 'T', 6, 16, 0), ('CPD', 1, 'CPD-1', 'R', 6, 16, 0);")
         CardsManager.Managers.Clear()
         CardsManager.Managers.Add(New CardsManager())
         TestDatabase.ForgetInstallations()
@@ -203,56 +203,55 @@ Public Class OCPPLinkTests
     Public Sub ACentralSystemIsRelayedBothWays()
         Dim Point = Site.CPManager.ChargePoints("CPB")
         Dim Connector = Point.Connectors(0)
-        ' A link that stays connecting is opened again, as the program's per-minute check does.
-        For Attempt = 1 To 6
-            Point.OCPPProviderConnect()
-            If Threading.SpinWait.SpinUntil(Function() Point.OCPPProvider.IsConnected, 10000) Then Exit For
-        Next
-        Assert.True(Point.OCPPProvider.IsConnected, "the link to the central system")
-        Using Station As New StandInProcess(Link, $"station ws://127.0.0.1:{Link.Port}/ocpp/CPB TAGB --stay --delay 300 --meters 2 --meter-start 70000 --transaction-data")
-            ' The central system counts its transaction ids from 1 and checks the transactionData.
-            OCPPLinkFixture.WaitFor(Function() Link.Central.Output.Contains("transaction 1 stopped (Local)"), "the station's charge")
-            Assert.Equal("TAGB", New DbStore().GetTransactionInfo(1, "CPB").Tag)
+        ' Each link opens when its station joins, as in the program; CPD's stays open all along.
+        Using Other As New StandInProcess(Link, $"station ws://127.0.0.1:{Link.Port}/ocpp/CPD TAGD --idle")
+            OCPPLinkFixture.WaitFor(Function() Site.CPManager.ChargePoints("CPD").OCPPProvider.IsConnected, "the first link")
+            Using Station As New StandInProcess(Link, $"station ws://127.0.0.1:{Link.Port}/ocpp/CPB TAGB --stay --delay 300 --meters 2 --meter-start 70000 --transaction-data")
+                ' The central system counts its transaction ids from 1 and checks the transactionData.
+                OCPPLinkFixture.WaitFor(Function() Link.Central.Output.Contains("transaction 1 stopped (Local)"), "the station's charge")
+                Assert.Equal("TAGB", New DbStore().GetTransactionInfo(1, "CPB").Tag)
 
-            Dim Send = Function(Command As String) As String
-                           Using Http As New Net.Http.HttpClient With {.Timeout = TimeSpan.FromSeconds(30)}
-                               Dim Answer = Http.PostAsync($"http://127.0.0.1:{Link.CentralPort}/send/CPB", New Net.Http.StringContent(Command)).Result
-                               Dim Body = Answer.Content.ReadAsStringAsync().Result
-                               Assert.True(Answer.IsSuccessStatusCode, $"{Command}: {Body}")
-                               Return Body.Substring(Body.IndexOf("{"c)).TrimEnd("]"c)
-                           End Using
-                       End Function
-            Const Accepted = "{""status"":""Accepted""}"
-            Assert.Equal(Accepted, Send("[""RemoteStartTransaction"",{""connectorId"":1,""idTag"":""REM1""}]"))
-            OCPPLinkFixture.WaitFor(Function() Connector.TransactionId = 2, "the remote start's transaction id")
-            Assert.Equal(Accepted, Send("[""SetChargingProfile"",{""connectorId"":1,""csChargingProfiles"":{""chargingProfileId"":7,""transactionId"":2,""stackLevel"":0,""chargingProfilePurpose"":""TxProfile"",""chargingProfileKind"":""Relative"",""chargingSchedule"":{""chargingRateUnit"":""A"",""chargingSchedulePeriod"":[{""startPeriod"":0,""limit"":10}]}}}]"))
-            Assert.Equal(Accepted, Send("[""TriggerMessage"",{""requestedMessage"":""MeterValues"",""connectorId"":1}]"))
-            Assert.Equal(Accepted, Send("[""RemoteStopTransaction"",{""transactionId"":2}]"))
-            OCPPLinkFixture.WaitFor(Function() Connector.TransactionId = 0, "the remote stop")
-            Assert.Equal(Accepted, Send("[""SetChargingProfile"",{""connectorId"":1,""csChargingProfiles"":{""chargingProfileId"":8,""stackLevel"":1,""chargingProfilePurpose"":""TxDefaultProfile"",""chargingProfileKind"":""Relative"",""chargingSchedule"":{""chargingRateUnit"":""A"",""chargingSchedulePeriod"":[{""startPeriod"":0,""limit"":12}]}}}]"))
-            Assert.Equal(Accepted, Send("[""ClearChargingProfile"",{""chargingProfilePurpose"":""TxDefaultProfile""}]"))
-            Assert.Equal("{""status"":""Unlocked""}", Send("[""UnlockConnector"",{""connectorId"":1}]"))
-            Assert.Equal(Accepted, Send("[""ChangeAvailability"",{""connectorId"":1,""type"":""Inoperative""}]"))
-            Assert.Equal(Accepted, Send("[""ChangeAvailability"",{""connectorId"":1,""type"":""Operative""}]"))
-            Assert.Equal(Accepted, Send("[""ReserveNow"",{""connectorId"":1,""expiryDate"":""2030-01-01T00:00:00Z"",""idTag"":""RES1"",""reservationId"":42}]"))
-            Assert.Equal(Accepted, Send("[""CancelReservation"",{""reservationId"":42}]"))
-            Assert.Equal(Accepted, Send("[""SendLocalList"",{""listVersion"":3,""updateType"":""Full"",""localAuthorizationList"":[{""idTag"":""L1"",""idTagInfo"":{""status"":""Accepted""}}]}]"))
-            Assert.Equal("{""listVersion"":3}", Send("[""GetLocalListVersion"",{}]"))
-            ' A station without a local list answers -1.
-            Assert.Equal(Accepted, Send("[""ChangeConfiguration"",{""key"":""LocalAuthListEnabled"",""value"":""false""}]"))
-            Assert.Equal("{""listVersion"":-1}", Send("[""GetLocalListVersion"",{}]"))
-            Assert.Equal("{""configurationKey"":[{""key"":""LocalAuthListEnabled"",""readonly"":false,""value"":""false""}]}", Send("[""GetConfiguration"",{""key"":[""LocalAuthListEnabled""]}]"))
+                Dim Send = Function(Command As String) As String
+                               Using Http As New Net.Http.HttpClient With {.Timeout = TimeSpan.FromSeconds(30)}
+                                   Dim Answer = Http.PostAsync($"http://127.0.0.1:{Link.CentralPort}/send/CPB", New Net.Http.StringContent(Command)).Result
+                                   Dim Body = Answer.Content.ReadAsStringAsync().Result
+                                   Assert.True(Answer.IsSuccessStatusCode, $"{Command}: {Body}")
+                                   Return Body.Substring(Body.IndexOf("{"c)).TrimEnd("]"c)
+                               End Using
+                           End Function
+                Const Accepted = "{""status"":""Accepted""}"
+                Assert.Equal(Accepted, Send("[""RemoteStartTransaction"",{""connectorId"":1,""idTag"":""REM1""}]"))
+                OCPPLinkFixture.WaitFor(Function() Connector.TransactionId = 2, "the remote start's transaction id")
+                Assert.Equal(Accepted, Send("[""SetChargingProfile"",{""connectorId"":1,""csChargingProfiles"":{""chargingProfileId"":7,""transactionId"":2,""stackLevel"":0,""chargingProfilePurpose"":""TxProfile"",""chargingProfileKind"":""Relative"",""chargingSchedule"":{""chargingRateUnit"":""A"",""chargingSchedulePeriod"":[{""startPeriod"":0,""limit"":10}]}}}]"))
+                Assert.Equal(Accepted, Send("[""TriggerMessage"",{""requestedMessage"":""MeterValues"",""connectorId"":1}]"))
+                Assert.Equal(Accepted, Send("[""RemoteStopTransaction"",{""transactionId"":2}]"))
+                OCPPLinkFixture.WaitFor(Function() Connector.TransactionId = 0, "the remote stop")
+                Assert.Equal(Accepted, Send("[""SetChargingProfile"",{""connectorId"":1,""csChargingProfiles"":{""chargingProfileId"":8,""stackLevel"":1,""chargingProfilePurpose"":""TxDefaultProfile"",""chargingProfileKind"":""Relative"",""chargingSchedule"":{""chargingRateUnit"":""A"",""chargingSchedulePeriod"":[{""startPeriod"":0,""limit"":12}]}}}]"))
+                Assert.Equal(Accepted, Send("[""ClearChargingProfile"",{""chargingProfilePurpose"":""TxDefaultProfile""}]"))
+                Assert.Equal("{""status"":""Unlocked""}", Send("[""UnlockConnector"",{""connectorId"":1}]"))
+                Assert.Equal(Accepted, Send("[""ChangeAvailability"",{""connectorId"":1,""type"":""Inoperative""}]"))
+                Assert.Equal(Accepted, Send("[""ChangeAvailability"",{""connectorId"":1,""type"":""Operative""}]"))
+                Assert.Equal(Accepted, Send("[""ReserveNow"",{""connectorId"":1,""expiryDate"":""2030-01-01T00:00:00Z"",""idTag"":""RES1"",""reservationId"":42}]"))
+                Assert.Equal(Accepted, Send("[""CancelReservation"",{""reservationId"":42}]"))
+                Assert.Equal(Accepted, Send("[""SendLocalList"",{""listVersion"":3,""updateType"":""Full"",""localAuthorizationList"":[{""idTag"":""L1"",""idTagInfo"":{""status"":""Accepted""}}]}]"))
+                Assert.Equal("{""listVersion"":3}", Send("[""GetLocalListVersion"",{}]"))
+                ' A station without a local list answers -1.
+                Assert.Equal(Accepted, Send("[""ChangeConfiguration"",{""key"":""LocalAuthListEnabled"",""value"":""false""}]"))
+                Assert.Equal("{""listVersion"":-1}", Send("[""GetLocalListVersion"",{}]"))
+                Assert.Equal("{""configurationKey"":[{""key"":""LocalAuthListEnabled"",""readonly"":false,""value"":""false""}]}", Send("[""GetConfiguration"",{""key"":[""LocalAuthListEnabled""]}]"))
 
-            Assert.Equal("{}", Send("[""UpdateFirmware"",{""location"":""ftp://emftp:emftp@127.0.0.1:2121/fw/galroro_f.bin"",""retrieveDate"":""2030-01-01T00:00:00Z""}]"))
-            Assert.Equal(New Date(2030, 1, 1, 0, 0, 0, DateTimeKind.Utc).ToLocalTime(), Installation.UpdStart.Value)
-            ' Needs stubs/ftp_server.sh's server.
-            Assert.StartsWith("{""fileName"":""diagnostics_", Send("[""GetDiagnostics"",{""location"":""ftp://emftp:emftp@127.0.0.1:2121/""}]"))
-            OCPPLinkFixture.WaitFor(Function() Link.Central.Output.Contains("""DiagnosticsStatusNotification"",{""status"":""Uploaded""}"), "the diagnostics status")
+                Assert.Equal("{}", Send("[""UpdateFirmware"",{""location"":""ftp://emftp:emftp@127.0.0.1:2121/fw/galroro_f.bin"",""retrieveDate"":""2030-01-01T00:00:00Z""}]"))
+                Assert.Equal(New Date(2030, 1, 1, 0, 0, 0, DateTimeKind.Utc).ToLocalTime(), Installation.UpdStart.Value)
+                ' Needs stubs/ftp_server.sh's server.
+                Assert.StartsWith("{""fileName"":""diagnostics_", Send("[""GetDiagnostics"",{""location"":""ftp://emftp:emftp@127.0.0.1:2121/""}]"))
+                OCPPLinkFixture.WaitFor(Function() Link.Central.Output.Contains("""DiagnosticsStatusNotification"",{""status"":""Uploaded""}"), "the diagnostics status")
 
-            Assert.Equal(Accepted, Send("[""Reset"",{""type"":""Soft""}]"))
-            OCPPLinkFixture.WaitFor(Function() Link.Central.Output.Split(vbLf).Count(Function(l) l.Contains("""BootNotification""")) = 2, "the boot after the reset")
-            Assert.DoesNotContain("no reply", Station.Output)
-            Assert.DoesNotContain(" OUT [4,", Link.Central.Output)
+                Assert.Equal(Accepted, Send("[""Reset"",{""type"":""Soft""}]"))
+                OCPPLinkFixture.WaitFor(Function() Link.Central.Output.Split(vbLf).Count(Function(l) l.Contains("CPB IN") AndAlso l.Contains("""BootNotification""")) = 2, "the boot after the reset")
+                Assert.DoesNotContain("no reply", Station.Output)
+                Assert.DoesNotContain(" OUT [4,", Link.Central.Output)
+                Assert.True(Site.CPManager.ChargePoints("CPD").OCPPProvider.IsConnected, "the first link")
+            End Using
         End Using
     End Sub
 End Class
