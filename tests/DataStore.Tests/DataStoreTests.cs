@@ -1,6 +1,8 @@
 using System;
 using System.IO;
 using System.Linq;
+using System.Threading;
+using System.Threading.Tasks;
 using DataStore.Models;
 using Microsoft.Data.Sqlite;
 using Xunit;
@@ -123,6 +125,37 @@ namespace DataStore.Tests
             var ch1 = Assert.Single(store.GetConnectorsStatusInChannel(1));
             Assert.Equal(("CP2", "Finishing", ev.Timestamp), (ch1.BoxId, ch1.Status, ch1.Timestamp));
             Assert.Equal((6, 32), (store.GetConnectorsMinCurrentSetPoint(), store.GetConnectorsMaxCurrentSetPoint()));
+        }
+
+        // The program writes from its threads while pages, reports and its other threads read.
+        [Fact]
+        public void WritesWaitForReadersInsteadOfFailing()
+        {
+            Seed(new Installations { InstallationId = 1, Name = "Site", Power = 63, Connection = "TRIPHASIC" }, Point(1, "CP1", 0));
+            var store = new DbStore();
+            var done = false;
+            var reader = Task.Run(() =>
+            {
+                while (!Volatile.Read(ref done))
+                    using (var db = new puntsContext())
+                        db.Events.ToList();
+            });
+            try
+            {
+                for (int i = 0; i < 1000; i++)
+                {
+                    store.SetEvent("CP1", "METER_VALUES", 1);
+                    if (i % 100 == 0)
+                        store.UpdatePointFirmwareVersion("CP1", $"1.{i}").Wait();
+                }
+            }
+            finally
+            {
+                Volatile.Write(ref done, true);
+                reader.Wait();
+            }
+            using (var db = new puntsContext())
+                Assert.Equal(1000, db.Events.Count());
         }
 
         [Fact]

@@ -1,4 +1,9 @@
+using System.Data.Common;
+using System.Threading;
+using System.Threading.Tasks;
+using Microsoft.Data.Sqlite;
 using Microsoft.EntityFrameworkCore;
+using Microsoft.EntityFrameworkCore.Diagnostics;
 
 namespace DataStore.Models
 {
@@ -7,9 +12,8 @@ namespace DataStore.Models
         // Set at start from DbConnectionString:linux|windows, e.g. "Data Source=/var/lib/galroro/punts.db".
         public static string SqliteConnectionString { get; set; }
 
-        // The program writes from timer, serial and websocket threads; SQLite takes one writer at a
-        // time and a second one at the same moment can fail with 'database is locked', so writes
-        // take turns.
+        // The program writes from timer, serial and websocket threads and SQLite takes one writer
+        // at a time, so writes take turns.
         internal static readonly object WriteLock = new object();
 
         public puntsContext()
@@ -45,7 +49,24 @@ namespace DataStore.Models
         {
             if (!optionsBuilder.IsConfigured)
             {
-                optionsBuilder.UseSqlite(SqliteConnectionString);
+                optionsBuilder.UseSqlite(SqliteConnectionString).AddInterceptors(new BusyTimeout());
+            }
+        }
+
+        // A write commits only when no reader holds the file, and the provider retries a busy
+        // statement only at its start: so SQLite itself waits for the lock, as long as a command may.
+        private sealed class BusyTimeout : DbConnectionInterceptor
+        {
+            public override void ConnectionOpened(DbConnection connection, ConnectionEndEventData eventData)
+            {
+                var sqlite = (SqliteConnection)connection;
+                SQLitePCL.raw.sqlite3_busy_timeout(sqlite.Handle, sqlite.DefaultTimeout * 1000);
+            }
+
+            public override Task ConnectionOpenedAsync(DbConnection connection, ConnectionEndEventData eventData, CancellationToken cancellationToken)
+            {
+                ConnectionOpened(connection, eventData);
+                return Task.CompletedTask;
             }
         }
 
