@@ -12,7 +12,6 @@ namespace DataStore.Models
         public void ClearBefore(DateTime t)
         {
             string before = t.ToString("yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture);
-            lock (puntsContext.WriteLock)
             using (var db = new puntsContext())
             using (var tx = db.Database.BeginTransaction())
             {
@@ -35,8 +34,7 @@ namespace DataStore.Models
                     .OrderByDescending(x => x.From).Select(x => (int?)x.TransactionId).FirstOrDefault();
                 if (last == null || db.MeterValues.Any(m => m.BoxId == boxId && m.TransactionId == last
                     && db.Events.Any(e => e.Id == m.EventId && e.Event == "STOP_TRANSACTION"))) return;
-                lock (puntsContext.WriteLock)
-                    db.MeterValues.Where(m => m.BoxId == boxId && m.Connector == connector && m.TransactionId == last).ExecuteDelete();
+                db.MeterValues.Where(m => m.BoxId == boxId && m.Connector == connector && m.TransactionId == last).ExecuteDelete();
             }
         }
     }

@@ -12,20 +12,8 @@ namespace DataStore.Models
         // Set at start from DbConnectionString:linux|windows, e.g. "Data Source=/var/lib/galroro/punts.db".
         public static string SqliteConnectionString { get; set; }
 
-        // The program writes from timer, serial and websocket threads and SQLite takes one writer
-        // at a time, so writes take turns.
-        internal static readonly object WriteLock = new object();
-
         public puntsContext()
         {
-        }
-
-        public override int SaveChanges(bool acceptAllChangesOnSuccess)
-        {
-            lock (WriteLock)
-            {
-                return base.SaveChanges(acceptAllChangesOnSuccess);
-            }
         }
 
         public puntsContext(DbContextOptions<puntsContext> options)
@@ -53,8 +41,10 @@ namespace DataStore.Models
             }
         }
 
-        // A write commits only when no reader holds the file, and the provider retries a busy
-        // statement only at its start: so SQLite itself waits for the lock, as long as a command may.
+        // The program writes from timer, serial and websocket threads while others read. SQLite takes
+        // one writer at a time and commits only when no reader holds the file, and the provider
+        // retries a busy statement only at its start: so SQLite itself waits for the lock, as long as
+        // a command may.
         private sealed class BusyTimeout : DbConnectionInterceptor
         {
             public override void ConnectionOpened(DbConnection connection, ConnectionEndEventData eventData)
