@@ -84,7 +84,7 @@ Public Class RequestManager
 
                 ' The header goes on the client itself, so it stays on every later request made
                 ' through the same HttpClient.
-                httpClient.DefaultRequestHeaders.Authorization = New System.Net.Http.Headers.AuthenticationHeaderValue(AuthType, "")
+                httpClient.DefaultRequestHeaders.Authorization = New System.Net.Http.Headers.AuthenticationHeaderValue(AuthType, AuthDradetiaToken)
 
             End If
 

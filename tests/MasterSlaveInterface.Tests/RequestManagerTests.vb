@@ -17,6 +17,7 @@ Public Class RequestManagerTests
     Private ReadOnly Routes As New Dictionary(Of String, Tuple(Of Integer, String))
     Private LastBody As String
     Private LastContentType As String
+    Private LastAuthorization As String
 
     Public Sub New()
         Logger.SetLogger()
@@ -42,6 +43,7 @@ Public Class RequestManagerTests
                 LastBody = r.ReadToEnd()
             End Using
             LastContentType = ctx.Request.ContentType
+            LastAuthorization = ctx.Request.Headers("Authorization")
             Dim route As Tuple(Of Integer, String) = Nothing
             If Not Routes.TryGetValue(ctx.Request.Url.AbsolutePath, route) Then route = Tuple.Create(404, "")
             ctx.Response.StatusCode = route.Item1
@@ -71,6 +73,10 @@ Public Class RequestManagerTests
 
         Assert.Equal("""quoted""", Await rm.PostJsonAsync(Of String)(New HttpClient(), BaseUrl & "text", status))
         Assert.True(Await rm.PostJsonAsync(Of Boolean)(New HttpClient(), BaseUrl & "flag", status))
+
+        ' An authorized post carries the manager's token, as an authorized put does.
+        Await rm.PostJsonAsync(Of NPResponse)(New HttpClient(), BaseUrl & "api/galrorostatus", status, True)
+        Assert.Equal("Bearer YOUR_AUTH_TOKEN", LastAuthorization)
     End Function
 
     <Fact>
