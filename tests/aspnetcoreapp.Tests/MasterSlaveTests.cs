@@ -93,7 +93,9 @@ INSERT INTO Connectors VALUES ('SLAVEA', 1, 'SLAVEA-1', 'R', 6, 32, 0);";
             {
                 ["building"] = "twelve", ["__RequestVerificationToken"] = token
             }));
-            Assert.Contains("An error occurred while processing your request.", await post.Content.ReadAsStringAsync());
+            post.EnsureSuccessStatusCode();
+            Assert.Contains("The building power must be a number.", await post.Content.ReadAsStringAsync());
+            Assert.Equal(12.5f, InstallationsManager.MasterInstallations[1].BuildingPower);
         }
 
         [Fact]

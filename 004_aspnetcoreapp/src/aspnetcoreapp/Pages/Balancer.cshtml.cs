@@ -19,7 +19,8 @@ namespace aspnetcoreapp.Pages
             {
                 if (Request.Form["setBuilding"] == "active")
                 {
-                    balancer.ForceBuildingPower(float.Parse(building));
+                    if (float.TryParse(building, out float power)) balancer.ForceBuildingPower(power);
+                    else ModelState.AddModelError("building", "The building power must be a number.");
                 }
                 if (Request.Form["enableBalancer"] == "active")
                 {

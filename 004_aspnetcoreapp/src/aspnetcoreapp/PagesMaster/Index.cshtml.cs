@@ -27,7 +27,12 @@ namespace aspnetcoreapp.PagesMaster
         public IActionResult OnPost()
         {
             string building = Request.Form["building"];
-            Installation.BuildingPower = float.Parse(building);
+            if (!float.TryParse(building, out float power))
+            {
+                ModelState.AddModelError("building", "The building power must be a number.");
+                return Page();
+            }
+            Installation.BuildingPower = power;
             return Page();
         }
     }
