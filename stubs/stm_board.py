@@ -40,7 +40,7 @@ import tty
 
 # ----------------------------------------------------------------------------------------------
 # Frames (003 frame protocol decoder; the long form is what the serial server link encodes)
-#   short: 02 | addr u8 | len u8 (0 read as empty) | payload | xor | 04
+#   short: 02 | addr u8 | len u8 (0 read as 256) | payload | xor | 04
 #   long:  01 | addr u16 BE | len u16 BE | payload | xor | 04        xor = XOR of payload bytes
 # ----------------------------------------------------------------------------------------------
 
@@ -86,8 +86,8 @@ class FrameDecoder:
             elif s == 1:
                 self.addr, self.state = b, 2
             elif s == 2:
-                self.left, self.payload = b, bytearray()
-                self.state = 4 if b == 0 else 3
+                self.left, self.payload = b or 256, bytearray()
+                self.state = 3
             elif s == 10:
                 self.addr, self.state = b << 8, 11
             elif s == 11:
@@ -151,8 +151,7 @@ def build_answer(owner, ticket, timeout, payload):
 
 def build_identification(name, device=0, dev_id=1, owner=0, ticket=""):
     """Follows CardDeviceId.DecodeBin (the program's reader): ticket36, device, id byte, then a
-    fixed 40-byte NUL-padded name (total 81 > 61 selects 40).  CardDeviceId.EncodeBin disagrees
-    (no id byte, length-prefixed 20-char name); the program never sends this card."""
+    fixed 40-byte NUL-padded name (total 81 > 61 selects 40); the program never sends this card."""
     raw = name.encode("ascii", "replace")[:40].ljust(40, b"\0")
     return bytes([IDENTIFICATION, owner, 0]) + ticket_bytes(ticket) + bytes([device, dev_id]) + raw
 

@@ -54,8 +54,8 @@ Public Class CardCommand
     End Function
 	
 	''' <summary>
-	''' Returns -1 only when Owner matches and both payloads are non-null and byte-identical,
-	''' otherwise 0. The cast sits outside the Try, so a non-CardCommand argument throws
+	''' Returns 0 (equal) only when Owner matches and both payloads are non-null and byte-identical,
+	''' otherwise 1. The cast sits outside the Try, so a non-CardCommand argument throws
 	''' InvalidCastException.
 	''' </summary>
 	Public Function CompareTo(obj As Object) As Integer Implements IComparable.CompareTo
@@ -66,17 +66,17 @@ Public Class CardCommand
                 If Me.Payload.Count = rhs.Payload.Count Then
                     For i As Integer = 0 To Me.Payload.Count - 1
                         If Me.Payload(i) <> rhs.Payload(i) Then
-                            Return 0
+                            Return 1
                         End If
                     Next
-                    Return -1
-                Else
                     Return 0
+                Else
+                    Return 1
                 End If
             Catch ex As Exception
 
             End Try
         End If
-        Return 0
+        Return 1
     End Function
 End Class

@@ -14,7 +14,8 @@ Public Class CardDeviceId
     Public Property Name As String
 
     ''' <summary>
-    ''' Layout: type, owner, seq, 36-byte ticket, device byte, then the name.
+    ''' Layout: type, owner, seq, 36-byte ticket, device byte, Id byte, then the name, as DecodeBin
+    ''' reads them.
     ''' </summary>
     Public Overrides Function EncodeBin() As List(Of Byte)
         Dim Data As List(Of Byte)
@@ -27,9 +28,9 @@ Public Class CardDeviceId
             bw.Write(Seq)
             bw.Write(Text.Encoding.Default.GetBytes(Me.TicketId.PadRight(ENCODING_TICKET_LEN, Char.MinValue)))
             bw.Write(Device)
-            ' BinaryWriter.Write(String) puts a length prefix before the characters, so this part
-            ' is not a fixed 20-byte field.
-            bw.Write(Name.PadRight(20, Char.MinValue))
+            bw.Write(CByte(Id))
+            ' The name goes as plain bytes, NUL-padded to 20, with no length prefix.
+            bw.Write(Text.Encoding.Default.GetBytes(Name.PadRight(20, Char.MinValue)))
             bw.Close()
 
             Data = ms.ToArray().ToList()

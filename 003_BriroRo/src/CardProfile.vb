@@ -25,6 +25,8 @@ Public Class CardProfile
     Public Event OnPollTime(ByVal Sender As Object)
 
     Private WithEvents TmrPolling As Timers.Timer
+    ' Set by Stop, so a handler still running then does not restart the timer.
+    Private Stopped As Boolean
 
     ''' <summary>
     ''' Address, PollingTime and the payload length are each written as two bytes, little-endian.
@@ -73,6 +75,7 @@ Public Class CardProfile
 
     Public Sub Start()
 
+        Stopped = False
         TmrPolling = New Timers.Timer
         ' No auto reset: the handler restarts the timer after the event, so polls never overlap
         ' and each interval counts from when the handlers return.
@@ -86,16 +89,21 @@ Public Class CardProfile
     ''' Calling Stop before Start does nothing.
     ''' </summary>
     Public Sub [Stop]()
-        If (TmrPolling IsNot Nothing) Then
-            TmrPolling.Stop()
-        End If
+        SyncLock Me
+            Stopped = True
+            If (TmrPolling IsNot Nothing) Then
+                TmrPolling.Stop()
+            End If
+        End SyncLock
     End Sub
 
     Private Sub TmrPolling_Elapsed(sender As Object, e As ElapsedEventArgs) Handles TmrPolling.Elapsed
         '----- Event -----
         RaiseEvent OnPollTime(Me)
 
-        ' Recall Timer
-        TmrPolling.Start()
+        ' Recall Timer, unless Stop was called meanwhile
+        SyncLock Me
+            If Not Stopped Then TmrPolling.Start()
+        End SyncLock
     End Sub
 End Class

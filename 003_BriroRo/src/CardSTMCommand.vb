@@ -88,21 +88,21 @@ Public Class CardSTMCommand
     ''' </summary>
     Public Function CompareTo(obj As Object) As Integer Implements IComparable.CompareTo
 
-        ' A match needs the same owner and both payloads holding the same bytes in order. Seq,
-        ' action and ticket take no part. Every other case, including an exception, ends in False.
-        Dim other_card As CardCommand = obj
+        ' A match (0) needs the same owner and both payloads holding the same bytes in order. Seq,
+        ' action and ticket take no part. Every other case, including an exception, ends in 1.
+        Dim other_card As CardSTMCommand = obj
         If Me.Owner = other_card.Owner AndAlso Not (Me.Payload Is Nothing) AndAlso Not (other_card.Payload Is Nothing) Then
 
             Try
                 If Me.Payload.Count = other_card.Payload.Count Then
                     For t As Integer = 0 To Me.Payload.Count - 1
                         If Me.Payload(t) <> other_card.Payload(t) Then
-                            Return False
+                            Return 1
                         End If
                     Next
-                    Return True
+                    Return 0
                 Else
-                    Return False
+                    Return 1
                 End If
 
 
@@ -112,6 +112,6 @@ Public Class CardSTMCommand
             End Try
         End If
 
-        Return False
+        Return 1
     End Function
 End Class

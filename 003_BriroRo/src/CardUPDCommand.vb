@@ -72,27 +72,27 @@ Public Class CardUPDCommand
     Public Function CompareTo(obj As Object) As Integer Implements IComparable.CompareTo
 #Enable Warning BC42105 ' Funzione non esiste un valore di ritorno in tutti i percorsi del codice
 
-        ' A match depends on owner and payload bytes only; CPId, Channel, seq and ticket are
-        ' ignored. Any other outcome, including an exception, is False.
-        Dim other_card As CardCommand = obj
+        ' A match (0) depends on owner and payload bytes only; CPId, Channel, seq and ticket are
+        ' ignored. Any other outcome, including an exception, is 1.
+        Dim other_card As CardUPDCommand = obj
         If Me.Owner = other_card.Owner AndAlso Not (Me.Payload Is Nothing) AndAlso Not (other_card.Payload Is Nothing) Then
 
             Try
                 If Me.Payload.Count = other_card.Payload.Count Then
                     For t As Integer = 0 To Me.Payload.Count - 1
                         If Me.Payload(t) <> other_card.Payload(t) Then
-                            Return False
+                            Return 1
                         End If
                     Next
-                    Return True
+                    Return 0
                 Else
-                    Return False
+                    Return 1
                 End If
             Catch ex As Exception
 
             End Try
         End If
 
-        Return False
+        Return 1
     End Function
 End Class

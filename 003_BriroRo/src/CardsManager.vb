@@ -156,7 +156,7 @@ Public Class CardsManager
         Dim _Subscriptor As ICardSubscriptor = Subscriptors.Where(Function(s) s.Id = Subscriptor.Id).SingleOrDefault()
         ' An unknown Id is ignored silently.
         If _Subscriptor Is Nothing Then Return
-        Subscriptors.Remove(Subscriptor)
+        Subscriptors.Remove(_Subscriptor)
         Common.Log.Info($"CardsManager: Subscriptor Removed {Subscriptor.Id}")
     End Sub
 

@@ -76,8 +76,8 @@ Public Class ProtocolDorrerix
                     State += 1
                     Payload = New List(Of Byte)
                     InCrc = 0
-                    ' A length of 0 skips straight to the checksum, which must then be 0.
-                    If InLen = 0 Then State += 1
+                    ' A length of 0 stands for 256, as Encode sends it.
+                    If InLen = 0 Then InLen = 256
                 Case 3 'payload
                     InCrc = InCrc Xor CByte(ByteTemp)
                     Payload.Add(ByteTemp)

@@ -189,6 +189,8 @@ Public Class ProtocolModbusRTU
                     Frame.Add(ByteTemp)
                     State += 1
                     Payload = New List(Of Byte)
+                    ' A count of 0 has no data bytes: the CRC follows at once.
+                    If InLen = 0 Then State += 1
                 Case 3
                     Payload.Add(ByteTemp)
                     Frame.Add(ByteTemp)
