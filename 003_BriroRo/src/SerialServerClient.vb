@@ -140,28 +140,35 @@ Public Class SerialServerClient
 
             Select Case CType(oProtocol.Payload(0), Card.CARD_TYPES)
                 Case Card.CARD_TYPES.ACKNOWLEDGE
-
-                    ' Non server neanche di mandarmi l'ACK quindi TxCardInProcess diventa FALSE
-                    TxCardInProcess = False
-                    tmrTimeout.Stop()
-                    RemoteAckSeq = oProtocol.Payload(2)
-                    ' CPU load is read only from ACKs longer than three bytes; otherwise the
-                    ' previous value is kept.
-                    If oProtocol.Payload.Count > 3 Then RemoteCPULoad = oProtocol.Payload(3)
-                    ' Verifico se il carico delle CPU è alto e non posso gestire la ricezione di un pacchetto
-                    ' Se è alto aspetto tre secondi
-                    If (RemoteCPULoad > 90) Then
-                        Common.Log.Error($"CPU {RemoteCPULoad} Overload")
-                        ' Waits 3 s on a background task before removing the acknowledged card and
-                        ' sending the next. TxCardInProcess is already False, so CardAddTx can
-                        ' start a send during the wait.
-                        Task.Run(Function()
-                                     System.Threading.Thread.Sleep(3000)
-                                     Return CardSend(True)
-                                 End Function)
-                    Else
-                        CardSend(True)
-                    End If
+                    ' The queue, the flag and the sequence change under one lock, as CardAddTx,
+                    ' the timer and this thread all send.
+                    SyncLock TxCards
+                        ' Non server neanche di mandarmi l'ACK quindi TxCardInProcess diventa FALSE
+                        TxCardInProcess = False
+                        tmrTimeout.Stop()
+                        RemoteAckSeq = oProtocol.Payload(2)
+                        ' CPU load is read only from ACKs longer than three bytes; otherwise the
+                        ' previous value is kept.
+                        If oProtocol.Payload.Count > 3 Then RemoteCPULoad = oProtocol.Payload(3)
+                        ' Verifico se il carico delle CPU è alto e non posso gestire la ricezione di un pacchetto
+                        ' Se è alto aspetto tre secondi
+                        If (RemoteCPULoad > 90) Then
+                            Common.Log.Error($"CPU {RemoteCPULoad} Overload")
+                            ' Waits 3 s on a background task before removing the acknowledged card
+                            ' and sending the next. TxCardInProcess stays True meanwhile, so CardAddTx
+                            ' only queues and does not send the acknowledged card again.
+                            TxCardInProcess = True
+                            Task.Run(Function()
+                                         System.Threading.Thread.Sleep(3000)
+                                         SyncLock TxCards
+                                             TxCardInProcess = False
+                                             Return CardSend(True)
+                                         End SyncLock
+                                     End Function)
+                        Else
+                            CardSend(True)
+                        End If
+                    End SyncLock
 
                 Case Else
                     ' An STB_COMMAND card drops every queued card, including the one waiting for
@@ -192,8 +199,10 @@ Public Class SerialServerClient
     ''' The head card is resent unchanged, keeping its sequence, so a late ACK still matches it.
     ''' </summary>
     Private Sub tmrTimeout_Elapsed(sender As Object, e As ElapsedEventArgs) Handles tmrTimeout.Elapsed
-        TxCardInProcess = False
-        CardSend(False)
+        SyncLock TxCards
+            TxCardInProcess = False
+            CardSend(False)
+        End SyncLock
     End Sub
 
 
@@ -244,9 +253,11 @@ Public Class SerialServerClient
             If Card.Type <> Card.CARD_TYPES.UPD_COMMAND And Card.Type <> Card.CARD_TYPES.STM_COMMAND And Card.Type <> Card.CARD_TYPES.SUI_COMMAND Then Return
         End If
 
-        TxCards.Enqueue(Card)
-        ' If a card is already waiting for an ACK, this one is sent after that ACK or a timeout.
-        If Not TxCardInProcess Then CardSend(False)
+        SyncLock TxCards
+            TxCards.Enqueue(Card)
+            ' If a card is already waiting for an ACK, this one is sent after that ACK or a timeout.
+            If Not TxCardInProcess Then CardSend(False)
+        End SyncLock
 
         ' Verifico se un comando STM sia di stop monitor
         If Card.Type = BriroRo.Card.CARD_TYPES.STM_COMMAND Then
