@@ -135,7 +135,7 @@ Public Class ChargePoint
     Public Function CmdGetConfiguration(Key As String) As Boolean
         Dim ConfigurationCmd As New CPGetConfiguration With {.TicketId = TicketManager.GetTicket()}
         ConfigurationCmd.Request.Key = New List(Of CPKeyValue.KEY_REQUESTED)
-        ConfigurationCmd.Request.Key.Add(Key)
+        ConfigurationCmd.Request.Key.Add([Enum].Parse(Of CPKeyValue.KEY_REQUESTED)(Key))
         Log.Info($"Generate {ConfigurationCmd.OCPPCommand.ToString()} to Point {Setup.BoxId} with Ticket {ConfigurationCmd.TicketId}")
         AddChargePointTask(ConfigurationCmd)
         Return True
@@ -392,11 +392,12 @@ Public Class ChargePoint
         If Not OCPPProvider.IsConnected Then
             If OCPPProvider.WebSocketStatus <> WebSocketState.Connecting Then
                 Log.Warn($"Retrying to connect to OCPP {Setup.ServerURI}")
-                If Not OCPPProviderConnect() Then
-                    Task.Delay(2000)
+                If OCPPProviderConnect() Then
+                    Threading.SpinWait.SpinUntil(Function() OCPPProvider.IsConnected, 2000)
                 End If
             Else
                 Log.Warn($"OCPP to {Setup.ServerURI} is connecting...")
+                Threading.SpinWait.SpinUntil(Function() OCPPProvider.IsConnected, 2000)
             End If
         End If
         If OCPPProvider.IsConnected Then
@@ -1047,7 +1048,8 @@ Public Class ChargePoint
 
             Return True
         Catch ex As Exception
-            Log.Error($"Error Processing Transaction: {CType(CType(Card, CardAnswer).Payload(0), TRANSACTION_TYPES)} Command: {CType(CType(Card, CardAnswer).Payload(2), IOCPPCommand.COMMANDS)}")
+            Dim Payload = If(TryCast(Card, CardAnswer)?.Payload, New List(Of Byte))
+            Log.Error($"Error Processing Transaction: {If(Payload.Count > 0, CType(Payload(0), TRANSACTION_TYPES).ToString, "?")} Command: {If(Payload.Count > 2, CType(Payload(2), IOCPPCommand.COMMANDS).ToString, "?")}")
             Log.Error(ex.Message)
             Return False
         End Try

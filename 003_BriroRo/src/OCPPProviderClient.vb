@@ -530,9 +530,10 @@ Public Class OCPPProviderClient
 
         If CanReconnect Then
 
-            ' Waits 10 seconds, that is 10000 ms, before reopening.
+            ' Waits 10 seconds, that is 10000 ms, before reopening, unless Close(False) came
+            ' meanwhile.
             Await Task.Delay(10000)
-            If (Reconnect(URI)) Then
+            If CanReconnect AndAlso Reconnect(URI) Then
 
                 Log.Info($"Websocket Channel recovered to {URI}")
 
