@@ -127,7 +127,7 @@ Public MustInherit Class Balancer
         If (TokenizedConnectors.Count > 0) Then
             ' Determina el número de cargadores que soportaría el excedente disponible mínimo para el CPS por cargador
             ' si sólo se otorga intensidad mínima a cada uno, y la distribución ocupará todo el excedente
-            TokenItemsPerGroup = TokenizerPower \ (TokenizerMinimalCPSPower / TokenizedConnectors.Count)
+            TokenItemsPerGroup = Int(TokenizerPower / (TokenizerMinimalCPSPower / TokenizedConnectors.Count))
 
             ' Inicializa los Tokens. El orden de los token lo determina la propia lista BalancedConnectors que está ordenada
             ' desc. por prioridad. Se empieza por cargadores que tienen más prioridad
@@ -218,7 +218,7 @@ Public MustInherit Class Balancer
 
             ' Same formula as in StartTokenizer; both must stay identical or this check will
             ' report a change on every call.
-            If CInt(TokenizerPower \ (TokenizerMinimalCPSPower / TokenizedConnectors.Count)) <> TokenItemsPerGroup Then
+            If CInt(Int(TokenizerPower / (TokenizerMinimalCPSPower / TokenizedConnectors.Count))) <> TokenItemsPerGroup Then
                 Return True
             End If
         End If

@@ -381,329 +381,335 @@ Public Class BalancerMonophasic : Inherits Balancer
         ' cleared on every exit path or balancing stops for good.
         If Not IsBalancing Then
             IsBalancing = True
-            ' Totals are refreshed first, so the event checks below use the latest meter
-            ' values.
-            Await UpdatePower()
-            Select Case [Event]
-                Case POWER_CHANGE_EVENTS.BUILDING
-                    'Antes de balancear, recalculamos triphasic si ha cambiado la potencia sobrante
-                    If LastCPBalanceablePower > BalanceablePower Or (LastCPBalanceablePower = 0 And BalanceablePower = 0) Then    'Solo si hay menos potencia disponible que antes y si esta potencia pasa a diponible a traves de SPL permitimos recalcular. Si baja por declive, nunca
-                        If InstallationSuppliedPower > BalanceablePower Then ToBalance = True
-                        If BalanceablePower < GrantedPower Then ToBalance = True
-                    End If
-                    ' With no rebalance, only the triphasic totals are refreshed, so they see
-                    ' the new building power.
-                    If ToBalance = False Then
-                        If Triphasic IsNot Nothing Then Await Triphasic.UpdatePower
-                    End If
-                Case POWER_CHANGE_EVENTS.CHARGE_POINT, POWER_CHANGE_EVENTS.CHARGE_POINT_ADDED, POWER_CHANGE_EVENTS.CHARGE_POINT_REMOVED
-                    ToBalance = True
-                Case POWER_CHANGE_EVENTS.SINCHRONIZE
-                    ToBalance = True
-                Case POWER_CHANGE_EVENTS.POLLING
-                    ToBalance = True
-            End Select
-            ' A change in token conditions forces a balance even when the event alone would
-            ' not.
-            If MustTokenize() AndAlso TokenConditionsHasChanged() Then
-                ToBalance = True
-            End If
-            If ToBalance = False Then
-                IsBalancing = False
-                Return
-            End If
-            'Egin
-            Select Case [Event]
-                Case POWER_CHANGE_EVENTS.CHARGE_POINT, POWER_CHANGE_EVENTS.SINCHRONIZE, POWER_CHANGE_EVENTS.CHARGE_POINT_ADDED, POWER_CHANGE_EVENTS.CHARGE_POINT_REMOVED
-                    Dim Balancy As Integer = 0 'Potencia máxima (AMPERIOS) para cada fase con más de medio decimal.
-                    Dim Remain As Integer = 0 'Resto en decimas que sobran en cada Fase a repartir
-                    Dim Divisor As Integer 'Número de conexiones con carga en el PONENTE
-                    ' Schuko connectors stay at their minimum and are not counted here.
-                    ' Triphasic connectors are counted, so they share this phase's spare
-                    ' current with the monophasic ones.
-                    Divisor = ChargingConnectors + Triphasic.ChargingConnectors - ChargingConnectorsSchuko - Triphasic.ChargingConnectorsSchuko
-                    If Divisor > 0 Then
-                        ' Spare current above everyone's minimum and the unbalanceable boxes' pilots is split in whole amps. For
-                        ' example, BalanceablePower 40 and MinimalCPSPower 18 with three
-                        ' non-Schuko connectors at a 6 A minimum gives a spare of 22, Balancy
-                        ' 7 and Remain 1, so the pilots become 14, 13 and 13.
-                        Balancy = (BalanceablePower - UnbalanceablesMgr.Power - Triphasic.UnbalanceablesMgr.Power - MinimalCPSPower) \ Divisor
-                        Remain = ((BalanceablePower - UnbalanceablesMgr.Power - Triphasic.UnbalanceablesMgr.Power - MinimalCPSPower) Mod Divisor)
-                    End If
-                    For Each CP As ChargePoint In BalancedPoints
-                        For Each Conn As Connector In CP.Connectors
-                            If Conn.IsCharging Then
-                                If Not Conn.Setup.IsSchuko Then
-                                    Dim Remainsumer As Integer
-                                    ' Remain is shared by both loops. The leftover amps go one
-                                    ' each to the first connectors visited, monophasic ones
-                                    ' before triphasic ones.
-                                    If Remain > 0 Then
-                                        Remainsumer = +1
-                                        Remain -= 1
-                                    Else
-                                        Remainsumer = 0
-                                    End If
-                                    If Conn.Setup.MinCurrentSetPoint + Balancy + Remainsumer > Conn.Setup.MaxCurrentSetPoint Then
-                                        Conn.EnergyBucket.PilotPower = Conn.Setup.MaxCurrentSetPoint
-                                    ElseIf (Conn.Setup.MinCurrentSetPoint + Balancy + Remainsumer) < Conn.Setup.MinCurrentSetPoint Then
-                                        Conn.EnergyBucket.PilotPower = Conn.Setup.MinCurrentSetPoint
-                                    Else
-                                        Conn.EnergyBucket.PilotPower = Conn.Setup.MinCurrentSetPoint + Balancy + Remainsumer
-                                    End If
-                                Else
-                                    Conn.EnergyBucket.PilotPower = Conn.Setup.MinCurrentSetPoint
-                                End If
-                            End If
-                        Next
-                        ' This runs after the sharing, because the equal split ignores the
-                        ' limit of a box with two connectors.
-                        If CP.Connectors.Count = 2 Then AdjustMaxPowerDuo(CP, False)
-                    Next
-                    For Each CP As ChargePoint In Triphasic.BalancedPoints
-                        For Each Conn As Connector In CP.Connectors
-                            If Conn.IsCharging Then
-                                If Not Conn.Setup.IsSchuko Then
-                                    Dim Remainsumer As Integer
-                                    If Remain > 0 Then
-                                        Remainsumer = +1
-                                        Remain -= 1
-                                    Else
-                                        Remainsumer = 0
-                                    End If
-                                    If Conn.Setup.MinCurrentSetPoint + Balancy + Remainsumer > Conn.Setup.MaxCurrentSetPoint Then
-                                        Conn.EnergyBucket.RequestedPilotPower(Setup.ConnectedToPhase) = Conn.Setup.MaxCurrentSetPoint
-                                    ElseIf (Conn.Setup.MinCurrentSetPoint + Balancy + Remainsumer) < Conn.Setup.MinCurrentSetPoint Then
-                                        Conn.EnergyBucket.RequestedPilotPower(Setup.ConnectedToPhase) = Conn.Setup.MinCurrentSetPoint
-                                    Else
-                                        Conn.EnergyBucket.RequestedPilotPower(Setup.ConnectedToPhase) = Conn.Setup.MinCurrentSetPoint + Balancy + Remainsumer
-                                    End If
-                                Else
-                                    Conn.EnergyBucket.RequestedPilotPower(Setup.ConnectedToPhase) = Conn.Setup.MinCurrentSetPoint
-                                End If
-                            End If
-                        Next
-                        If CP.Connectors.Count = 2 Then AdjustMaxPowerDuo(CP, True)
-                    Next
-                Case POWER_CHANGE_EVENTS.BUILDING
-                    'bUCLE EN QUE SE APROPIA TODO EL PILOTO REQ AL PILOTO ASIGNADO
-                    Dim BalancingPower As Integer = GrantedPower - BalanceablePower
-                    For Each CP As ChargePoint In Triphasic.BalancedPoints
-                        For Each Conn As Connector In CP.Connectors
-                            If Conn.IsCharging Then
-                                ' The requested pilot restarts from the granted one, so
-                                ' shedding starts from what each triphasic charger actually
-                                ' has.
-                                Conn.EnergyBucket.RequestedPilotPower(Setup.ConnectedToPhase) = Conn.EnergyBucket.PilotPower
-                            End If
-                        Next
-                    Next
-                    'duelo con pilotos igulaes 
-                    For i As Integer? = GlobalMaxCurrentSetpoint To GlobalMinCurrentSetpoint Step -1
-                        For Each CP As ChargePoint In BalancedPoints
-                            For Each Conn As Connector In CP.Connectors
-                                If Conn.IsCharging Then
-                                    If Conn.EnergyBucket.PilotPower = CType(i, Single) Then
-                                        If BalancingPower > 0 AndAlso Conn.EnergyBucket.PilotPower > Conn.Setup.MinCurrentSetPoint Then
-                                            Conn.EnergyBucket.PilotPower -= 1
-                                            BalancingPower -= 1
-                                        End If
-                                    End If
-                                End If
-                            Next
-                        Next
-                        For Each CP As ChargePoint In Triphasic.BalancedPoints
-                            For Each Conn As Connector In CP.Connectors
-                                If Conn.IsCharging Then
-                                    If Conn.EnergyBucket.RequestedPilotPower(Setup.ConnectedToPhase) = CType(i, Single) Then
-                                        If BalancingPower > 0 AndAlso Conn.EnergyBucket.RequestedPilotPower(Setup.ConnectedToPhase) > Conn.Setup.MinCurrentSetPoint Then
-                                            Conn.EnergyBucket.RequestedPilotPower(Setup.ConnectedToPhase) -= 1
-                                            BalancingPower -= 1
-                                        End If
-                                    End If
-                                End If
-                            Next
-                        Next
-                    Next
-                    'Como algo vaya mal amasamos hasta que salga
-                    If BalancingPower > 0 Then
-                        For Each CP As ChargePoint In BalancedPoints
-                            For Each Conn As Connector In CP.Connectors
-                                If Conn.IsCharging Then
-                                    Conn.EnergyBucket.PilotPower = 0
-                                End If
-                            Next
-                        Next
-                        For Each CP As ChargePoint In Triphasic.BalancedPoints
-                            For Each Conn As Connector In CP.Connectors
-                                If Conn.IsCharging Then
-                                    Conn.EnergyBucket.RequestedPilotPower(Setup.ConnectedToPhase) = 0
-                                End If
-                            Next
-                        Next
-                    End If
-                    ' Only this case asks the triphasic balancer to rebalance. For added or
-                    ' removed chargers that request is raised by AddConnector and
-                    ' RemoveConnector.
-                    RaiseEvent OnRequestTriphasicBalance(Me, POWER_CHANGE_EVENTS.BUILDING)
-                Case POWER_CHANGE_EVENTS.POLLING
-                    Dim RemainingPower As Integer = 0
-                    Dim OnDemandConnsMono As Integer = 0
-                    Dim OnDemandConns As Integer = 0
-                    Dim OnDemandSolarConnsMono As New List(Of Connector)
-                    Dim OnDemandSolarConns As New List(Of Connector)
-                    ' Only a positive spare is carried in. Amps freed in the first pass are
-                    ' added to it.
-                    If BalanceablePower > GrantedPower Then RemainingPower = BalanceablePower - GrantedPower 'Primero estalla sobrante 
-                    For Each CP As ChargePoint In BalancedPoints  'Primera vuelta mono reseteando el Piloto Req 
-                        For Each Conn As Connector In CP.Connectors
-                            If Conn.IsCharging AndAlso Conn.EnergyBucket.State = EnergyBucket.ENERGY_STATES.ON_DEMAND Then
-                                OnDemandConnsMono += 1
-                                OnDemandSolarConnsMono.Add(Conn)
-                            End If
-                        Next
-                    Next
-                    For Each CP As ChargePoint In Triphasic.BalancedPoints  'Primera vuelta tri reseteando el Piloto Req 
-                        For Each Conn As Connector In CP.Connectors
-                            If Conn.IsCharging AndAlso Conn.EnergyBucket.State = EnergyBucket.ENERGY_STATES.ON_DEMAND Then
-                                OnDemandConns += 1
-                                OnDemandSolarConns.Add(Conn)
-                            End If
-                        Next
-                    Next
-                    For Each CP As ChargePoint In Triphasic.BalancedPoints
-                        For Each Conn As Connector In CP.Connectors
-                            If Conn.IsCharging Then
-                                Conn.EnergyBucket.RequestedPilotPower(Setup.ConnectedToPhase) = Conn.EnergyBucket.PilotPower
-                            End If
-                        Next
-                    Next
-                    'duelo con pilotos igulaes 
-                    For i As Integer? = GlobalMaxCurrentSetpoint To GlobalMinCurrentSetpoint Step -1
-                        For Each CP As ChargePoint In BalancedPoints
-                            For Each Conn As Connector In CP.Connectors
-                                If Conn.IsCharging Then
-                                    If Conn.EnergyBucket.PilotPower = CType(i, Single) AndAlso Conn.EnergyBucket.State = EnergyBucket.ENERGY_STATES.ON_EXCESS Then
-                                        If Conn.EnergyBucket.ConsumedPower < Conn.EnergyBucket.PilotPower Then
-                                            If Conn.EnergyBucket.PilotPower > Conn.Setup.MinCurrentSetPoint Then
-                                                RemainingPower += 1
-                                                Conn.EnergyBucket.PilotPower -= 1
-                                            End If
-                                        End If
-                                    End If
-                                End If
-                            Next
-                        Next
-                        For Each CP As ChargePoint In Triphasic.BalancedPoints
-                            For Each Conn As Connector In CP.Connectors
-                                If Conn.IsCharging Then
-                                    If Conn.EnergyBucket.RequestedPilotPower(Setup.ConnectedToPhase) = CType(i, Single) AndAlso Conn.EnergyBucket.State = EnergyBucket.ENERGY_STATES.ON_EXCESS Then
-                                        If Conn.EnergyBucket.ConsumedPower < Conn.EnergyBucket.RequestedPilotPower(Setup.ConnectedToPhase) Then
-                                            If Conn.EnergyBucket.RequestedPilotPower(Setup.ConnectedToPhase) > Conn.Setup.MinCurrentSetPoint Then
-                                                RemainingPower += 1
-                                                Conn.EnergyBucket.RequestedPilotPower(Setup.ConnectedToPhase) -= 1
-                                            End If
-                                        End If
-                                    End If
-                                End If
-                            Next
-                        Next
-                    Next
-                    'Reconfiguramos Triphasic, que no está tan dominada. En bloques de 5 amperios desperdiciamos 1 amperio, mucho.
-                    For Each Conn As Connector In OnDemandSolarConns
-                        ' This resets ON_DEMAND triphasic requests to the granted pilot before
-                        ' the second pass raises them.
-                        Conn.EnergyBucket.RequestedPilotPower(Setup.ConnectedToPhase) = Conn.EnergyBucket.PilotPower 'Plancha para segunda Vuelta
-                    Next
-                    'Segunda Vuelta aumentando analizando cuello de Botella Monofasica ....
-                    If OnDemandConnsMono + OnDemandConns > 0 And RemainingPower > 0 Then
-                        ' Second pass: ON_DEMAND connectors are raised 1 A per level from the
-                        ' lowest pilot up, so the lowest are raised first. It stops once
-                        ' RemainingPower runs out.
-                        For i As Integer? = GlobalMinCurrentSetpoint To GlobalMaxCurrentSetpoint Step 1
-                            For Each Conn As Connector In OnDemandSolarConnsMono
-                                If Conn.EnergyBucket.PilotPower = CType(i, Single) Then
-                                    If RemainingPower > 0 Then
-                                        ' The connector is skipped when it and its sibling
-                                        ' already reach the box maximum.
-                                        If Conn.Sibling IsNot Nothing AndAlso Conn.EnergyBucket.PilotPower + Conn.Sibling.EnergyBucket.PilotPower >= Conn.Setup.MaxBoxCurrent Then
-                                            'Siblings que ya alcanzan el máximo comentado
-                                        Else
-                                            ' A connector at its maximum set point is clamped
-                                            ' there and takes no amp from RemainingPower.
-                                            If Conn.EnergyBucket.PilotPower + 1 > Conn.Setup.MaxCurrentSetPoint Then
-                                                Conn.EnergyBucket.PilotPower = Conn.Setup.MaxCurrentSetPoint
-                                            Else
-                                                Conn.EnergyBucket.PilotPower += 1
-                                                RemainingPower -= 1
-                                            End If
-                                        End If
-                                    End If
-                                End If
-                            Next
-                            For Each Conn As Connector In OnDemandSolarConns
-                                If Conn.EnergyBucket.RequestedPilotPower(Setup.ConnectedToPhase) = CType(i, Single) Then
-                                    If RemainingPower > 0 Then
-                                        If Conn.Sibling IsNot Nothing AndAlso Conn.EnergyBucket.RequestedPilotPower(Setup.ConnectedToPhase) + Conn.Sibling.EnergyBucket.RequestedPilotPower(Setup.ConnectedToPhase) >= Conn.Setup.MaxBoxCurrent Then
-                                            'Siblings que ya alcanzan el máximo comentado
-                                        Else
-                                            If Conn.EnergyBucket.RequestedPilotPower(Setup.ConnectedToPhase) + 1 > Conn.Setup.MaxCurrentSetPoint Then
-                                                Conn.EnergyBucket.RequestedPilotPower(Setup.ConnectedToPhase) = Conn.Setup.MaxCurrentSetPoint
-                                            Else
-                                                Conn.EnergyBucket.RequestedPilotPower(Setup.ConnectedToPhase) += 1
-                                                RemainingPower -= 1
-                                            End If
-                                        End If
-                                    End If
-                                End If
-                            Next
-                        Next
-                    End If
-            End Select
-            For Each CP As ChargePoint In BalancedPoints  'Para cada Conector que CARGA lo pongo en ESTABLE
-                For Each Conn As Connector In CP.Connectors
-                    If Conn.IsCharging Then
-                        Conn.EnergyBucket.UpdateState()
-                    End If
-                Next
-            Next
-            'Reset Desbloqueo Polling bucle para Triphasic
-            LastCPBalanceablePower = BalanceablePower
-            ' Totals are recomputed with the new pilots before the tokenizer decision and the
-            ' report.
-            Await UpdatePower()
-            'Activar, Pausar o Reanudar el Tokenizer
-            If MustTokenize() Then
-                If TokensEnabled = False OrElse TokenConditionsHasChanged() Then
-                    StartTokenizer()
-                Else
-                    ' A share may have given every connector its minimum again: those without a token go back to 0.
-                    TokenizedConnectors.Where(Function(c) Not c.HasToken).ToList().ForEach(Sub(c) c.EnergyBucket.PilotPower = 0)
-                End If
-            Else
-                StopTokenizer()
-            End If
-            'Build optimal charging profiles (Only if the link is active, it will try, if the link qe must do anything)
-            If Not [Event] = POWER_CHANGE_EVENTS.CHARGE_POINT_ADDED And Not [Event] = POWER_CHANGE_EVENTS.CHARGE_POINT_REMOVED Then
-                UpdateProfiles()
-            Else
-                MustUpdateProfilesSeconds = 5   ' Time for SPL stabilization and better builgings control
-            End If
-            'Update profile removed ccp (it could be retried)
-            If [Event] = POWER_CHANGE_EVENTS.CHARGE_POINT_REMOVED OrElse CurrentRemovedConnector IsNot Nothing Then
-                UpdateProfileRemovedConnector()
-            End If
-            'Update Unbalanceables and upload again recalculated Unbalanceable current
-            If UnbalanceablesMgr.UnbalanceablePoints.Count > 0 Then
+            Try
+                ' Totals are refreshed first, so the event checks below use the latest meter
+                ' values.
                 Await UpdatePower()
-            End If
+                Select Case [Event]
+                    Case POWER_CHANGE_EVENTS.BUILDING
+                        'Antes de balancear, recalculamos triphasic si ha cambiado la potencia sobrante
+                        If LastCPBalanceablePower > BalanceablePower Or (LastCPBalanceablePower = 0 And BalanceablePower = 0) Then    'Solo si hay menos potencia disponible que antes y si esta potencia pasa a diponible a traves de SPL permitimos recalcular. Si baja por declive, nunca
+                            If InstallationSuppliedPower > BalanceablePower Then ToBalance = True
+                            If BalanceablePower < GrantedPower Then ToBalance = True
+                        End If
+                        ' With no rebalance, only the triphasic totals are refreshed, so they see
+                        ' the new building power.
+                        If ToBalance = False Then
+                            If Triphasic IsNot Nothing Then Await Triphasic.UpdatePower
+                        End If
+                    Case POWER_CHANGE_EVENTS.CHARGE_POINT, POWER_CHANGE_EVENTS.CHARGE_POINT_ADDED, POWER_CHANGE_EVENTS.CHARGE_POINT_REMOVED
+                        ToBalance = True
+                    Case POWER_CHANGE_EVENTS.SINCHRONIZE
+                        ToBalance = True
+                    Case POWER_CHANGE_EVENTS.POLLING
+                        ToBalance = True
+                End Select
+                ' A change in token conditions forces a balance even when the event alone would
+                ' not.
+                If MustTokenize() AndAlso TokenConditionsHasChanged() Then
+                    ToBalance = True
+                End If
+                If ToBalance = False Then
+                    IsBalancing = False
+                    Return
+                End If
+                'Egin
+                Select Case [Event]
+                    Case POWER_CHANGE_EVENTS.CHARGE_POINT, POWER_CHANGE_EVENTS.SINCHRONIZE, POWER_CHANGE_EVENTS.CHARGE_POINT_ADDED, POWER_CHANGE_EVENTS.CHARGE_POINT_REMOVED
+                        Dim Balancy As Integer = 0 'Potencia máxima (AMPERIOS) para cada fase con más de medio decimal.
+                        Dim Remain As Integer = 0 'Resto en decimas que sobran en cada Fase a repartir
+                        Dim Divisor As Integer 'Número de conexiones con carga en el PONENTE
+                        ' Schuko connectors stay at their minimum and are not counted here.
+                        ' Triphasic connectors are counted, so they share this phase's spare
+                        ' current with the monophasic ones.
+                        Divisor = ChargingConnectors + Triphasic.ChargingConnectors - ChargingConnectorsSchuko - Triphasic.ChargingConnectorsSchuko
+                        If Divisor > 0 Then
+                            ' Spare current above everyone's minimum and the unbalanceable boxes' pilots is split in whole amps. For
+                            ' example, BalanceablePower 40 and MinimalCPSPower 18 with three
+                            ' non-Schuko connectors at a 6 A minimum gives a spare of 22, Balancy
+                            ' 7 and Remain 1, so the pilots become 14, 13 and 13.
+                            Balancy = Int((BalanceablePower - UnbalanceablesMgr.Power - Triphasic.UnbalanceablesMgr.Power - MinimalCPSPower) / Divisor)
+                            Remain = Int((BalanceablePower - UnbalanceablesMgr.Power - Triphasic.UnbalanceablesMgr.Power - MinimalCPSPower) Mod Divisor)
+                        End If
+                        For Each CP As ChargePoint In BalancedPoints
+                            For Each Conn As Connector In CP.Connectors
+                                If Conn.IsCharging Then
+                                    If Not Conn.Setup.IsSchuko Then
+                                        Dim Remainsumer As Integer
+                                        ' Remain is shared by both loops. The leftover amps go one
+                                        ' each to the first connectors visited, monophasic ones
+                                        ' before triphasic ones.
+                                        If Remain > 0 Then
+                                            Remainsumer = +1
+                                            Remain -= 1
+                                        Else
+                                            Remainsumer = 0
+                                        End If
+                                        If Conn.Setup.MinCurrentSetPoint + Balancy + Remainsumer > Conn.Setup.MaxCurrentSetPoint Then
+                                            Conn.EnergyBucket.PilotPower = Conn.Setup.MaxCurrentSetPoint
+                                        ElseIf (Conn.Setup.MinCurrentSetPoint + Balancy + Remainsumer) < Conn.Setup.MinCurrentSetPoint Then
+                                            Conn.EnergyBucket.PilotPower = Conn.Setup.MinCurrentSetPoint
+                                        Else
+                                            Conn.EnergyBucket.PilotPower = Conn.Setup.MinCurrentSetPoint + Balancy + Remainsumer
+                                        End If
+                                    Else
+                                        Conn.EnergyBucket.PilotPower = Conn.Setup.MinCurrentSetPoint
+                                    End If
+                                End If
+                            Next
+                            ' This runs after the sharing, because the equal split ignores the
+                            ' limit of a box with two connectors.
+                            If CP.Connectors.Count = 2 Then AdjustMaxPowerDuo(CP, False)
+                        Next
+                        For Each CP As ChargePoint In Triphasic.BalancedPoints
+                            For Each Conn As Connector In CP.Connectors
+                                If Conn.IsCharging Then
+                                    If Not Conn.Setup.IsSchuko Then
+                                        Dim Remainsumer As Integer
+                                        If Remain > 0 Then
+                                            Remainsumer = +1
+                                            Remain -= 1
+                                        Else
+                                            Remainsumer = 0
+                                        End If
+                                        If Conn.Setup.MinCurrentSetPoint + Balancy + Remainsumer > Conn.Setup.MaxCurrentSetPoint Then
+                                            Conn.EnergyBucket.RequestedPilotPower(Setup.ConnectedToPhase) = Conn.Setup.MaxCurrentSetPoint
+                                        ElseIf (Conn.Setup.MinCurrentSetPoint + Balancy + Remainsumer) < Conn.Setup.MinCurrentSetPoint Then
+                                            Conn.EnergyBucket.RequestedPilotPower(Setup.ConnectedToPhase) = Conn.Setup.MinCurrentSetPoint
+                                        Else
+                                            Conn.EnergyBucket.RequestedPilotPower(Setup.ConnectedToPhase) = Conn.Setup.MinCurrentSetPoint + Balancy + Remainsumer
+                                        End If
+                                    Else
+                                        Conn.EnergyBucket.RequestedPilotPower(Setup.ConnectedToPhase) = Conn.Setup.MinCurrentSetPoint
+                                    End If
+                                End If
+                            Next
+                            If CP.Connectors.Count = 2 Then AdjustMaxPowerDuo(CP, True)
+                        Next
+                    Case POWER_CHANGE_EVENTS.BUILDING
+                        'bUCLE EN QUE SE APROPIA TODO EL PILOTO REQ AL PILOTO ASIGNADO
+                        Dim BalancingPower As Integer = GrantedPower - BalanceablePower
+                        For Each CP As ChargePoint In Triphasic.BalancedPoints
+                            For Each Conn As Connector In CP.Connectors
+                                If Conn.IsCharging Then
+                                    ' The requested pilot restarts from the granted one, so
+                                    ' shedding starts from what each triphasic charger actually
+                                    ' has.
+                                    Conn.EnergyBucket.RequestedPilotPower(Setup.ConnectedToPhase) = Conn.EnergyBucket.PilotPower
+                                End If
+                            Next
+                        Next
+                        'duelo con pilotos igulaes 
+                        For i As Integer? = GlobalMaxCurrentSetpoint To GlobalMinCurrentSetpoint Step -1
+                            For Each CP As ChargePoint In BalancedPoints
+                                For Each Conn As Connector In CP.Connectors
+                                    If Conn.IsCharging Then
+                                        If Conn.EnergyBucket.PilotPower = CType(i, Single) Then
+                                            If BalancingPower > 0 AndAlso Conn.EnergyBucket.PilotPower > Conn.Setup.MinCurrentSetPoint Then
+                                                Conn.EnergyBucket.PilotPower -= 1
+                                                BalancingPower -= 1
+                                            End If
+                                        End If
+                                    End If
+                                Next
+                            Next
+                            For Each CP As ChargePoint In Triphasic.BalancedPoints
+                                For Each Conn As Connector In CP.Connectors
+                                    If Conn.IsCharging Then
+                                        If Conn.EnergyBucket.RequestedPilotPower(Setup.ConnectedToPhase) = CType(i, Single) Then
+                                            If BalancingPower > 0 AndAlso Conn.EnergyBucket.RequestedPilotPower(Setup.ConnectedToPhase) > Conn.Setup.MinCurrentSetPoint Then
+                                                Conn.EnergyBucket.RequestedPilotPower(Setup.ConnectedToPhase) -= 1
+                                                BalancingPower -= 1
+                                            End If
+                                        End If
+                                    End If
+                                Next
+                            Next
+                        Next
+                        'Como algo vaya mal amasamos hasta que salga
+                        If BalancingPower > 0 Then
+                            For Each CP As ChargePoint In BalancedPoints
+                                For Each Conn As Connector In CP.Connectors
+                                    If Conn.IsCharging Then
+                                        Conn.EnergyBucket.PilotPower = 0
+                                    End If
+                                Next
+                            Next
+                            For Each CP As ChargePoint In Triphasic.BalancedPoints
+                                For Each Conn As Connector In CP.Connectors
+                                    If Conn.IsCharging Then
+                                        Conn.EnergyBucket.RequestedPilotPower(Setup.ConnectedToPhase) = 0
+                                    End If
+                                Next
+                            Next
+                        End If
+                        ' Only this case asks the triphasic balancer to rebalance. For added or
+                        ' removed chargers that request is raised by AddConnector and
+                        ' RemoveConnector.
+                        RaiseEvent OnRequestTriphasicBalance(Me, POWER_CHANGE_EVENTS.BUILDING)
+                    Case POWER_CHANGE_EVENTS.POLLING
+                        Dim RemainingPower As Integer = 0
+                        Dim OnDemandConnsMono As Integer = 0
+                        Dim OnDemandConns As Integer = 0
+                        Dim OnDemandSolarConnsMono As New List(Of Connector)
+                        Dim OnDemandSolarConns As New List(Of Connector)
+                        ' Only a positive spare is carried in. Amps freed in the first pass are
+                        ' added to it.
+                        If BalanceablePower > GrantedPower Then RemainingPower = BalanceablePower - GrantedPower 'Primero estalla sobrante 
+                        For Each CP As ChargePoint In BalancedPoints  'Primera vuelta mono reseteando el Piloto Req 
+                            For Each Conn As Connector In CP.Connectors
+                                If Conn.IsCharging AndAlso Conn.EnergyBucket.State = EnergyBucket.ENERGY_STATES.ON_DEMAND Then
+                                    OnDemandConnsMono += 1
+                                    OnDemandSolarConnsMono.Add(Conn)
+                                End If
+                            Next
+                        Next
+                        For Each CP As ChargePoint In Triphasic.BalancedPoints  'Primera vuelta tri reseteando el Piloto Req 
+                            For Each Conn As Connector In CP.Connectors
+                                If Conn.IsCharging AndAlso Conn.EnergyBucket.State = EnergyBucket.ENERGY_STATES.ON_DEMAND Then
+                                    OnDemandConns += 1
+                                    OnDemandSolarConns.Add(Conn)
+                                End If
+                            Next
+                        Next
+                        For Each CP As ChargePoint In Triphasic.BalancedPoints
+                            For Each Conn As Connector In CP.Connectors
+                                If Conn.IsCharging Then
+                                    Conn.EnergyBucket.RequestedPilotPower(Setup.ConnectedToPhase) = Conn.EnergyBucket.PilotPower
+                                End If
+                            Next
+                        Next
+                        'duelo con pilotos igulaes 
+                        For i As Integer? = GlobalMaxCurrentSetpoint To GlobalMinCurrentSetpoint Step -1
+                            For Each CP As ChargePoint In BalancedPoints
+                                For Each Conn As Connector In CP.Connectors
+                                    If Conn.IsCharging Then
+                                        If Conn.EnergyBucket.PilotPower = CType(i, Single) AndAlso Conn.EnergyBucket.State = EnergyBucket.ENERGY_STATES.ON_EXCESS Then
+                                            If Conn.EnergyBucket.ConsumedPower < Conn.EnergyBucket.PilotPower Then
+                                                If Conn.EnergyBucket.PilotPower > Conn.Setup.MinCurrentSetPoint Then
+                                                    RemainingPower += 1
+                                                    Conn.EnergyBucket.PilotPower -= 1
+                                                End If
+                                            End If
+                                        End If
+                                    End If
+                                Next
+                            Next
+                            For Each CP As ChargePoint In Triphasic.BalancedPoints
+                                For Each Conn As Connector In CP.Connectors
+                                    If Conn.IsCharging Then
+                                        If Conn.EnergyBucket.RequestedPilotPower(Setup.ConnectedToPhase) = CType(i, Single) AndAlso Conn.EnergyBucket.State = EnergyBucket.ENERGY_STATES.ON_EXCESS Then
+                                            If Conn.EnergyBucket.ConsumedPower < Conn.EnergyBucket.RequestedPilotPower(Setup.ConnectedToPhase) Then
+                                                If Conn.EnergyBucket.RequestedPilotPower(Setup.ConnectedToPhase) > Conn.Setup.MinCurrentSetPoint Then
+                                                    RemainingPower += 1
+                                                    Conn.EnergyBucket.RequestedPilotPower(Setup.ConnectedToPhase) -= 1
+                                                End If
+                                            End If
+                                        End If
+                                    End If
+                                Next
+                            Next
+                        Next
+                        'Reconfiguramos Triphasic, que no está tan dominada. En bloques de 5 amperios desperdiciamos 1 amperio, mucho.
+                        For Each Conn As Connector In OnDemandSolarConns
+                            ' This resets ON_DEMAND triphasic requests to the granted pilot before
+                            ' the second pass raises them.
+                            Conn.EnergyBucket.RequestedPilotPower(Setup.ConnectedToPhase) = Conn.EnergyBucket.PilotPower 'Plancha para segunda Vuelta
+                        Next
+                        'Segunda Vuelta aumentando analizando cuello de Botella Monofasica ....
+                        If OnDemandConnsMono + OnDemandConns > 0 And RemainingPower > 0 Then
+                            ' Second pass: ON_DEMAND connectors are raised 1 A per level from the
+                            ' lowest pilot up, so the lowest are raised first. It stops once
+                            ' RemainingPower runs out.
+                            For i As Integer? = GlobalMinCurrentSetpoint To GlobalMaxCurrentSetpoint Step 1
+                                For Each Conn As Connector In OnDemandSolarConnsMono
+                                    If Conn.EnergyBucket.PilotPower = CType(i, Single) Then
+                                        If RemainingPower > 0 Then
+                                            ' The connector is skipped when it and its sibling
+                                            ' already reach the box maximum.
+                                            If Conn.Sibling IsNot Nothing AndAlso Conn.EnergyBucket.PilotPower + Conn.Sibling.EnergyBucket.PilotPower >= Conn.Setup.MaxBoxCurrent Then
+                                                'Siblings que ya alcanzan el máximo comentado
+                                            Else
+                                                ' A connector at its maximum set point is clamped
+                                                ' there and takes no amp from RemainingPower.
+                                                If Conn.EnergyBucket.PilotPower + 1 > Conn.Setup.MaxCurrentSetPoint Then
+                                                    Conn.EnergyBucket.PilotPower = Conn.Setup.MaxCurrentSetPoint
+                                                Else
+                                                    Conn.EnergyBucket.PilotPower += 1
+                                                    RemainingPower -= 1
+                                                End If
+                                            End If
+                                        End If
+                                    End If
+                                Next
+                                For Each Conn As Connector In OnDemandSolarConns
+                                    If Conn.EnergyBucket.RequestedPilotPower(Setup.ConnectedToPhase) = CType(i, Single) Then
+                                        If RemainingPower > 0 Then
+                                            If Conn.Sibling IsNot Nothing AndAlso Conn.EnergyBucket.RequestedPilotPower(Setup.ConnectedToPhase) + Conn.Sibling.EnergyBucket.RequestedPilotPower(Setup.ConnectedToPhase) >= Conn.Setup.MaxBoxCurrent Then
+                                                'Siblings que ya alcanzan el máximo comentado
+                                            Else
+                                                If Conn.EnergyBucket.RequestedPilotPower(Setup.ConnectedToPhase) + 1 > Conn.Setup.MaxCurrentSetPoint Then
+                                                    Conn.EnergyBucket.RequestedPilotPower(Setup.ConnectedToPhase) = Conn.Setup.MaxCurrentSetPoint
+                                                Else
+                                                    Conn.EnergyBucket.RequestedPilotPower(Setup.ConnectedToPhase) += 1
+                                                    RemainingPower -= 1
+                                                End If
+                                            End If
+                                        End If
+                                    End If
+                                Next
+                            Next
+                        End If
+                End Select
+                For Each CP As ChargePoint In BalancedPoints  'Para cada Conector que CARGA lo pongo en ESTABLE
+                    For Each Conn As Connector In CP.Connectors
+                        If Conn.IsCharging Then
+                            Conn.EnergyBucket.UpdateState()
+                        End If
+                    Next
+                Next
+                'Reset Desbloqueo Polling bucle para Triphasic
+                LastCPBalanceablePower = BalanceablePower
+                ' Totals are recomputed with the new pilots before the tokenizer decision and the
+                ' report.
+                Await UpdatePower()
+                'Activar, Pausar o Reanudar el Tokenizer
+                If MustTokenize() Then
+                    If TokensEnabled = False OrElse TokenConditionsHasChanged() Then
+                        StartTokenizer()
+                    Else
+                        ' A share may have given every connector its minimum again: those without a token go back to 0.
+                        TokenizedConnectors.Where(Function(c) Not c.HasToken).ToList().ForEach(Sub(c) c.EnergyBucket.PilotPower = 0)
+                    End If
+                Else
+                    StopTokenizer()
+                End If
+                'Build optimal charging profiles (Only if the link is active, it will try, if the link qe must do anything)
+                If Not [Event] = POWER_CHANGE_EVENTS.CHARGE_POINT_ADDED And Not [Event] = POWER_CHANGE_EVENTS.CHARGE_POINT_REMOVED Then
+                    UpdateProfiles()
+                Else
+                    MustUpdateProfilesSeconds = 5   ' Time for SPL stabilization and better builgings control
+                End If
+                'Update profile removed ccp (it could be retried)
+                If [Event] = POWER_CHANGE_EVENTS.CHARGE_POINT_REMOVED OrElse CurrentRemovedConnector IsNot Nothing Then
+                    UpdateProfileRemovedConnector()
+                End If
+                'Update Unbalanceables and upload again recalculated Unbalanceable current
+                If UnbalanceablesMgr.UnbalanceablePoints.Count > 0 Then
+                    Await UpdatePower()
+                End If
 
-            ' Any balance restarts the polling countdown, in seconds, so frequent events delay
-            ' polling.
-            PollingCycle = BalancerTunning.PollingCycleMinutes * 60
-            GenerateReport()
-            If Common.RTNotifier IsNot Nothing Then Await Common.RTNotifier.PublishBalancer(Me)
-            IsBalancing = False
+                ' Any balance restarts the polling countdown, in seconds, so frequent events delay
+                ' polling.
+                PollingCycle = BalancerTunning.PollingCycleMinutes * 60
+                GenerateReport()
+                If Common.RTNotifier IsNot Nothing Then Await Common.RTNotifier.PublishBalancer(Me)
+                IsBalancing = False
+            Catch ex As Exception
+                ' A failed step must not leave IsBalancing set, or every later balance is dropped.
+                Common.Log.Error($"Balance on {Setup.ConnectedToPhase} failed. Cause: {ex.Message}")
+                IsBalancing = False
+            End Try
         End If
     End Sub
     Private Async Sub Meter_OnTimeOut(Sender As Object)

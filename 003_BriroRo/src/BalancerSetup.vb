@@ -18,15 +18,14 @@ Public Class BalancerSetup
         End Set
     End Property
     ''' <summary>
-    ''' Maps the phase to a connection label. PHASE1 reads the connection of the current
-    ''' installation, not the one in InstallationId, and a connection value of 0 gives
-    ''' MONOPHASIC instead of R.
+    ''' Maps the phase to a connection label. PHASE1 reads the connection of the installation in
+    ''' InstallationId, and a connection value of 0 gives MONOPHASIC instead of R.
     ''' </summary>
     Public ReadOnly Property Name As String
         Get
             Select Case ConnectedToPhase
                 Case IInstallation.PHASES.PHASE1
-                    If CType(InstallationsManager.Installations(InstallationsManager.CurrentInstallation).Setup.Connection, Integer) = 0 Then
+                    If CType(InstallationsManager.Installations(InstallationId).Setup.Connection, Integer) = 0 Then
                         Return IInstallation.CONNECTIONS.MONOPHASIC.ToString
                     Else
                         Return IInstallation.CONNECTIONS.R.ToString

@@ -248,75 +248,81 @@ Public Class BalancerTriphasic : Inherits Balancer
         ' steps below is still running.
         If Not IsBalancing Then
             IsBalancing = True
-            ' Power is refreshed before the phases balance so they see current totals. It is
-            ' computed again after the pilots are set.
-            Await UpdatePower()
-            Select Case [Event]
-                Case Balancer.POWER_CHANGE_EVENTS.CHARGE_POINT, Balancer.POWER_CHANGE_EVENTS.POLLING, Balancer.POWER_CHANGE_EVENTS.SINCHRONIZE, Balancer.POWER_CHANGE_EVENTS.CHARGE_POINT_ADDED, Balancer.POWER_CHANGE_EVENTS.CHARGE_POINT_REMOVED
-                    For Each Bal As BalancerMonophasic In Monophasics
-                        Bal.DoBalance([Event])
-                    Next
-                Case Balancer.POWER_CHANGE_EVENTS.TRIPHASIC
-                    For Each Bal As BalancerMonophasic In Monophasics
-                        ' The requesting phase is skipped, and the other phases rebalance as a
-                        ' poll.
-                        If Not Bal.Equals(CallerBalancer) Then
-                            Bal.DoBalance(Balancer.POWER_CHANGE_EVENTS.POLLING)
-                        End If
-                    Next
-            End Select
             Try
-                For Each point As ChargePoint In BalancedPoints
-                    For Each conn As Connector In point.Connectors
-                        If conn.IsCharging Then
-                            ' Each requester adds its own value, and the connector takes the
-                            ' smallest one, so no requester's limit is exceeded.
-                            conn.EnergyBucket.PilotPower = (conn.EnergyBucket.RequestedPilotPower.Values).Min
-                            conn.EnergyBucket.UpdateState()
-                        End If
-                    Next
-                Next
-            Catch ex As Exception
-            End Try
-            Await UpdatePower()
-
-            For Each Bal As BalancerMonophasic In Monophasics
-                Await Bal.UpdatePower()
-            Next
-
-            If MustTokenize() Then
-                If Not TokensEnabled OrElse TokenConditionsHasChanged() Then
-                    StartTokenizer()
-                Else
-                    ' A share may have given every connector its minimum again: those without a token go back to 0.
-                    TokenizedConnectors.Where(Function(c) Not c.HasToken).ToList().ForEach(Sub(c) c.EnergyBucket.PilotPower = 0)
-                End If
-            Else
-                StopTokenizer()
-            End If
-
-            ' After an add or remove, profiles are not sent at once. A 5-second countdown defers
-            ' them instead.
-            If [Event] = Balancer.POWER_CHANGE_EVENTS.CHARGE_POINT_ADDED Or [Event] = Balancer.POWER_CHANGE_EVENTS.CHARGE_POINT_REMOVED Then
-                MustUpdateProfilesSeconds = 5
-            Else
-                UpdateProfiles()
-            End If
-
-            ' This also runs on later events while a removed connector is still pending.
-            If [Event] = Balancer.POWER_CHANGE_EVENTS.CHARGE_POINT_REMOVED OrElse CurrentRemovedConnector IsNot Nothing Then
-                UpdateProfileRemovedConnector()
-            End If
-
-            If UnbalanceablesMgr.UnbalanceablePoints.Count > 0 Then
+                ' Power is refreshed before the phases balance so they see current totals. It is
+                ' computed again after the pilots are set.
                 Await UpdatePower()
-            End If
+                Select Case [Event]
+                    Case Balancer.POWER_CHANGE_EVENTS.CHARGE_POINT, Balancer.POWER_CHANGE_EVENTS.POLLING, Balancer.POWER_CHANGE_EVENTS.SINCHRONIZE, Balancer.POWER_CHANGE_EVENTS.CHARGE_POINT_ADDED, Balancer.POWER_CHANGE_EVENTS.CHARGE_POINT_REMOVED
+                        For Each Bal As BalancerMonophasic In Monophasics
+                            Bal.DoBalance([Event])
+                        Next
+                    Case Balancer.POWER_CHANGE_EVENTS.TRIPHASIC
+                        For Each Bal As BalancerMonophasic In Monophasics
+                            ' The requesting phase is skipped, and the other phases rebalance as a
+                            ' poll.
+                            If Not Bal.Equals(CallerBalancer) Then
+                                Bal.DoBalance(Balancer.POWER_CHANGE_EVENTS.POLLING)
+                            End If
+                        Next
+                End Select
+                Try
+                    For Each point As ChargePoint In BalancedPoints
+                        For Each conn As Connector In point.Connectors
+                            If conn.IsCharging Then
+                                ' Each requester adds its own value, and the connector takes the
+                                ' smallest one, so no requester's limit is exceeded.
+                                conn.EnergyBucket.PilotPower = (conn.EnergyBucket.RequestedPilotPower.Values).Min
+                                conn.EnergyBucket.UpdateState()
+                            End If
+                        Next
+                    Next
+                Catch ex As Exception
+                End Try
+                Await UpdatePower()
 
-            ' Restarts the polling countdown, counted in seconds.
-            PollingCycle = BalancerTunning.PollingCycleMinutes * 60
-            GenerateReport()
+                For Each Bal As BalancerMonophasic In Monophasics
+                    Await Bal.UpdatePower()
+                Next
 
-            IsBalancing = False
+                If MustTokenize() Then
+                    If Not TokensEnabled OrElse TokenConditionsHasChanged() Then
+                        StartTokenizer()
+                    Else
+                        ' A share may have given every connector its minimum again: those without a token go back to 0.
+                        TokenizedConnectors.Where(Function(c) Not c.HasToken).ToList().ForEach(Sub(c) c.EnergyBucket.PilotPower = 0)
+                    End If
+                Else
+                    StopTokenizer()
+                End If
+
+                ' After an add or remove, profiles are not sent at once. A 5-second countdown defers
+                ' them instead.
+                If [Event] = Balancer.POWER_CHANGE_EVENTS.CHARGE_POINT_ADDED Or [Event] = Balancer.POWER_CHANGE_EVENTS.CHARGE_POINT_REMOVED Then
+                    MustUpdateProfilesSeconds = 5
+                Else
+                    UpdateProfiles()
+                End If
+
+                ' This also runs on later events while a removed connector is still pending.
+                If [Event] = Balancer.POWER_CHANGE_EVENTS.CHARGE_POINT_REMOVED OrElse CurrentRemovedConnector IsNot Nothing Then
+                    UpdateProfileRemovedConnector()
+                End If
+
+                If UnbalanceablesMgr.UnbalanceablePoints.Count > 0 Then
+                    Await UpdatePower()
+                End If
+
+                ' Restarts the polling countdown, counted in seconds.
+                PollingCycle = BalancerTunning.PollingCycleMinutes * 60
+                GenerateReport()
+
+                IsBalancing = False
+            Catch ex As Exception
+                ' A failed step must not leave IsBalancing set, or every later balance is dropped.
+                Common.Log.Error($"Balance on {Setup.ConnectedToPhase} failed. Cause: {ex.Message}")
+                IsBalancing = False
+            End Try
         End If
     End Sub
 

@@ -286,7 +286,10 @@ Public Class EAMultimeter
                     Else
                         ' With only some single-phase meters present, each fresh one updates
                         ' its phase and raises its own event, so one call can raise up to
-                        ' three. Phases without a meter keep their last value.
+                        ' three. Phases without a meter take the building meter's current.
+                        If PartialMeterR Is Nothing Then Phase1.Current = BuildingMeter.Phase1.Current
+                        If PartialMeterS Is Nothing Then Phase2.Current = BuildingMeter.Phase2.Current
+                        If PartialMeterT Is Nothing Then Phase3.Current = BuildingMeter.Phase3.Current
                         If PartialMeterR IsNot Nothing AndAlso PartialMeterRUpdated Then
                             Select Case PartialMeterR.Setup.Type
                                 Case IEnergyAnalyzer.MODELS.ELECTRIC_PARTIAL_BUILDING

@@ -57,13 +57,13 @@ Public Class EnergyBucket
             Return _PilotPower
         End Get
         Set(value As Single)
-            ' The event fires before _PilotPower is assigned, so handlers reading PilotPower still
-            ' see the previous value.
+            ' The event fires after _PilotPower is assigned, so handlers reading PilotPower see
+            ' the new value.
             If _PilotPower <> value Then
                 PublishPilotPower = True
+                _PilotPower = value
                 RaiseEvent OnPilotChanged(Me)
             End If
-            _PilotPower = value
             Me.UpdatePilotTrend()
         End Set
     End Property
@@ -71,9 +71,9 @@ Public Class EnergyBucket
         Set(value)
             If _PilotPower <> value Then
                 PublishPilotPower = True
+                _PilotPower = value
                 RaiseEvent OnPilotChanged(Me)
             End If
-            _PilotPower = value
             ' Aligning LastPilotPower makes the next trend update treat this value as unchanged,
             ' so PilotTrend is left as it was.
             Me.LastPilotPower = _PilotPower

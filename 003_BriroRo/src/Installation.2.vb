@@ -28,7 +28,7 @@ Public Class InstallationsManager
   Public Shared MasterInstallations As New Dictionary(Of Integer, MasterInstallation)
 
   ''' <summary>
-  ''' Load and LoadMaster both set this, so whichever ran last decides it.
+  ''' Load and LoadMaster given an id both set this, so whichever ran last decides it.
   ''' </summary>
   Public Shared CurrentInstallation As Integer
 
@@ -46,7 +46,7 @@ Public Class InstallationsManager
       Installations.Add(installationdb.InstallationId, inst)
     Next
 
-    CurrentInstallation = InstallationId
+    If InstallationId.HasValue Then CurrentInstallation = InstallationId
 
     Log.Info($"{Dbi.Count} Installations Loaded.")
 
@@ -77,7 +77,7 @@ Public Class InstallationsManager
       MasterInstallations.Add(installationdb.InstallationId, inst)
     Next
 
-    CurrentInstallation = InstallationId
+    If InstallationId.HasValue Then CurrentInstallation = InstallationId
 
     Log.Info($"{Dbi.Count} Installations Loaded.")
 

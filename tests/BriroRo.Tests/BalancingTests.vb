@@ -230,4 +230,60 @@ Public Class BalancingTests
         Assert.Equal("A/1=6 B/1=0", Sent(Inst))
     End Sub
 
+    <Fact>
+    Public Sub FractionalBudget_IsNeverOverGranted_ByTheShareOrTheTokenizer()
+        Dim Inst = Site(40, 0, False, "A 1 0 32 R", "B 2 0 32 R")
+        Phase(Inst, IInstallation.PHASES.PHASE1).ForceBuildingPower(28.4)
+        ' 11.6 A: one connector gets 11 A, and two have room for a single minimum of 6 A.
+        StartCharging(Inst, "A")
+        Assert.Equal("11 0", Pilots(Inst))
+        StartCharging(Inst, "B")
+        Assert.Equal("6 0", Pilots(Inst))
+    End Sub
+
+    <Fact>
+    Public Sub ABalanceThatFails_LeavesTheNextOnesRunning()
+        Dim Inst = Site(32, 0, False, "A 1 0 32 R", "T 2 0 32 TRIPHASIC")
+        Dim Reports = {"PHASE1", "TRIPHASIC"}.Select(Function(p) IO.Path.Combine(AppContext.BaseDirectory, $"Report{p}.csv")).ToList()
+        BalancerTunning.GenerateReport = True
+        Try
+            ' The balance reports are held open elsewhere, so writing them fails.
+            Using R As New IO.FileStream(Reports(0), IO.FileMode.Create, IO.FileAccess.Write, IO.FileShare.None),
+                  T As New IO.FileStream(Reports(1), IO.FileMode.Create, IO.FileAccess.Write, IO.FileShare.None)
+                StartCharging(Inst, "A") : StartCharging(Inst, "T")
+            End Using
+        Finally
+            BalancerTunning.GenerateReport = False
+            Reports.ForEach(Sub(f) IO.File.Delete(f))
+        End Try
+        Inst.Balancers(IInstallation.PHASES.TRIPHASIC).ForceCanBalance(True)
+        Assert.Equal("16 16", Pilots(Inst))
+    End Sub
+
+    <Fact>
+    Public Sub EVBuildingMeter_GivesThePhasesWithoutAPartialMeterItsOwnCurrent()
+        Site(40, 0, True, "A 1 0 32 R")
+        Using Db As New puntsContext
+            Db.EnergyAnalyzers.Find(100).Type = "ELECTRIC_BUILDING_EV"
+            Db.EnergyAnalyzers.Add(New EnergyAnalyzers With {.Id = 101, .InstallationId = 1, .Name = "Chargers R", .Type = "ELECTRIC_PARTIAL_EV",
+                .Address = 11, .Protocol = "MODBUS", .PollingInterval = 1000, .Connection = "R"})
+            Db.SaveChanges()
+        End Using
+        Dim Spl As New EAMultimeter
+        Spl.LoadMeters(1)
+        Dim Payload(101) As Byte
+        Payload(30) = CByte(12000 >> 8) : Payload(31) = CByte(12000 And 255) : Payload(34) = CByte(9000 >> 8) : Payload(35) = CByte(9000 And 255)
+        Spl.BuildingMeter.ProcessCard(New CardAnswer With {.Payload = Payload.ToList()})
+        Spl.PartialMeterR.ProcessCard(New CardAnswer With {.Payload = New Byte(101) {}.ToList()})
+        Assert.Equal({12.0F, 9.0F}, {Spl.Phase2.Current, Spl.Phase3.Current})
+    End Sub
+
+    <Fact>
+    Public Sub Load_WithoutAnId_LoadsEveryInstallation()
+        Site(40, 0, False, "A 1 0 32 R")
+        TestDatabase.ForgetInstallations()
+        Assert.True(InstallationsManager.Load())
+        Assert.Equal({1}, InstallationsManager.Installations.Keys)
+    End Sub
+
 End Class
