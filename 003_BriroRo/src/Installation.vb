@@ -30,6 +30,8 @@ Public Class Installation
     Public Shared UpdStart As Nullable(Of Date)
     Public Property StopAndReboot As Boolean
     Private Entries As Integer = 0
+    ' One client for every status post to the master, so its connections are reused.
+    Private Shared ReadOnly MasterClient As New Net.Http.HttpClient()
 
     Public ReadOnly Property GetNameAsFile
         Get
@@ -374,47 +376,48 @@ Public Class Installation
         End If
 
         Try
-            Dim Ping As New Net.NetworkInformation.Ping
-            ' A 500 ms ping must succeed before any HTTP post is tried.
-            If Ping.Send(MasterIp, 500).Status = Net.NetworkInformation.IPStatus.Success Then
-                Dim NPStatus As New MasterSlaveInterface.GalroroStatus
-                NPStatus.TotalPoints = 0
-                NPStatus.Ip = Setup.Ip
-                For Each cp In CPManager.ChargePoints.Values
-                    For Each c In cp.Connectors
-                        NPStatus.TotalPoints += 1
-                        If c.IsCharging Then NPStatus.PointsOnCharge += 1
+            Using Ping As New Net.NetworkInformation.Ping
+                ' A 500 ms ping must succeed before any HTTP post is tried.
+                If Ping.Send(MasterIp, 500).Status = Net.NetworkInformation.IPStatus.Success Then
+                    Dim NPStatus As New MasterSlaveInterface.GalroroStatus
+                    NPStatus.TotalPoints = 0
+                    NPStatus.Ip = Setup.Ip
+                    For Each cp In CPManager.ChargePoints.Values
+                        For Each c In cp.Connectors
+                            NPStatus.TotalPoints += 1
+                            If c.IsCharging Then NPStatus.PointsOnCharge += 1
+                        Next
                     Next
-                Next
-                For Each bal In Balancers.Values
-                    ' Keeps the monophasic balancer whose supplied power is at least the
-                    ' highest seen so far. GrantedPower is the limit minus that phase's
-                    ' building power, e.g. 30 - 12 = 18.
-                    If Not bal.Setup.ConnectedToPhase = IInstallation.PHASES.TRIPHASIC AndAlso bal.RealSuppliedPower >= NPStatus.ConsumedPower Then
-                        NPStatus.MaxPower = Setup.LimitPower
-                        NPStatus.GrantedPower = NPStatus.MaxPower - bal.BuildingPower
-                        NPStatus.ConsumedPower = bal.RealSuppliedPower
-                    End If
-                Next
-                NPStatus.Status = MasterSlaveInterface.GalroroStatus.SLAVE_STATUS.RUNNING
-                Try
-                    Dim Response As MasterSlaveInterface.NPResponse = Await New MasterSlaveInterface.RequestManager().PostJsonAsync(Of MasterSlaveInterface.NPResponse)(New Net.Http.HttpClient(), $"http://{MasterIp}:{MasterPort}/api/galrorostatus", NPStatus, False, "Bearer")
-                    ' A missing response counts as a timeout and raises a user error. A
-                    ' response that is not successful is only logged.
-                    If Response Is Nothing Then
+                    For Each bal In Balancers.Values
+                        ' Keeps the monophasic balancer whose supplied power is at least the
+                        ' highest seen so far. GrantedPower is the limit minus that phase's
+                        ' building power, e.g. 30 - 12 = 18.
+                        If Not bal.Setup.ConnectedToPhase = IInstallation.PHASES.TRIPHASIC AndAlso bal.RealSuppliedPower >= NPStatus.ConsumedPower Then
+                            NPStatus.MaxPower = Setup.LimitPower
+                            NPStatus.GrantedPower = NPStatus.MaxPower - bal.BuildingPower
+                            NPStatus.ConsumedPower = bal.RealSuppliedPower
+                        End If
+                    Next
+                    NPStatus.Status = MasterSlaveInterface.GalroroStatus.SLAVE_STATUS.RUNNING
+                    Try
+                        Dim Response As MasterSlaveInterface.NPResponse = Await New MasterSlaveInterface.RequestManager().PostJsonAsync(Of MasterSlaveInterface.NPResponse)(MasterClient, $"http://{MasterIp}:{MasterPort}/api/galrorostatus", NPStatus, False, "Bearer")
+                        ' A missing response counts as a timeout and raises a user error. A
+                        ' response that is not successful is only logged.
+                        If Response Is Nothing Then
+                            Common.Log.Error($"Timeout on posting status to Master Electron Manager {MasterIp}.")
+                            ErrorsManager.Add(MasterIp, UserError.ERROR_CODES.NO_COMMUNICATION_EMMASTER, UserError.ERROR_LEVELS.ERROR, Nothing)
+                        ElseIf Not Response.Success Then
+                            Common.Log.Error($"Error on posting status to Master Electron Manager {MasterIp}. Cause: {Response.Message}.")
+                        End If
+                    Catch ex As Exception
                         Common.Log.Error($"Timeout on posting status to Master Electron Manager {MasterIp}.")
-                        ErrorsManager.Add(MasterIp, UserError.ERROR_CODES.NO_COMMUNICATION_EMMASTER, UserError.ERROR_LEVELS.ERROR, Nothing)
-                    ElseIf Not Response.Success Then
-                        Common.Log.Error($"Error on posting status to Master Electron Manager {MasterIp}. Cause: {Response.Message}.")
-                    End If
-                Catch ex As Exception
-                    Common.Log.Error($"Timeout on posting status to Master Electron Manager {MasterIp}.")
-                End Try
+                    End Try
 
-            Else
-                Common.Log.Error($"Error accessing master Electron Manager at {MasterIp}")
-                ErrorsManager.Add(MasterIp, UserError.ERROR_CODES.NO_COMMUNICATION_EMMASTER, UserError.ERROR_LEVELS.ERROR, Nothing)
-            End If
+                Else
+                    Common.Log.Error($"Error accessing master Electron Manager at {MasterIp}")
+                    ErrorsManager.Add(MasterIp, UserError.ERROR_CODES.NO_COMMUNICATION_EMMASTER, UserError.ERROR_LEVELS.ERROR, Nothing)
+                End If
+            End Using
         Catch ex As Exception
             Common.Log.Error($"Error accessing master Electron Manager at {MasterIp}")
         End Try

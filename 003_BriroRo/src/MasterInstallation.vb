@@ -38,6 +38,10 @@ Public Class MasterInstallation
         Setup.InstallationId = Inst.InstallationId
         Setup.Name = Inst.Name
         Setup.Power = Inst.Power
+        ' With no limit stored, the limit is the full site power, as for a slave installation.
+        If Inst.LimitPower Is Nothing Then
+            Inst.LimitPower = Inst.Power
+        End If
         Setup.LimitPower = Inst.LimitPower
         Setup.MinFixedPower = Inst.MinFixedPower
         Setup.Connection = [Enum].Parse(GetType(IInstallation.CONNECTIONS), Inst.Connection)

@@ -42,17 +42,18 @@ Public Class SPLMaster
 
     Private Sub SPLDataReceived(Sender As Object, MBPacket As ProtocolModbusTCP.MBPacket)
         ' Each register arrives high byte first, and the low word comes first. For example, bytes
-        ' 00 10 00 01 give p1 = 16, p2 = 1 and Value = 65552.
+        ' 00 10 00 01 give p1 = 16, p2 = 1 and Value = 65552. The value is a signed 32-bit one, so
+        ' FF F9 FF FF gives -7.
         Dim p1 = MBPacket.Data(0) * 256 + MBPacket.Data(1)
         Dim p2 = MBPacket.Data(2) * 256 + MBPacket.Data(3)
-        Value = p2 * 65536 + p1
+        Value = (p2 << 16) Or p1
         [Error] = ""
         ' Triphasic divides Value*1000 by √3·400 (about 692.8), so Value 7 gives 10. Otherwise it
         ' divides by 230, so Value 7 gives 30.
         If Setup.Connection = IInstallation.CONNECTIONS.TRIPHASIC Then
-            BuildingPower = Math.Round(Value * 1000 / (Math.Sqrt(3) * 400.0))
+            BuildingPower = Math.Round(Value * 1000.0 / (Math.Sqrt(3) * 400.0))
         Else
-            BuildingPower = Math.Round(Value * 1000 / (230.0))
+            BuildingPower = Math.Round(Value * 1000.0 / (230.0))
         End If
         ' A good reply clears the error that SPLTimeout registered for this IP.
         ErrorsManager.Clear(Setup.IpAddress, UserError.ERROR_CODES.NO_TCP_ENERGY_ANALYZER)

@@ -95,6 +95,8 @@ INSERT INTO Galroros VALUES " & Slaves)
         Assert.Equal(30, ReadMeter(SPL, {7, 0}))
         ReadMeter(SPL, {0, 1})
         Assert.Equal(65536, SPL.Value)
+        ' A negative reading (power sent back to the grid) is a signed 32-bit value.
+        Assert.Equal(-30, ReadMeter(SPL, {&HFFF9US, &HFFFFUS}))
     End Sub
 
     <Fact>
