@@ -12,6 +12,7 @@ Public Class ErrorsManager
     ''' </summary>
     Public Shared Sub Add(Owner As String, ErrorCode As UserError.ERROR_CODES, Optional Level As UserError.ERROR_LEVELS = UserError.ERROR_LEVELS.ERROR, Optional Parameters As String = Nothing)
 
+        MutErrors.WaitOne()
         Dim ErrorsList As List(Of UserError) = GetList(Owner)
         Dim NewError As UserError
 
@@ -38,6 +39,8 @@ Public Class ErrorsManager
             End If
         Catch ex As Exception
 
+        Finally
+            MutErrors.ReleaseMutex()
         End Try
 
     End Sub
@@ -49,6 +52,7 @@ Public Class ErrorsManager
     ''' </summary>
     Public Shared Sub Clear(Owner As String, ErrorCode As UserError.ERROR_CODES)
 
+        MutErrors.WaitOne()
         Dim ErrorsList As List(Of UserError) = GetList(Owner)
         Dim NewError As UserError
 
@@ -60,6 +64,8 @@ Public Class ErrorsManager
             End If
         Catch ex As Exception
 
+        Finally
+            MutErrors.ReleaseMutex()
         End Try
 
     End Sub
@@ -73,14 +79,19 @@ Public Class ErrorsManager
         Dim ErrorsList As New List(Of UserError)
         Dim SubList As List(Of UserError)
 
-        For Each Owner In OwnersErrors.Keys
-            SubList = OwnersErrors(Owner)
+        MutErrors.WaitOne()
+        Try
+            For Each Owner In OwnersErrors.Keys
+                SubList = OwnersErrors(Owner)
 
-            For Each e In SubList
-                ErrorsList.Add(e)
+                For Each e In SubList
+                    ErrorsList.Add(e)
+                Next
+
             Next
-
-        Next
+        Finally
+            MutErrors.ReleaseMutex()
+        End Try
 
         Return ErrorsList
 

@@ -89,7 +89,7 @@ Public Class StatisticsManager
         End If
         For Each item In List
           ' If a record fails partway, for example because of an unknown BoxId or connector, the
-          ' error is logged and the fields already written stay in the file.
+          ' error is logged and the fields already written stay in the file, ending their line.
           Try
             Writter.Write($"{item.TransactionId};")
             Writter.Write($"{item.BoxId};")
@@ -107,6 +107,7 @@ Public Class StatisticsManager
             End If
           Catch ex As Exception
             Log.Error($"Error exporting record. Is Corrupted. Cause {ex.Message}")
+            Writter.WriteLine()
           End Try
         Next
         Writter.Close()
@@ -152,6 +153,7 @@ Public Class StatisticsManager
             Next
           Catch ex As Exception
             Log.Error($"Error exporting record. Is Corrupted. Cause {ex.Message}")
+            Writter.WriteLine()
           End Try
         Next
         Writter.Close()

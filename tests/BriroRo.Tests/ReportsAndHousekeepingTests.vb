@@ -114,6 +114,20 @@ Public Class ReportsAndHousekeepingTests
     End Sub
 
     <Fact>
+    Public Sub Report_AChargeOfAnUnknownPointKeepsItsOwnLine()
+        Site()
+        Using Db As New puntsContext
+            Db.Transactions.Add(New Transactions With {.TransactionId = 100, .BoxId = "CP009", .Connector = 1, .Tag = "TAG-X", .From = At(-3), .To = At(-3, 60), .Energy = 1000})
+            Db.SaveChanges()
+        End Using
+        Dim File = IO.Path.Combine(Folder, "report.csv")
+        StatisticsManager.GenerateTransactions(File, Now.AddDays(-7), Now)
+        Assert.Equal(Summary(True).Skip(1), IO.File.ReadAllLines(File).Skip(2))
+        StatisticsManager.GenerateDetailedTransactions(File, Now.AddDays(-7), Now)
+        Assert.Equal($"T;101;CP001;1;CP001 left;TAG-A;{At(-2)};{At(-2, 60)};5000;", IO.File.ReadAllLines(File)(2))
+    End Sub
+
+    <Fact>
     Public Sub Report_IsSentBySftpAndNotKeptLocally()
         Dim Inst = Site()
         Inst.ReportPath = IO.Path.Combine(Folder, "reports")
