@@ -132,6 +132,7 @@ Public Class BoardInfo
         Errors.Clear()
         Counters.Clear()
         Sections.Clear()
+        Head.Clear()
         Views.Clear()
     End Sub
     Public Function IsNumeric(ByVal Value As String) As Boolean
@@ -176,8 +177,11 @@ Public Class BoardInfo
         Try
             Do While Not Sr.EndOfStream()
                 Line = Sr.ReadLine()
-                If Line.IndexOf("#") >= 0 Then
-                    Select Case Line(1)
+                ' Empty lines name nothing and are skipped.
+                If Line.Trim.Length = 0 Then Continue Do
+                If Line.StartsWith("#"c) Then
+                    ' A lone '#' has no type letter and leaves the section as it was.
+                    Select Case Line.PadRight(2)(1)
                         Case "I"c
                             CurrentType = TEXT_TYPES.DIGITAL_INPUT
                         Case "O"c

@@ -76,6 +76,8 @@ Implements INotifyPropertyChanged
                     Dim ViewName As String
                     Dim oView As GenIOView = Nothing
                     Dim oSignal As Object
+                    ' Views of a board set earlier are dropped.
+                    Views.Clear()
                     If BoardInfo.Views.Count > 0 Then
                         For Each ViewName In BoardInfo.Views
                             ' An entry starting with '*' opens a new view titled with the rest of
@@ -259,9 +261,10 @@ Implements INotifyPropertyChanged
     Private _ParametersInfo As String
 
     Public Sub ClearStatus()
-        ' These go through the property setters, so they raise change notifications and the error
-        ' log as usual.
-        BoardId = 0
+        ' The board id is cleared directly, as its setter ignores zero, so the next id set, even
+        ' the same one, loads its board again. The rest go through the property setters, so they
+        ' raise change notifications and the error log as usual.
+        _BoardId = 0
         BoardReference = Nothing
         BoardVersion = Nothing
         DigitalInputs.Clear()
