@@ -333,7 +333,8 @@ Public Class SectionDownloadProcess
                 Else
                     'Operazione permessa 
                     UIMessage = (My.Resources.GenIOMsg.SecDownloading)
-                    PacketsRead = 0
+                    ' A resumed download asks for the packets after those already in the file.
+                    PacketsRead = FromPacket
                     ' The file is opened only once the section is allowed, so a refused section
                     ' leaves any existing file as it was.
                     OpenFile()
