@@ -52,8 +52,14 @@ Public Class BridgeDevice
     Private Sub oDev_IncommingData(Data As List(Of Byte)) Handles oDev.IncommingData
         If Client Is Nothing Then Exit Sub
         If Client.Connected = False Then Exit Sub
-        NetWriter.Write(Data.ToArray())
-        UploadedBytes += Data.Count
+        ' The remote side may have dropped the connection since; the write then fails here, on
+        ' the device's receiving thread.
+        Try
+            NetWriter.Write(Data.ToArray())
+            UploadedBytes += Data.Count
+        Catch ex As Exception
+            Globals.Log.Error(ex.Message)
+        End Try
     End Sub
     Public Sub OnServerIncommingData(ByVal Result As System.IAsyncResult)
         Dim NumberBytesReceived As Integer
@@ -82,7 +88,8 @@ Public Class BridgeDevice
     End Sub
     Public Sub Close()
         If Client Is Nothing Then Exit Sub
-        If Client.Connected = False Then Exit Sub
+        ' A connection once opened is closed even after the remote side dropped it.
+        If NetStream Is Nothing Then Exit Sub
         oDev.Close()
         Client.Close()
     End Sub
@@ -95,8 +102,11 @@ Public Class BridgeDevice
             Dim MyTask As Task = Await Task.WhenAny(MyTask1, MyTask2)
             If MyTask.Equals(MyTask2) Then
                 Globals.Log.Error("Timeout Connection")
+                Client.Close()
                 Exit Function
             End If
+            ' A refused connection ends the connect task with its SocketException here.
+            Await MyTask1
             Globals.Log.Info("Socket Connected")
             NetStream = Client.GetStream
             NetWriter = New IO.BinaryWriter(NetStream)
