@@ -18,7 +18,7 @@ Public Class FileSigner
     End Sub
 
     Public Function ValidateSignature(ByVal AppType As String, ByVal CPUType As String, ByVal File As String) As Boolean
-        Dim st As New IO.FileStream(File, IO.FileMode.Open)
+        Dim st As New IO.FileStream(File, IO.FileMode.Open, IO.FileAccess.Read)
         Dim Sr As New IO.BinaryReader(st, Text.Encoding.Default)
         Dim FileVars As New IO.FileInfo(File)
         Dim CheckSum As UInt64

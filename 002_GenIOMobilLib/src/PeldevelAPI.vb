@@ -61,6 +61,8 @@ Public Class PeldevelAPI
 
     Private QCommands As New List(Of COMMANDS)
     Private IsRunningCommand As Boolean = False
+    ' The poll timer and the device answers run on different threads; both change the queue.
+    Private ReadOnly QLock As New Object
     Private PollTimer As Timer
 
     Sub New()
@@ -261,7 +263,9 @@ Public Class PeldevelAPI
         ' Settings are read first. State polls join the queue behind them.
         AddCommand(COMMANDS.GET_SETTINGS)
         PollTimer.Start()
-        NextCommand()
+        SyncLock QLock
+            NextCommand()
+        End SyncLock
     End Sub
 
     Public Sub StopPolling()
@@ -270,29 +274,33 @@ Public Class PeldevelAPI
     End Sub
 
     Public Sub ResetCommands()
-        IsRunningCommand = False
-        QCommands.Clear()
+        SyncLock QLock
+            IsRunningCommand = False
+            QCommands.Clear()
+        End SyncLock
     End Sub
 
     Public Sub AddCommand(ByVal Command As COMMANDS)
         ' Each command kind is queued at most once, so the 1-second poll never stacks GET_STATE
         ' entries.
-        If Not QCommands.Contains(Command) Then
-            QCommands.Add(Command)
-            If PollTimer.Enabled Then
-                If Not IsRunningCommand Then
-                    ' Sends at once only when polling is on, nothing is running and this is the
-                    ' sole entry. Otherwise CommandProcessed starts it later.
-                    If QCommands.Count = 1 Then
-                        NextCommand()
+        SyncLock QLock
+            If Not QCommands.Contains(Command) Then
+                QCommands.Add(Command)
+                If PollTimer.Enabled Then
+                    If Not IsRunningCommand Then
+                        ' Sends at once only when polling is on, nothing is running and this is the
+                        ' sole entry. Otherwise CommandProcessed starts it later.
+                        If QCommands.Count = 1 Then
+                            NextCommand()
+                        End If
                     End If
                 End If
             End If
-        End If
+        End SyncLock
     End Sub
 
     Private Sub NextCommand()
-        ' While disconnected nothing is sent and the queue keeps its entries.
+        ' While disconnected nothing is sent and the queue keeps its entries. Callers hold QLock.
         If IsConnected Then
             If QCommands.Count > 0 Then
                 IsRunningCommand = True
@@ -320,14 +328,16 @@ Public Class PeldevelAPI
     Private Sub CommandProcessed()
         ' Removes the head only if it was sent. An answer arriving after ResetCommands then leaves
         ' newly queued commands in place.
-        If IsRunningCommand Then
-            If QCommands.Count > 0 Then
-                QCommands.Remove(QCommands.Item(0))
-                IsRunningCommand = False
+        SyncLock QLock
+            If IsRunningCommand Then
+                If QCommands.Count > 0 Then
+                    QCommands.Remove(QCommands.Item(0))
+                    IsRunningCommand = False
+                End If
             End If
-        End If
 
-        NextCommand()
+            NextCommand()
+        End SyncLock
     End Sub
 
     Private Sub OnElapsedPolltime(ByVal source As Object, ByVal e As ElapsedEventArgs)

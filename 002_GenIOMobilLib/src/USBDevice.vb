@@ -97,6 +97,8 @@ Public Class USBDevice
         ' retries with them.
         Comm = ComPort
         Me.Bauds = Bauds
+        ' A port still open from an earlier Connect is closed first, so it can be opened again.
+        If IsConnected Then Close()
         ' Each call builds a new SerialPort; WithEvents moves the DataReceived handler onto it.
         oUSBClient = New SerialPort
 
