@@ -242,6 +242,9 @@ Public Class MasterInstallation
 
     End Function
 
+    ' One client for every parameters post to the slaves, so its connections are reused.
+    Private Shared ReadOnly SlavesClient As New HttpClient()
+
     Private Async Function SendParametersToGalroros() As Task(Of Boolean)
 
         Dim reqs As New List(Of Task(Of MasterSlaveInterface.NPResponse))
@@ -253,8 +256,9 @@ Public Class MasterInstallation
                 ' Stations that do not answer a 500 ms ping get an error and no parameters. The
                 ' ping blocks for each station in turn.
                 Dim reply As PingReply = pingSender.Send(np.Setup.Ip, 500)
+                pingSender.Dispose()
                 If reply.Status = IPStatus.Success Then
-                    Dim client As HttpClient = New HttpClient()
+                    Dim client As HttpClient = SlavesClient
                     reqs.Add(mng.PostJsonAsync(Of MasterSlaveInterface.NPResponse)(client, $"http://{np.Setup.Ip}:{np.Setup.Port}/api/galroroparameters", np.Parameters, False, "Bearer"))
                     ' reqSlaves stays index-aligned with reqs so each response maps back to its
                     ' station.
