@@ -113,7 +113,12 @@ Public Class TelnetClient
 
 
     Public Sub OnChannelRead(ar As IAsyncResult)
-        Dim bytes As Integer = Channel.EndReceive(ar)
+        Dim bytes As Integer
+        Try
+            bytes = Channel.EndReceive(ar)
+        Catch ex As Exception                                           'Closed by quit or the poll timer while this receive was pending
+            Return
+        End Try
         If bytes > 0 Then
             Try
                 Dim s As String = Text.Encoding.Default.GetString(Buffer)
@@ -125,11 +130,13 @@ Public Class TelnetClient
                     UICommand = UICommand.Substring(UICommand.IndexOf(Chr(13)) + 1)
                     UIProcess(Command)
                 End While
-                Array.Clear(Buffer, 0, BUFFER_SIZE)
-                Channel.BeginReceive(Buffer, 0, BUFFER_SIZE, SocketFlags.None, AddressOf OnChannelRead, Me)
             Catch ex As Exception
                 Log.Error("Bad Data Received. Decoding aborted")
             End Try
+            If _IsConnected Then                                        'Not after quit, which has closed the socket
+                Array.Clear(Buffer, 0, BUFFER_SIZE)
+                Channel.BeginReceive(Buffer, 0, BUFFER_SIZE, SocketFlags.None, AddressOf OnChannelRead, Me)
+            End If
         Else
             '0 Bytes Received. Close Socket
             [Stop]()
@@ -159,7 +166,10 @@ Public Class TelnetClient
     End Sub
 
     Private Sub OnChannelSent(ar As IAsyncResult)
-        Channel.EndSend(ar)
+        Try
+            Channel.EndSend(ar)
+        Catch ex As Exception                                           'Closed while this send was pending
+        End Try
     End Sub
 
 
@@ -980,8 +990,8 @@ Public Class TelnetClient
                             CurrentCP = 0
                             Threading.Thread.Sleep(800)
                             SendLine($"Package {BMUpdater.Progress} of {BMUpdater.Pages} Sent.")
+                            BMUpdater.UpdState = BaremetalUpdater.UPD_STATE.SEND_FIRMWARE    'Before the page: after the Await, its answer comes in on the card thread
                             SendUdpCard(0, 2, BMUpdater.DataChunk)
-                            BMUpdater.UpdState = BaremetalUpdater.UPD_STATE.SEND_FIRMWARE
                         Else
                             SendNewLine("There are not available charge points to update. Process Finished ")
                             UIState = UI_STATES.WELCOME

@@ -38,15 +38,16 @@ Public Class TelnetServer
   Public Event OnNewClientDisconnected(Sender As TelnetServer, Client As TelnetClient)
 
   Public Sub Start()
+    ' EndPoint must be a literal IP address, because IPAddress.Parse does not resolve
+    ' host names. This runs before the task, so a bad address or a port in use is raised to
+    ' the caller of Start.
+    Dim _EndPoint As IPAddress = IPAddress.Parse(EndPoint)
+    Listener = New TcpListener(_EndPoint, Port)
+    Listener.Start()
+    EndService = False
+    Log.Info($"Telnet Server is Running at {_EndPoint.ToString()}:{Port}...")
     Dim ServerTask As New Task(
       Sub()
-              ' EndPoint must be a literal IP address, because IPAddress.Parse does not resolve
-              ' host names. This runs inside the task, so its exceptions are not raised to the
-              ' caller of Start.
-              Dim _EndPoint As IPAddress = IPAddress.Parse(EndPoint)
-              Listener = New TcpListener(_EndPoint, Port)
-              Listener.Start()
-              Log.Info($"Telnet Server is Running at {_EndPoint.ToString()}:{Port}...")
               ' Only one accept is pending at a time. The loop blocks on EvConnected until
               ' OnAcceptSocket has registered and started the client, then begins the next
               ' accept.
@@ -62,26 +63,32 @@ Public Class TelnetServer
   End Sub
 
   Public Sub [Stop]()
-    For Each Client In Clients
+    EndService = True
+    Listener?.Stop()
+    For Each Client In Clients.ToList()                   'A stopped client removes itself from Clients
       Client.Stop()
     Next
   End Sub
 
   Private Sub OnAcceptSocket(ar As IAsyncResult)
-    Dim AcceptedSocket As Socket = CType(ar.AsyncState, TcpListener).EndAcceptSocket(ar)
+    Try
+      Dim AcceptedSocket As Socket = CType(ar.AsyncState, TcpListener).EndAcceptSocket(ar)
 
-    Dim NewClient As New TelnetClient
-    NewClient.Channel = AcceptedSocket
-    AddHandler NewClient.OnSocketClosed, AddressOf ClientClosed
-    Clients.Add(NewClient)
-    RaiseEvent OnNewClientConnected(Me, NewClient)
+      Dim NewClient As New TelnetClient
+      NewClient.Channel = AcceptedSocket
+      AddHandler NewClient.OnSocketClosed, AddressOf ClientClosed
+      Clients.Add(NewClient)
+      RaiseEvent OnNewClientConnected(Me, NewClient)
 
-    Trace.TraceInformation($"{EndPoint} Connected Clients {Clients.Count}")
-    NewClient.Start()
-
-    ' Set only after the client is added and started, which lets the accept loop post the next
-    ' accept.
-    EvConnected.Set()
+      Trace.TraceInformation($"{EndPoint} Connected Clients {Clients.Count}")
+      NewClient.Start()
+    Catch ex As Exception
+      If Not EndService Then Log.Error($"Telnet client not started. Cause {ex.Message}")
+    Finally
+      ' Set only after the client is added and started, or has failed, which lets the accept
+      ' loop post the next accept (or end after Stop).
+      EvConnected.Set()
+    End Try
   End Sub
 
   Public Sub ClientClosed(Sender As TelnetClient)

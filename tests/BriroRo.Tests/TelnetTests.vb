@@ -154,6 +154,25 @@ INSERT INTO Connectors VALUES ('CP001', 1, 'CP001 left', 'R', 6, 32, 0), ('CP005
     End Sub
 
     <Fact>
+    Public Sub ACommandThatFails_LeavesTheSessionAnswering()
+        Type("2" & vbCrLf)
+        Until("Select Charge Point:")
+        Type("99999999999" & vbCrLf)                        ' numeric, but no Integer
+        Threading.Thread.Sleep(500)
+        Type("1" & vbCrLf)
+        Until("CP-1>>")
+    End Sub
+
+    <Fact>
+    Public Sub Stop_WithAReceivePendingClosesTheSessionAndTheProgramGoesOn()
+        Client.Stop()                                       ' as the server's Stop and the poll timer do
+        Console.ReceiveTimeout = 5000
+        Assert.Equal(0, Console.Receive(New Byte(10) {}))
+        Threading.Thread.Sleep(500)                         ' the aborted receive ends on a pool thread
+        Assert.DoesNotContain(Client, Manager.Subscriptors)
+    End Sub
+
+    <Fact>
     Public Sub StmFlash_PortTheLibraryCannotOpenIsReportedAndTheBoardLinkComesBack()
         ' galroro_f.bin with the trailer Signer checks: DE AD BE EF, length, checksum, 52-byte text
         Dim Body = Enumerable.Range(0, 3000).Select(Function(i) CByte(i * 7 And &HFF)).ToArray()
