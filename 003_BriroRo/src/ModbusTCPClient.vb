@@ -19,6 +19,7 @@ Public Class ModbusTCPClient
     ''' unhooks the old instance.
     ''' </summary>
     Private WithEvents tmrTimeout As Timer
+    Private ReadOnly TimeoutLock As New Object
     Public ReadOnly Property IsConnected As Boolean
         Get
             Return oDev.IsConnected
@@ -68,10 +69,10 @@ Public Class ModbusTCPClient
         ' otherwise.
         If IsConnected Then
             Log.Info($"Modbus: Read Coils {StartAddress},{numInputs}")
-            oDev.Write(oProtocol.ReadCoils(Id, Unit, StartAddress, numInputs))
-            ' Arm the timeout only after the request has been written, so the wait is measured
-            ' from sending.
+            ' Arm the timeout before the request is written, so a reply that comes back while
+            ' the write completes finds it armed and stops it.
             StartTimeout()
+            oDev.Write(oProtocol.ReadCoils(Id, Unit, StartAddress, numInputs))
             Return True
         Else
             Return False
@@ -80,8 +81,8 @@ Public Class ModbusTCPClient
     Public Function ReadInputRegisters(ByVal Id As Integer, ByVal Unit As Byte, ByVal StartAddress As UInt16, ByVal numInputs As UInt16) As Boolean
         If IsConnected Then
             Log.Info($"Modbus: Read Input Registers {StartAddress},{numInputs}")
-            oDev.Write(oProtocol.ReadInputRegisters(Id, Unit, StartAddress, numInputs))
             StartTimeout()
+            oDev.Write(oProtocol.ReadInputRegisters(Id, Unit, StartAddress, numInputs))
             Return True
         Else
             Return False
@@ -90,8 +91,8 @@ Public Class ModbusTCPClient
     Public Function WriteSingleCoils(ByVal Id As Integer, ByVal Unit As Byte, ByVal StartAddress As UInt16, ByVal OnOff As Boolean) As Boolean
         If IsConnected Then
             Log.Info($"Modbus: Write Single Coil {StartAddress},{OnOff}")
-            oDev.Write(oProtocol.WriteSingleCoils(Id, Unit, StartAddress, OnOff))
             StartTimeout()
+            oDev.Write(oProtocol.WriteSingleCoils(Id, Unit, StartAddress, OnOff))
             Return True
         Else
             Return False
@@ -100,15 +101,18 @@ Public Class ModbusTCPClient
     Public Function WriteMultipleCoils(ByVal Id As Integer, ByVal Unit As Byte, ByVal StartAddress As UInt16, ByVal NumBits As UInt16, ByVal Values As Byte()) As Boolean
         If IsConnected Then
             Log.Info($"Modbus: Write Multiple Coils {StartAddress},{NumBits}")
-            oDev.Write(oProtocol.WriteMultipleCoils(Id, Unit, StartAddress, NumBits, Values))
             StartTimeout()
+            oDev.Write(oProtocol.WriteMultipleCoils(Id, Unit, StartAddress, NumBits, Values))
+            Return True
+        Else
+            Return False
         End If
     End Function
     Public Function WriteSingleRegister(ByVal Id As Integer, ByVal Unit As Byte, ByVal StartAddress As UInt16, ByVal Values As Byte()) As Boolean
         If IsConnected Then
             Log.Info($"Modbus: Write Single Register {StartAddress}")
-            oDev.Write(oProtocol.WriteSingleRegister(Id, Unit, StartAddress, Values))
             StartTimeout()
+            oDev.Write(oProtocol.WriteSingleRegister(Id, Unit, StartAddress, Values))
             Return True
         Else
             Return False
@@ -117,8 +121,8 @@ Public Class ModbusTCPClient
     Public Function WriteMultipleRegisters(ByVal Id As Integer, ByVal Unit As Byte, ByVal StartAddress As UInt16, ByVal Values As Byte()) As Boolean
         If IsConnected Then
             Log.Info($"Modbus: Write Multiple Register {StartAddress}")
-            oDev.Write(oProtocol.WriteMultipleRegisters(Id, Unit, StartAddress, Values))
             StartTimeout()
+            oDev.Write(oProtocol.WriteMultipleRegisters(Id, Unit, StartAddress, Values))
             Return True
         Else
             Return False
@@ -131,19 +135,23 @@ Public Class ModbusTCPClient
     ''' request's timeout can raise OnModbusTimeout.
     ''' </summary>
     Public Sub StartTimeout()
-        tmrTimeout = New Timer()
-        tmrTimeout.Interval = TIMEOUT
-        ' One-shot, so a single timeout is reported per request.
-        tmrTimeout.AutoReset = False
-        tmrTimeout.Start()
+        SyncLock TimeoutLock                                            'The timer fires, and replies arrive, on other threads
+            tmrTimeout = New Timer()
+            tmrTimeout.Interval = TIMEOUT
+            ' One-shot, so a single timeout is reported per request.
+            tmrTimeout.AutoReset = False
+            tmrTimeout.Start()
+        End SyncLock
     End Sub
 
     Public Sub StopTimeout()
-        If tmrTimeout IsNot Nothing Then
-            tmrTimeout.Stop()
-            tmrTimeout.Dispose()
-            tmrTimeout = Nothing
-        End If
+        SyncLock TimeoutLock
+            If tmrTimeout IsNot Nothing Then
+                tmrTimeout.Stop()
+                tmrTimeout.Dispose()
+                tmrTimeout = Nothing
+            End If
+        End SyncLock
     End Sub
 
     ''' <summary>
@@ -151,7 +159,10 @@ Public Class ModbusTCPClient
     ''' </summary>
     Private Sub tmrTimeout_Elapsed(sender As Object, e As System.Timers.ElapsedEventArgs) Handles tmrTimeout.Elapsed
         ' Stop before raising, so a late reply cannot stop a timer that has already fired.
-        StopTimeout()
+        SyncLock TimeoutLock
+            If sender IsNot tmrTimeout Then Return                      'Replaced by a newer request's timer, or stopped by a reply
+            StopTimeout()
+        End SyncLock
         RaiseEvent OnModbusTimeout(Me)
     End Sub
 

@@ -132,17 +132,17 @@ Public Class TCPDevice
 
     Public Function Write(ByVal Bytes() As Byte) As Boolean Implements IDevice.Write
 
-        If oTcpClient IsNot Nothing AndAlso oTcpClient.Connected Then
+        Dim Client As TcpClient = oTcpClient                            'ReadCallBack may set the field to Nothing meanwhile
+        If Client IsNot Nothing AndAlso Client.Connected Then
             AsyncOp = ASYNC_OPERATIONS.WRITE
-            oTcpClient.GetStream.BeginWrite(Bytes, 0, Bytes.Length, AddressOf GeneralCallBack, AsyncOp)
+            Client.GetStream.BeginWrite(Bytes, 0, Bytes.Length, AddressOf GeneralCallBack, AsyncOp)
             autoEvent.WaitOne()
             Return True
         Else
             'kepp data until connection stablishs
             ReDim DataOnConnectionStablished(Bytes.Length - 1)
             Array.Copy(Bytes, DataOnConnectionStablished, Bytes.Length)
-            Connect()
-            Return True
+            Return Connect()
         End If
 
     End Function
@@ -199,9 +199,9 @@ Public Class TCPDevice
                     'Start Read
                     oTcpClient.GetStream.BeginRead(SocketBufferIn, 0, SocketBufferIn.Length, AddressOf ReadCallBack, SocketBufferIn)
 
-                    'write Pending Data
+                    'write Pending Data (here, not through Write, whose wait on autoEvent would compete with Connect's)
                     If DataOnConnectionStablished IsNot Nothing Then
-                        Write(DataOnConnectionStablished)
+                        oTcpClient.GetStream.Write(DataOnConnectionStablished, 0, DataOnConnectionStablished.Length)
                         DataOnConnectionStablished = Nothing
                     End If
                     RaiseEvent OnConnectionStablished(Me)
