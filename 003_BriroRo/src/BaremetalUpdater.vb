@@ -174,9 +174,10 @@ Public Class BaremetalUpdater
     ''' ignored. Resets ChkFile and Progress. Returns False on any parse error.
     ''' </summary>
     Public Function LoadProfile() As Boolean
+        Dim reader As IO.StreamReader = Nothing
         Try
             Dim mode As New IO.FileStream(Profile, FileMode.Open)
-            Dim reader As New IO.StreamReader(mode)
+            reader = New IO.StreamReader(mode)
             Dim ls As New List(Of Byte)
             ChkFile = 0
             Progress = 0
@@ -208,6 +209,7 @@ Public Class BaremetalUpdater
             Log.Error("End of loading profile.")
             Return True
         Catch
+            reader?.Close()
             Log.Error("Error on decoding Profile. Uploading Aborted.")
             Return False
         End Try

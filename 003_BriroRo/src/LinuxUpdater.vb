@@ -180,9 +180,9 @@ Public Class LinuxUpdater
 
 
     Function LoadProfile()
+        Dim sr As StreamReader = Nothing
         Try
             Dim IniFile As FileStream = New FileStream(Profile, FileMode.Open)
-            Dim sr As StreamReader
 
             sr = New StreamReader(IniFile)
             While Not sr.EndOfStream
@@ -214,15 +214,16 @@ Public Class LinuxUpdater
             sr.Close()
             Return True
         Catch
+            sr?.Close()
             Common.Log.Error("Error on decoding Profile. Uploading Aborted.")
             Return False
         End Try
     End Function
 
     Function GetFileInfo() As List(Of Byte)
+        Dim sr As StreamReader = Nothing
         Try
             Dim IniFile As FileStream = New FileStream(Profile, FileMode.Open)
-            Dim sr As StreamReader
             sr = New StreamReader(IniFile)
             Dim rawData As List(Of Byte) = New List(Of Byte)
 
@@ -277,6 +278,7 @@ Public Class LinuxUpdater
 
             Return rawData
         Catch ex As Exception
+            sr?.Close()
             Common.Log.Error("Error on decoding Profile. Uploading Aborted.")
             Return Nothing
         End Try
@@ -296,7 +298,7 @@ Public Class LinuxUpdater
         For Ctrl = 0 To DataBlock.Count - 1
             ' ChkFile is a running sum over every byte sent since the first block, not a
             ' per-block sum. The confirmation request reports this cumulative value.
-            ChkFile += DataBlock(Ctrl)
+            ChkFile = CUInt((ChkFile + CULng(DataBlock(Ctrl))) And UInt32.MaxValue)     'Kept modulo 2^32
         Next
 
         rawData.Add(LINUX_UPLOAD)                                           'Command

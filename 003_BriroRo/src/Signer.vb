@@ -72,7 +72,7 @@ Public Class Signer
   End Function
 
   Public Shared Function ValidateSignature(AppType As APP_TYPES, CPUType As ARQUITECTURES, File As String) As ERRORS
-    Dim fs As New FileStream(File, FileMode.Open)
+    Dim fs As New FileStream(File, FileMode.Open, FileAccess.Read)
     Dim reader As New BinaryReader(fs, Encoding.Default)
     Dim info As New FileInfo(File)
     ' Case-insensitive comparison: for STM32F4XX, which maps to ".bin", a ".BIN" file passes.
@@ -91,7 +91,7 @@ Public Class Signer
       While (i <= info.Length - 64 - 1)
         Dim c As UInteger = reader.ReadByte() + Offset
         Dim s As UInteger = i + Tarch
-        Dim t As ULong = c * s
+        Dim t As ULong = CULng(c) * s
         Dim int32t As ULong = t Mod (System.Convert.ToUInt64(UInt32.MaxValue) + 1)
         FileChecksum += int32t
         FileChecksum = FileChecksum Mod (0 + UInt32.MaxValue + 1)
