@@ -62,7 +62,7 @@ Public Class SerialDevice
             Count = Port.BytesToRead
             ReDim Buffer(Count - 1)
             Count = Port.Read(Buffer, 0, Count)
-        Catch ex As Exception When Not Port.IsOpen                      'Closed while this event was on its way
+        Catch ex As Exception When Not Port.IsOpen OrElse TypeOf ex Is InvalidOperationException  'Closed while this event was on its way (IsOpen may still read True during Close)
             Return
         End Try
         RaiseEvent IncommingData(Buffer.Take(Count).ToList())
