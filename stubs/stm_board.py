@@ -701,7 +701,7 @@ class ChargePointSim:
 # ----------------------------------------------------------------------------------------------
 # Meter (CGE300.ProcessCard): answer payload = 2 header bytes + 50 registers (big-endian words);
 # 32-bit values low word first.  Three-phase: V1..V3 regs 0/2/4 (x10), I1..I3 regs 12/14/16 (x1000),
-# P1..P3 regs 18/20/22 (x10); single phase: V reg 0, I reg 2, P reg 4.
+# P1..P3 regs 18/20/22 (x10); single phase: the same registers for phase 1, the others 0.
 # ----------------------------------------------------------------------------------------------
 class MeterSim:
     def __init__(self, key, log):
@@ -720,15 +720,10 @@ class MeterSim:
             value = round(value) & 0xFFFFFFFF
             regs[idx], regs[idx + 1] = value & 0xFFFF, value >> 16
         pw = self.powers()
-        if self.wiring == "1p":
-            put(0, self.v[0] * 10)
-            put(2, self.i[0] * 1000)
-            put(4, pw[0] * 10)
-        else:
-            for k in range(3):
-                put(2 * k, self.v[k] * 10)
-                put(12 + 2 * k, self.i[k] * 1000)
-                put(18 + 2 * k, pw[k] * 10)
+        for k in range(1 if self.wiring == "1p" else 3):
+            put(2 * k, self.v[k] * 10)
+            put(12 + 2 * k, self.i[k] * 1000)
+            put(18 + 2 * k, pw[k] * 10)
         return regs
 
     def register_bytes(self, start=0, words=50):
@@ -744,7 +739,7 @@ class MeterSim:
             lo, hi = struct.unpack_from(">HH", regs, 2 * idx)
             return lo | hi << 16
         if wiring == "1p":
-            return f"V={get(0) / 10:g} I={get(2) / 1000:g} P={get(4) / 10:g}"
+            return f"V={get(0) / 10:g} I={get(12) / 1000:g} P={get(18) / 10:g}"
         return ("V=" + "/".join(f"{get(k) / 10:g}" for k in (0, 2, 4)) + " I=" +
                 "/".join(f"{get(k) / 1000:g}" for k in (12, 14, 16)) + " P=" +
                 "/".join(f"{get(k) / 10:g}" for k in (18, 20, 22)))

@@ -188,7 +188,7 @@ Public Class CGE300 : Implements IEnergyAnalyzer
 
                         End If
 
-                    ' This reads consecutive offsets 2, 6, 10 as voltage, current and power.
+                    ' Phase 1 of the same layout: voltage at 2, current at 26, power at 38.
                     ' Phases 2 and 3 keep their last values.
                     Case IInstallation.CONNECTIONS._1P1N, IInstallation.CONNECTIONS.SINGLE
                         If CardAnswer.Payload.Count = 102 Then
@@ -197,11 +197,11 @@ Public Class CGE300 : Implements IEnergyAnalyzer
                             i = 2
                             Phase1.Voltage = GetUInt32(CardAnswer.Payload.ToArray(), i)
                             Phase1.Voltage /= 10
-                            i += 4
+                            i = 26
 
                             Phase1.Current = GetUInt32(CardAnswer.Payload.ToArray(), i)
                             Phase1.Current /= 1000
-                            i += 4
+                            i = 38
 
                             Phase1.Power = GetUInt32(CardAnswer.Payload.ToArray(), i)
                             Phase1.Power /= 10

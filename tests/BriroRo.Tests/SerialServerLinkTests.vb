@@ -132,6 +132,7 @@ Public Class SerialServerLinkTests
         Assert.Equal(231, Site.SPL.BuildingMeter.Phase2.Voltage)
         Assert.Equal(11, Site.SPL.BuildingMeter.Phase2.Current)
         Assert.Equal(229, Site.SPL.SolarMeter.Phase1.Voltage)
+        Assert.Equal(1145, Site.SPL.SolarMeter.Phase1.Power)
     End Sub
 
     <Fact>
