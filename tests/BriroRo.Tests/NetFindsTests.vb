@@ -47,7 +47,8 @@ Public Class NetFindsTests
         Using Session As New TcpClient("127.0.0.1", Server.Port)
             Session.ReceiveTimeout = 5000
             Dim Reader As New StreamReader(Session.GetStream())
-            Do Until Reader.ReadLine().Contains("Q.- Quit")
+            Session.GetStream().Write(Text.Encoding.ASCII.GetBytes("x" & vbCr))
+            Do Until Reader.ReadLine().Contains("<Unknown Command>")   ' the session has started: its poll timer is set
             Loop
             Server.Stop()
             Reader.ReadToEnd()                                  ' the session's socket is closed
