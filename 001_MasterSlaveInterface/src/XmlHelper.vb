@@ -17,15 +17,13 @@ Public Class XmlHelper
 
     Function XmlReadContent(ByVal objectData As String) As String
 
-        Dim v_result As String
         Dim v_reader As XmlReader
         v_reader = XmlReader.Create(New StringReader(objectData))
         ' Skips the declaration, comments and whitespace so the reader sits on the root
         ' element.
         v_reader.MoveToContent()
         ' Throws if the root holds child elements; only plain text content is returned.
-        v_result = v_reader.ReadElementContentAsString
-        Return v_result
+        Return v_reader.ReadElementContentAsString
 
     End Function
 
