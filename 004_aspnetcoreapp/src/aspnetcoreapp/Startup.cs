@@ -49,7 +49,7 @@ namespace aspnetcoreapp
                 hubOptions.ClientTimeoutInterval = TimeSpan.FromMinutes(60);
             });
             services.AddDbContext<puntsContext>(options =>
-            options.UseSqlite(puntsContext.SqliteConnectionString, null),ServiceLifetime.Scoped,ServiceLifetime.Scoped);
+            options.UseSqlite(puntsContext.SqliteConnectionString));
 
 
 
@@ -77,10 +77,9 @@ namespace aspnetcoreapp
             /// //object 2# inicia
             services.AddCors(options =>
             {
-                options.AddPolicy("CorsPolicy",new Action<CorsPolicyBuilder>
-                (
+                options.AddPolicy("CorsPolicy",
                     builder => builder.AllowAnyOrigin().AllowAnyMethod().AllowAnyHeader()
-                ));
+                );
             });
             //object 2# fin
 
