@@ -37,8 +37,7 @@ Public Class BalancerMonophasic : Inherits Balancer
         AddHandler Clock.OnSecondElapsed, AddressOf OnElapsedSecond
     End Sub
     Public Function GetBuildingPower(ByVal Power As Single) As Single
-        Dim Anwser As Single = Power
-        Return Anwser
+        Return Power
     End Function
     Public Overrides Function AddConnector(ByVal Conn As Connector) As Boolean
         ' The connector starts at its minimum and is marked charging before balancing, so it
@@ -306,12 +305,12 @@ Public Class BalancerMonophasic : Inherits Balancer
     Public Overrides Sub ForceToggleTokenGroup()
         If TokensEnabled Then
             ' Cycle counters are in seconds.
-            TokenToggleCycle = BalancerTunning.TokenCycleMinutes * 60
+            TokenToggleCycle = BalancerTunning.TokenCycleMinutes * MINUTE
             ToggleTokenGroup()
         End If
     End Sub
     Public Overrides Sub ForcePolling()
-        PollingCycle = BalancerTunning.PollingCycleMinutes * 60
+        PollingCycle = BalancerTunning.PollingCycleMinutes * MINUTE
         DoBalance(POWER_CHANGE_EVENTS.POLLING)
     End Sub
     Public Overrides Async Function UpdatePower() As Task(Of Boolean)
@@ -688,7 +687,7 @@ Public Class BalancerMonophasic : Inherits Balancer
                 If Not [Event] = POWER_CHANGE_EVENTS.CHARGE_POINT_ADDED And Not [Event] = POWER_CHANGE_EVENTS.CHARGE_POINT_REMOVED Then
                     UpdateProfiles()
                 Else
-                    MustUpdateProfilesSeconds = 5   ' Time for SPL stabilization and better builgings control
+                    MustUpdateProfilesSeconds = BALANCE_DELAY_ON_INOUT_CHARGER   ' Time for SPL stabilization and better builgings control
                 End If
                 'Update profile removed ccp (it could be retried)
                 If [Event] = POWER_CHANGE_EVENTS.CHARGE_POINT_REMOVED OrElse CurrentRemovedConnector IsNot Nothing Then
@@ -701,7 +700,7 @@ Public Class BalancerMonophasic : Inherits Balancer
 
                 ' Any balance restarts the polling countdown, in seconds, so frequent events delay
                 ' polling.
-                PollingCycle = BalancerTunning.PollingCycleMinutes * 60
+                PollingCycle = BalancerTunning.PollingCycleMinutes * MINUTE
                 GenerateReport()
                 If Common.RTNotifier IsNot Nothing Then Await Common.RTNotifier.PublishBalancer(Me)
                 IsBalancing = False

@@ -299,7 +299,7 @@ Public Class BalancerTriphasic : Inherits Balancer
                 ' After an add or remove, profiles are not sent at once. A 5-second countdown defers
                 ' them instead.
                 If [Event] = Balancer.POWER_CHANGE_EVENTS.CHARGE_POINT_ADDED Or [Event] = Balancer.POWER_CHANGE_EVENTS.CHARGE_POINT_REMOVED Then
-                    MustUpdateProfilesSeconds = 5
+                    MustUpdateProfilesSeconds = BALANCE_DELAY_ON_INOUT_CHARGER
                 Else
                     UpdateProfiles()
                 End If
@@ -314,7 +314,7 @@ Public Class BalancerTriphasic : Inherits Balancer
                 End If
 
                 ' Restarts the polling countdown, counted in seconds.
-                PollingCycle = BalancerTunning.PollingCycleMinutes * 60
+                PollingCycle = BalancerTunning.PollingCycleMinutes * MINUTE
                 GenerateReport()
 
                 IsBalancing = False
