@@ -176,9 +176,8 @@ Public Class BaremetalUpdater
     Public Function LoadProfile() As Boolean
         Dim reader As IO.StreamReader = Nothing
         Try
-            Dim mode As New IO.FileStream(Profile, FileMode.Open)
-            reader = New IO.StreamReader(mode)
-            Dim ls As New List(Of Byte)
+            Dim stream As New IO.FileStream(Profile, FileMode.Open)
+            reader = New IO.StreamReader(stream)
             ChkFile = 0
             Progress = 0
             While Not reader.EndOfStream
@@ -249,10 +248,10 @@ Public Class BaremetalUpdater
         For i As Integer = 0 To DataBlock.Length - 1
             ' The checksum is the plain sum of firmware byte values across all pages. The 0x53
             ' prefix added below is not counted.
-            ChkFile = CType(ChkFile + CType(DataBlock(i), Int32), Int32)
+            ChkFile = ChkFile + CType(DataBlock(i), Int32)
         Next
-        DataChunk = CType(DataBlock.ToList(), List(Of Byte))
-        DataChunk.Insert(0, &H53)
+        DataChunk = DataBlock.ToList()
+        DataChunk.Insert(0, UPD_COMMANDS.BROADCAST_PACKET)
         Progress = CType(Progress + 1, UInt16)
         If Progress = Pages Then
             CloseFirmware()
