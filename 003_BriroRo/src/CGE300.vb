@@ -54,8 +54,6 @@ Public Class CGE300 : Implements IEnergyAnalyzer
     ''' </summary>
     Public Sub New(EASetup As DataStore.Models.EnergyAnalyzers)
 
-        Dim ds As New DataStore.Models.DbStore
-
         Setup = New EnergyAnalyzerSetup With {
             .Id = EASetup.Id,
           .Type = [Enum].Parse(GetType(IEnergyAnalyzer.MODELS), EASetup.Type),
@@ -94,7 +92,7 @@ Public Class CGE300 : Implements IEnergyAnalyzer
 
         ' BitConverter uses host byte order, so on a little-endian host the start address goes low
         ' byte first, followed by the word count.
-        ProfileCard.Payload.AddRange(BitConverter.GetBytes(CType(ModbusBaseAddress, UInt16)))
+        ProfileCard.Payload.AddRange(BitConverter.GetBytes(ModbusBaseAddress))
         ProfileCard.Payload.Add(ModbusWords)
 
         Common.Log.Info($"Generate Profile for Meter {Setup.Name}")
