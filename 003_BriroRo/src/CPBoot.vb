@@ -98,11 +98,11 @@ Public Class CPBoot
       Try
         Dim ext As String = New String(br.ReadChars(64)).Replace(vbNullChar, "")
         Common.Log.Info(String.Format("Ext. Firmware {0}", ext))
-        Dim bar As Byte() = System.Text.Encoding.Default.GetBytes(ext)
+        Dim ExtBytes As Byte() = System.Text.Encoding.Default.GetBytes(ext)
         Dim result As String = ""
 
         ' Control bytes below 32 are dropped.
-        For Each b As Byte In bar
+        For Each b As Byte In ExtBytes
           If b >= 32 Then
             result = result & Chr(b)
           End If

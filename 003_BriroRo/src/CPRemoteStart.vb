@@ -112,7 +112,7 @@ Public Class CPRemoteStart
                 ' non-ASCII characters take more than one byte each. A Nothing IdTag throws
                 ' NullReferenceException. For example, "AB12" becomes its 4 bytes plus 17 zero
                 ' bytes.
-                Writer.Write(System.Text.Encoding.Default.GetBytes(Request.IdTag.PadRight(21, Chr(0))))
+                Writer.Write(System.Text.Encoding.Default.GetBytes(Request.IdTag.PadRight(CPIdTagInfo.TAG_LEN, Chr(0))))
 
             End With
             'content reading on completion

@@ -34,7 +34,7 @@ Public Class CPReserveNow
                 ' IdTag must not be Nothing. Padding counts characters, so the field is 21 bytes
                 ' only when each character encodes to one byte. For example, "AB12" gives 4 bytes
                 ' plus 17 zero bytes.
-                bw.Write(Encoding.Default.GetBytes(Request.IdTag.PadRight(21, Chr(0)))) 'String21
+                bw.Write(Encoding.Default.GetBytes(Request.IdTag.PadRight(CPIdTagInfo.TAG_LEN, Chr(0)))) 'String21
                 bw.Close()
                 Return Buffer.ToArray.ToList
             End Using
