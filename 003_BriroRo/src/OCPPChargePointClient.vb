@@ -321,7 +321,7 @@ Public Class OCPPChargePointClient
                             Cancelled = True
                         End If
                     Catch ex As Exception
-                        Log.Error($"Socket {Socket.State.ToString} Cause:{ex.Message.ToString}")
+                        Log.Error($"Socket {Socket.State.ToString} Cause:{ex.Message}")
                         Cancelled = True
                     End Try
                 Else

@@ -79,7 +79,7 @@ Public Class ProtocolDorrerix
                     ' A length of 0 stands for 256, as Encode sends it.
                     If InLen = 0 Then InLen = 256
                 Case 3 'payload
-                    InCrc = InCrc Xor CByte(ByteTemp)
+                    InCrc = InCrc Xor ByteTemp
                     Payload.Add(ByteTemp)
                     InLen -= 1
                     If InLen = 0 Then
@@ -120,7 +120,7 @@ Public Class ProtocolDorrerix
                     InCrc = 0
                     If InLen = 0 Then State += 1
                 Case 14 'Payload
-                    InCrc = InCrc Xor CByte(ByteTemp)
+                    InCrc = InCrc Xor ByteTemp
                     Payload.Add(ByteTemp)
                     InLen -= 1
                     If InLen = 0 Then State += 1

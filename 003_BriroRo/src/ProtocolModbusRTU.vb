@@ -152,7 +152,7 @@ Public Class ProtocolModbusRTU
             Next
         Next
 
-        Msb = CByte((CUShort(crc >> 8)) And (&HFFUS))
+        Msb = CByte((crc >> 8) And (&HFFUS))
         Lsb = CByte((crc) And (&HFFUS))
 
         Return {Lsb, Msb}
