@@ -133,7 +133,7 @@ Public Class ProtocolModbusRTU
     ''' </summary>
     Private Function CRC16(ByVal data As Byte()) As Byte()
         Dim crc As UShort = &HFFFFUS
-        Dim crc1 As UShort = &HA001US
+        Dim Polynomial As UShort = &HA001US
         Dim shift As Integer = 0
         Dim dat As UShort = 0
         Dim Lsb As Byte = 0
@@ -147,7 +147,7 @@ Public Class ProtocolModbusRTU
                 crc = crc >> 1
 
                 If shift Then
-                    crc = crc Xor crc1
+                    crc = crc Xor Polynomial
                 End If
             Next
         Next
