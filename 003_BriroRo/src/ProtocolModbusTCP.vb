@@ -138,7 +138,7 @@ Public Class ProtocolModbusTCP
         ListUsb.AddRange(Swap(BitConverter.GetBytes(startAddress))) 'DATA ADDRESS = HIGH,LOW
         ' Functions 15 and up carry a quantity and a byte count of NumBytes - 2, so NumBytes must
         ' be at least 2 for them. Functions 5 and 6 put the value straight after the address.
-        If CUShort(Func) >= 15 Then
+        If Func >= FUNCTIONS.WRITE_MULTIPLE_COILS Then
             ListUsb.AddRange(Swap(BitConverter.GetBytes(NumData)))
             ListUsb.Add(NumBytes - 2)
         End If
