@@ -63,7 +63,7 @@ Public Class TelnetClient
 
     Public ReadOnly Property Id As Byte Implements ICardSubscriptor.Id
         Get
-            Return 254
+            Return Card.GALRORO_OWNER
         End Get
     End Property
 
@@ -286,7 +286,7 @@ Public Class TelnetClient
                     Case "4"
                         SendNewLine("Request Firmware Update to STM...")
                         Dim Command2Send As New CardSTMCommand With {
-                            .Owner = 254,
+                            .Owner = Card.GALRORO_OWNER,
                             .TicketId = TicketManager.GetTicket,
                             .Action = CardSTMCommand.ACTIONS.UPLOAD_STM_FIRM,
                             .Payload = New List(Of Byte)
@@ -362,7 +362,7 @@ Public Class TelnetClient
                     Case "1"
                         SendNewLine("Sending Stop STM Monitor...")
                         Dim Command2Send As New CardSTMCommand With {
-                            .Owner = 254,
+                            .Owner = Card.GALRORO_OWNER,
                             .TicketId = TicketManager.GetTicket,
                             .Action = CardSTMCommand.ACTIONS.STOP_MONITOR,
                             .Payload = New List(Of Byte)
@@ -375,7 +375,7 @@ Public Class TelnetClient
                     Case "2"
                         SendNewLine("Sending Start STM Monitor...")
                         Dim Command2Send As New CardSTMCommand With {
-                            .Owner = 254,
+                            .Owner = Card.GALRORO_OWNER,
                             .TicketId = TicketManager.GetTicket,
                             .Action = CardSTMCommand.ACTIONS.START_MONITOR,
                             .Payload = New List(Of Byte)
@@ -388,7 +388,7 @@ Public Class TelnetClient
                     Case "3"
                         SendNewLine("Sending Reset STM...")
                         Dim Command2Send As New CardSTMCommand With {
-                            .Owner = 254,
+                            .Owner = Card.GALRORO_OWNER,
                             .TicketId = TicketManager.GetTicket,
                             .Action = CardSTMCommand.ACTIONS.RESET,
                             .Payload = New List(Of Byte)
@@ -412,7 +412,7 @@ Public Class TelnetClient
                     SendNewLine($"Process Command {Command}")
                     SendLine("")
                     Dim Command2Send As New CardSUICommand With {
-                        .Owner = 254,
+                        .Owner = Card.GALRORO_OWNER,
                         .CPId = SelectedSUIChargePoint.Setup.Id,
                         .TicketId = TicketManager.GetTicket,
                         .Payload = Text.Encoding.Default.GetBytes(Chr(SUI_CMD) & Command).ToList
@@ -637,7 +637,7 @@ Public Class TelnetClient
 
     Public Sub SendUdpCard(CPId As Byte, Channel As Byte, Payload As List(Of Byte))
         Dim UpdCard As New CardUPDCommand() With {
-            .Owner = 254,
+            .Owner = Card.GALRORO_OWNER,
             .CPId = CPId,
             .Channel = Channel,
             .TicketId = TicketManager.GetTicket,

@@ -9,7 +9,7 @@ Public Class WebToSTM
 
   Public ReadOnly Property Id As Byte Implements ICardSubscriptor.Id
     Get
-      Return 254
+      Return Card.GALRORO_OWNER
     End Get
   End Property
 
@@ -42,7 +42,7 @@ Public Class WebToSTM
 
   Public Sub SetDateAndTime(Year As UInt16, Month As UInt16, Day As UInt16, Hour As UInt16, Minute As UInt16, Second As UInt16)
     Dim STMCommand As New CardSTMCommand With {
-      .Owner = 254,
+      .Owner = Card.GALRORO_OWNER,
       .TicketId = TicketManager.GetTicket(),
       .Action = CardSTMCommand.ACTIONS.SET_DATE_TIME,
       .Payload = New List(Of Byte)
