@@ -690,7 +690,7 @@ Public Class TelnetClient
                         SendNewLine("Profile format is not valid. Process Aborted.")
                         UIState = UI_STATES.WELCOME
                     Else
-                        SendUdpCard(0, 0, Payload)
+                        SendUdpCard(BROADCAST_ADDRESS, 0, Payload)
                         LinuxUpdater.UpdState = LinuxUpdater.UPD_STATE.CONFIRM_FINFO
                     End If
 
@@ -710,7 +710,7 @@ Public Class TelnetClient
                     RemovePointsOnError()
                     If PointsToUpdate.Count > 0 Then
                         SendLine("Sending File Data Broadcasting...")
-                        SendUdpCard(0, 0, LinuxUpdater.GetDataBlock)
+                        SendUdpCard(BROADCAST_ADDRESS, 0, LinuxUpdater.GetDataBlock)
                         SendLine($"Package {LinuxUpdater.Progress} of {LinuxUpdater.Pages} Sent.")
                         LinuxUpdater.UpdState = LinuxUpdater.UPD_STATE.CONFIRM_PACKET
                     Else
@@ -731,11 +731,11 @@ Public Class TelnetClient
                     RemovePointsOnError()
                     If PointsToUpdate.Count > 0 Then
                         If Not LinuxUpdater.FirmwareSent Then
-                            SendUdpCard(0, 0, LinuxUpdater.GetDataBlock)
+                            SendUdpCard(BROADCAST_ADDRESS, 0, LinuxUpdater.GetDataBlock)
                             SendLine($"Package {LinuxUpdater.Progress} of {LinuxUpdater.Pages} Sent.")
                             LinuxUpdater.UpdState = LinuxUpdater.UPD_STATE.CONFIRM_PACKET
                         Else
-                            SendUdpCard(0, 0, LinuxUpdater.GetDoFileUpdate)
+                            SendUdpCard(BROADCAST_ADDRESS, 0, LinuxUpdater.GetDoFileUpdate)
                             LinuxUpdater.UpdState = LinuxUpdater.UPD_STATE.FINISHED
                             SendNewLine("<< SUCCESSFULL UPDATED DEVICES LIST>>")
                             For Each Cp As ChargePoint In PointsToUpdate
@@ -854,7 +854,7 @@ Public Class TelnetClient
             Case BaremetalUpdater.UPD_STATE.SEND_FIRMWARE                             'File Will be sent in broadcasting
                 Dim EndData As Boolean = BMUpdater.LoadDataBlock
                 Threading.Thread.Sleep(800)
-                SendUdpCard(0, 2, BMUpdater.DataChunk)
+                SendUdpCard(BROADCAST_ADDRESS, 2, BMUpdater.DataChunk)
                 SendLine($"Package {BMUpdater.Progress} of {BMUpdater.Pages} Sent.")
                 If EndData Then                                             'All blocks has been sent. Validate Checksum
                     SendLine("Data Transferred. Validating Checksum...")
@@ -991,7 +991,7 @@ Public Class TelnetClient
                             Threading.Thread.Sleep(800)
                             SendLine($"Package {BMUpdater.Progress} of {BMUpdater.Pages} Sent.")
                             BMUpdater.UpdState = BaremetalUpdater.UPD_STATE.SEND_FIRMWARE    'Before the page: after the Await, its answer comes in on the card thread
-                            SendUdpCard(0, 2, BMUpdater.DataChunk)
+                            SendUdpCard(BROADCAST_ADDRESS, 2, BMUpdater.DataChunk)
                         Else
                             SendNewLine("There are not available charge points to update. Process Finished ")
                             UIState = UI_STATES.WELCOME
