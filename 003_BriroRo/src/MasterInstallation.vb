@@ -258,8 +258,7 @@ Public Class MasterInstallation
                 Dim reply As PingReply = pingSender.Send(np.Setup.Ip, 500)
                 pingSender.Dispose()
                 If reply.Status = IPStatus.Success Then
-                    Dim client As HttpClient = SlavesClient
-                    reqs.Add(mng.PostJsonAsync(Of MasterSlaveInterface.NPResponse)(client, $"http://{np.Setup.Ip}:{np.Setup.Port}/api/galroroparameters", np.Parameters, False, "Bearer"))
+                    reqs.Add(mng.PostJsonAsync(Of MasterSlaveInterface.NPResponse)(SlavesClient, $"http://{np.Setup.Ip}:{np.Setup.Port}/api/galroroparameters", np.Parameters, False, "Bearer"))
                     ' reqSlaves stays index-aligned with reqs so each response maps back to its
                     ' station.
                     reqSlaves.Add(np)
