@@ -171,7 +171,7 @@ Public Class SerialServerClient
                     End SyncLock
 
                 Case Else
-                    ' An STB_COMMAND card drops every queued card, including the one waiting for
+                    ' An STM_COMMAND card drops every queued card, including the one waiting for
                     ' its ACK.
                     If oProtocol.Payload(0) = Card.CARD_TYPES.STM_COMMAND Then
                         ' Errore nella acquisizione di una carta. Vuol dire che la scheda si è resettata
