@@ -864,7 +864,7 @@ Public Class TelnetClient
 
             Case BaremetalUpdater.UPD_STATE.VALIDATE_CHECKSUM
                 BMUpdater.InfoChecksum = New List(Of Byte)
-                BMUpdater.InfoChecksum.Add(67)
+                BMUpdater.InfoChecksum.Add(BaremetalUpdater.UPD_COMMANDS.READ_CHEKSUM)
                 BMUpdater.InfoChecksum.AddRange(BitConverter.GetBytes(BMUpdater.ChkFile))
                 SendLine($"Send Checksum Packet to Charger: {PointsToUpdate(0).Setup.Address}")
                 SendCommandFirstPoint(BMUpdater.InfoChecksum)
@@ -919,7 +919,7 @@ Public Class TelnetClient
                 End If
 
             Case BaremetalUpdater.UPD_STATE.INIT
-                If SendCommandFirstPoint(Text.Encoding.Default.GetBytes(Chr(15)).ToList) Then  'Send Command Activate UPDATER
+                If SendCommandFirstPoint(Text.Encoding.Default.GetBytes(Chr(BaremetalUpdater.UPD_COMMANDS.SET_TELECARGA)).ToList) Then  'Send Command Activate UPDATER
                     SendLine("Notifying Update Process Start...")
                     BMUpdater.UpdState = BaremetalUpdater.UPD_STATE.NOTIFY_UPDATE
                 Else
@@ -933,7 +933,7 @@ Public Class TelnetClient
                     If Card.IsTimeout OrElse Card.Payload(2) <> 1 Then
                         PointsToRemove.Add(PointsToUpdate(CurrentCP))
                     End If
-                    If Not SendCommandNextPoint(Text.Encoding.Default.GetBytes(Chr(15)).ToList) Then
+                    If Not SendCommandNextPoint(Text.Encoding.Default.GetBytes(Chr(BaremetalUpdater.UPD_COMMANDS.SET_TELECARGA)).ToList) Then
                         RemovePointsOnError()
                         If SendCommandFirstPoint(Text.Encoding.Default.GetBytes("#").ToList) Then  'Verify Firmware Reference 
                             SendLine("Validating Firmware Reference...")
@@ -957,7 +957,7 @@ Public Class TelnetClient
                         RemovePointsOnError()
                         BMUpdater.Firmsize = CInt(New FileInfo(BMUpdater.FileName).Length)
                         BMUpdater.InfoSection = New List(Of Byte)
-                        BMUpdater.InfoSection.Add(84)
+                        BMUpdater.InfoSection.Add(BaremetalUpdater.UPD_COMMANDS.SET_SECTION)
                         BMUpdater.InfoSection.Add(CByte(BMUpdater.Section))
                         BMUpdater.InfoSection.AddRange(BitConverter.GetBytes(BMUpdater.Firmsize))
                         If SendCommandFirstPoint(BMUpdater.InfoSection) Then
