@@ -152,22 +152,22 @@ Public Class ChargePoint
 
     End Function
     Public Function CmdChangeAvailability(ConnectorId As Byte, Type As CPChangeAvailability.ChangeAvailabilityRequest.AVAILABILITY_TYPE) As Boolean
-        Dim CmdChangeAvailability1 As New CPChangeAvailability With {.TicketId = TicketManager.GetTicket()}
-        CmdChangeAvailability1.Request.ConnectorId = ConnectorId
-        CmdChangeAvailability1.Request.Type = Type
-        Log.Info($"Generate {CmdChangeAvailability1.OCPPCommand.ToString()} to Point {Setup.BoxId} with Ticket {CmdChangeAvailability1.TicketId}")
-        AddChargePointTask(CmdChangeAvailability1)
+        Dim AvailabilityCmd As New CPChangeAvailability With {.TicketId = TicketManager.GetTicket()}
+        AvailabilityCmd.Request.ConnectorId = ConnectorId
+        AvailabilityCmd.Request.Type = Type
+        Log.Info($"Generate {AvailabilityCmd.OCPPCommand.ToString()} to Point {Setup.BoxId} with Ticket {AvailabilityCmd.TicketId}")
+        AddChargePointTask(AvailabilityCmd)
         Return True
 
     End Function
 
     Public Function CmdSendLocalList(ListVersion As UInteger, LocalAuthList As CPAuthorizationData, UpdateType As CPSendLocalList.SendLocalListRequest.UPDATE_TYPE) As Boolean
-        Dim CmdSendLocalList1 As New CPSendLocalList With {.TicketId = TicketManager.GetTicket()}
-        CmdSendLocalList1.Request.ListVersion = ListVersion
-        CmdSendLocalList1.Request.LocalAuthorizationList.Add(LocalAuthList)
-        CmdSendLocalList1.Request.UpdateType = UpdateType
-        Log.Info($"Generate {CmdSendLocalList1.OCPPCommand.ToString()} to Point {Setup.BoxId} with Ticket {CmdSendLocalList1.TicketId}")
-        AddChargePointTask(CmdSendLocalList1)
+        Dim LocalListCmd As New CPSendLocalList With {.TicketId = TicketManager.GetTicket()}
+        LocalListCmd.Request.ListVersion = ListVersion
+        LocalListCmd.Request.LocalAuthorizationList.Add(LocalAuthList)
+        LocalListCmd.Request.UpdateType = UpdateType
+        Log.Info($"Generate {LocalListCmd.OCPPCommand.ToString()} to Point {Setup.BoxId} with Ticket {LocalListCmd.TicketId}")
+        AddChargePointTask(LocalListCmd)
         Return True
 
     End Function
@@ -181,31 +181,31 @@ Public Class ChargePoint
 
     End Function
     Public Function CmdRemoteStart(ConnectorId As Byte, IdTag As String, Optional ChargingProfile As CPChargingProfile = Nothing) As Boolean
-        Dim CmdRemoteStart1 As New CPRemoteStart With {.TicketId = TicketManager.GetTicket()}
-        CmdRemoteStart1.Request.ConnectorId = ConnectorId
-        CmdRemoteStart1.Request.IdTag = IdTag
-        CmdRemoteStart1.Request.ChargingProfile = ChargingProfile
-        Log.Info($"Generate {CmdRemoteStart1.OCPPCommand.ToString()} to Point {Setup.BoxId} with Ticket {CmdRemoteStart1.TicketId}")
-        AddChargePointTask(CmdRemoteStart1)
+        Dim RemoteStartCmd As New CPRemoteStart With {.TicketId = TicketManager.GetTicket()}
+        RemoteStartCmd.Request.ConnectorId = ConnectorId
+        RemoteStartCmd.Request.IdTag = IdTag
+        RemoteStartCmd.Request.ChargingProfile = ChargingProfile
+        Log.Info($"Generate {RemoteStartCmd.OCPPCommand.ToString()} to Point {Setup.BoxId} with Ticket {RemoteStartCmd.TicketId}")
+        AddChargePointTask(RemoteStartCmd)
         Return True
     End Function
     Public Function CmdRemoteStop(TransactionId As Integer) As Boolean
-        Dim CmdRemoteStop1 As New CPRemoteStop With {.TicketId = TicketManager.GetTicket()}
-        CmdRemoteStop1.Request.TransactionId = TransactionId
-        Log.Info($"Generate {CmdRemoteStop1.OCPPCommand.ToString()} to Point {Setup.BoxId} with Ticket {CmdRemoteStop1.TicketId}")
-        AddChargePointTask(CmdRemoteStop1)
+        Dim RemoteStopCmd As New CPRemoteStop With {.TicketId = TicketManager.GetTicket()}
+        RemoteStopCmd.Request.TransactionId = TransactionId
+        Log.Info($"Generate {RemoteStopCmd.OCPPCommand.ToString()} to Point {Setup.BoxId} with Ticket {RemoteStopCmd.TicketId}")
+        AddChargePointTask(RemoteStopCmd)
         Return True
     End Function
 
     Public Function CmdReserveNow(ConnectorId As Byte, ExpiryDate As DateTime, IdTag As String, ReservationId As Integer, Optional ParentIdTag As String = Nothing) As Boolean
-        Dim CmdReserveNow1 As New CPReserveNow With {.TicketId = TicketManager.GetTicket()}
-        CmdReserveNow1.Request.ConnectorId = ConnectorId
-        CmdReserveNow1.Request.ExpiryDate = ExpiryDate
-        CmdReserveNow1.Request.IdTag = IdTag
-        CmdReserveNow1.Request.ReservationId = CType(ReservationId, UInteger)
-        CmdReserveNow1.Request.ParentIdTag = ParentIdTag
-        Log.Info($"Generate {CmdReserveNow1.OCPPCommand.ToString()} to Point {Setup.BoxId} with Ticket {CmdReserveNow1.TicketId}")
-        AddChargePointTask(CmdReserveNow1)
+        Dim ReserveCmd As New CPReserveNow With {.TicketId = TicketManager.GetTicket()}
+        ReserveCmd.Request.ConnectorId = ConnectorId
+        ReserveCmd.Request.ExpiryDate = ExpiryDate
+        ReserveCmd.Request.IdTag = IdTag
+        ReserveCmd.Request.ReservationId = CType(ReservationId, UInteger)
+        ReserveCmd.Request.ParentIdTag = ParentIdTag
+        Log.Info($"Generate {ReserveCmd.OCPPCommand.ToString()} to Point {Setup.BoxId} with Ticket {ReserveCmd.TicketId}")
+        AddChargePointTask(ReserveCmd)
         Return True
     End Function
 
@@ -249,7 +249,6 @@ Public Class ChargePoint
     End Function
     Public Function AnsStatusNotification(StatusNotification As CPStatusNotification) As Boolean
         StatusNotification.Response = New CPStatusNotification.StatusNotificationResponse
-        Dim Response = StatusNotification.Response
         Log.Info($"Generate Answer to Event {StatusNotification.OCPPCommand.ToString()} to Point {Setup.BoxId} / {CType(StatusNotification.Request.ConnectorId, ConnectorSetup.PLUG_ID)} with Ticket {StatusNotification.TicketId}")
         AddChargePointTask(StatusNotification)
         Return True
@@ -274,14 +273,12 @@ Public Class ChargePoint
     End Function
     Public Function AnsMeterValues(MeterValues As CPMeterValues) As Boolean
         MeterValues.Response = New CPMeterValues.MeterValuesResponse
-        Dim Response = MeterValues.Response
         Log.Info($"Generate Answer to Event {MeterValues.OCPPCommand.ToString()} to Point {Setup.BoxId} / {CType(MeterValues.Request.ConnectorId, ConnectorSetup.PLUG_ID)} with Ticket {MeterValues.TicketId}")
         AddChargePointTask(MeterValues)
         Return True
     End Function
     Public Function AnsStopTransaction(StopTransaction As CPStopTransaction) As Boolean
         StopTransaction.Response = New CPStopTransaction.StopTransactionResponse
-        Dim Response = StopTransaction.Response
         Log.Info($"Generate Answer to Event {StopTransaction.OCPPCommand.ToString()} to Point {Setup.BoxId} with Ticket {StopTransaction.TicketId}")
         AddChargePointTask(StopTransaction)
         Return True
@@ -295,7 +292,7 @@ Public Class ChargePoint
         Else
             Response.IdTagInfo.Status = CPIdTagInfo.IDTAG_STATUS.Invalid
         End If
-        Response.TransactionId = CInt(TicketManager.GetIdTransaction())
+        Response.TransactionId = TicketManager.GetIdTransaction()
         Log.Info($"Generate to Event Answer {StartTransaction.OCPPCommand.ToString()} to Point {Setup.BoxId} with Ticket {StartTransaction.TicketId}")
         AddChargePointTask(StartTransaction)
         Return True
@@ -375,12 +372,12 @@ Public Class ChargePoint
                 End If
 
                 ChargePointTasks.Add(Cmd)
-                Dim Answer As New CardCommand With {
+                Dim CommandCard As New CardCommand With {
                     .Owner = Setup.Id,
                     .TicketId = Cmd.TicketId,
                     .Payload = Cmd.EncodeBin
                 }
-                SendCard(Answer)
+                SendCard(CommandCard)
                 Log.Trace($"CP {Setup.BoxId} Sends a card command {Cmd.OCPPCommand}")
             End If
             UpdateStateByInternalResponse(Cmd)
@@ -763,7 +760,7 @@ Public Class ChargePoint
                         If Connectors(MetVal.Request.ConnectorId - 1).TransactionId = 0 Then
                             Dim Info = New DbStore().GetTransactionInfo(CUInt(MetVal.Request.TransactionId), Setup.BoxId)
                             If Info IsNot Nothing Then
-                                Connectors(MetVal.Request.ConnectorId - 1).TransactionId = CType(Info.TransactionId, Integer)
+                                Connectors(MetVal.Request.ConnectorId - 1).TransactionId = Info.TransactionId
                                 Connectors(MetVal.Request.ConnectorId - 1).Tag = Info.Tag
                                 Connectors(MetVal.Request.ConnectorId - 1).ChargingFrom = DateTime.Parse(Info.From)
                                 Connectors(MetVal.Request.ConnectorId - 1).ChargingEnd = DateTime.Parse(Info.To)
