@@ -54,15 +54,15 @@ Public Class CardDeviceId
             ' The header is 3 + 36 + 1 + 1 = 41 bytes. A total over 61 (41 + 20) means a 40-byte
             ' name, otherwise 20.
             If Data.Count > 61 Then
-                Dim arr1 As Byte() = New Byte(39) {}
+                Dim NameBytes As Byte() = New Byte(39) {}
                 ' With short input, Read fills fewer bytes and the rest stay zero.
-                br.Read(arr1, 0, 40)
+                br.Read(NameBytes, 0, 40)
                 ' NUL padding is kept in Name, unlike TicketId.
-                Name = System.Text.Encoding.Default.GetString(arr1)
+                Name = System.Text.Encoding.Default.GetString(NameBytes)
             Else
-                Dim arr1 As Byte() = New Byte(19) {}
-                br.Read(arr1, 0, 20)
-                Name = System.Text.Encoding.Default.GetString(arr1)
+                Dim NameBytes As Byte() = New Byte(19) {}
+                br.Read(NameBytes, 0, 20)
+                Name = System.Text.Encoding.Default.GetString(NameBytes)
             End If
             br.Close()
         End Using

@@ -51,7 +51,7 @@ Public Class CardSTMAnswer
             bw.Write(Owner)
             bw.Write(Seq)
             bw.Write(Action)
-            bw.Write(System.Text.Encoding.Default.GetBytes(TicketId.PadRight(36, Chr(0))))
+            bw.Write(System.Text.Encoding.Default.GetBytes(TicketId.PadRight(ENCODING_TICKET_LEN, Chr(0))))
             If Me.IsTimeout Then
                 bw.Write(CByte(1))
             Else
@@ -77,7 +77,7 @@ Public Class CardSTMAnswer
             ' still stored.
             Me.Action = br.ReadByte
 
-            Dim bytes_ticket As Byte() = br.ReadBytes(36)
+            Dim bytes_ticket As Byte() = br.ReadBytes(ENCODING_TICKET_LEN)
 
             Me.TicketId = System.Text.Encoding.Default.GetString(bytes_ticket).Replace(Chr(0), "")
 

@@ -44,7 +44,7 @@ Public Class CardSTMCommand
             ' PadRight counts characters, not bytes, and never truncates. Encoding.Default is
             ' UTF-8 on .NET Core, while decode always reads exactly 36 bytes. The ticket must
             ' encode to at most 36 bytes or the length and payload shift.
-            bw.Write(System.Text.Encoding.Default.GetBytes(TicketId.PadRight(36, Chr(0))))
+            bw.Write(System.Text.Encoding.Default.GetBytes(TicketId.PadRight(ENCODING_TICKET_LEN, Chr(0))))
             ' CUShort throws above 65535, which caps the payload. A null Payload or TicketId
             ' throws before anything is returned.
             bw.Write(CUShort(Payload.Count))
@@ -67,7 +67,7 @@ Public Class CardSTMCommand
             br.ReadByte() 'skip seq
             br.ReadByte() 'Skip action, not used form server counter part
 
-            Dim bytes_ticket As Byte() = br.ReadBytes(36)
+            Dim bytes_ticket As Byte() = br.ReadBytes(ENCODING_TICKET_LEN)
 
             ' Removing every NUL strips the padding, and also any NUL inside the ticket.
             Me.TicketId = System.Text.Encoding.Default.GetString(bytes_ticket).Replace(Chr(0), "")

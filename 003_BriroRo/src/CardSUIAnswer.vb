@@ -25,7 +25,7 @@ Public Class CardSUIAnswer
             bw.Write(Seq)
             ' TicketId must be non-null and encode to at most 36 bytes, or every field after it
             ' shifts.
-            bw.Write(System.Text.Encoding.Default.GetBytes(Me.TicketId.PadRight(36, Chr(0))))
+            bw.Write(System.Text.Encoding.Default.GetBytes(Me.TicketId.PadRight(ENCODING_TICKET_LEN, Chr(0))))
             If Me.IsTimeout Then
                 bw.Write(CByte(1))
             Else
@@ -48,7 +48,7 @@ Public Class CardSUIAnswer
             Me.Owner = br.ReadByte
             br.ReadByte() 'skip seq
 
-            Dim bytes_ticket As Byte() = br.ReadBytes(36)
+            Dim bytes_ticket As Byte() = br.ReadBytes(ENCODING_TICKET_LEN)
 
             Me.TicketId = System.Text.Encoding.Default.GetString(bytes_ticket).Replace(Chr(0), "")
 

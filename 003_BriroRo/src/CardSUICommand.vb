@@ -27,7 +27,7 @@ Public Class CardSUICommand
             bw.Write(CPId)
             ' The ticket must encode to at most 36 bytes. PadRight neither truncates nor counts
             ' bytes, while decode reads exactly 36.
-            bw.Write(System.Text.Encoding.Default.GetBytes(Me.TicketId.PadRight(36, Chr(0))))
+            bw.Write(System.Text.Encoding.Default.GetBytes(Me.TicketId.PadRight(ENCODING_TICKET_LEN, Chr(0))))
             ' A payload over 65535 bytes makes CUShort throw.
             bw.Write(CUShort(Payload.Count))
             bw.Write(Payload.ToArray)
@@ -48,7 +48,7 @@ Public Class CardSUICommand
             ' CPId is skipped, so it keeps whatever value it held before decoding.
             br.ReadByte()
 
-            Dim bytes_ticket As Byte() = br.ReadBytes(36)
+            Dim bytes_ticket As Byte() = br.ReadBytes(ENCODING_TICKET_LEN)
 
             Me.TicketId = System.Text.Encoding.Default.GetString(bytes_ticket).Replace(Chr(0), "")
 

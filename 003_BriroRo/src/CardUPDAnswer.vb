@@ -27,7 +27,7 @@ Public Class CardUPDAnswer
             bw.Write(CPId)
             ' PadRight does not cut a longer ticket, and decode always takes 36 bytes. A longer
             ' ticket therefore misaligns everything after it.
-            bw.Write(System.Text.Encoding.Default.GetBytes(Me.TicketId.PadRight(36, Chr(0))))
+            bw.Write(System.Text.Encoding.Default.GetBytes(Me.TicketId.PadRight(ENCODING_TICKET_LEN, Chr(0))))
             If Me.IsTimeout Then
                 bw.Write(CByte(1))
             Else
@@ -52,7 +52,7 @@ Public Class CardUPDAnswer
             ' Unlike CardSUIAnswer, this frame carries CPId, and decode restores it.
             Me.CPId = br.ReadByte
 
-            Dim bytes_ticket As Byte() = br.ReadBytes(36)
+            Dim bytes_ticket As Byte() = br.ReadBytes(ENCODING_TICKET_LEN)
 
             Me.TicketId = System.Text.Encoding.Default.GetString(bytes_ticket).Replace(Chr(0), "")
 

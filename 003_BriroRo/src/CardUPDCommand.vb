@@ -30,7 +30,7 @@ Public Class CardUPDCommand
             bw.Write(Channel)
             ' The ticket must encode to at most 36 bytes. A longer one is written whole, and
             ' decode would then read its tail as the length.
-            bw.Write(System.Text.Encoding.Default.GetBytes(Me.TicketId.PadRight(36, Chr(0))))
+            bw.Write(System.Text.Encoding.Default.GetBytes(Me.TicketId.PadRight(ENCODING_TICKET_LEN, Chr(0))))
             ' A Payload.Count above 65535 throws in CUShort, and a null Payload throws here.
             bw.Write(CUShort(Payload.Count))
             bw.Write(Payload.ToArray)
@@ -53,7 +53,7 @@ Public Class CardUPDCommand
             br.ReadByte()
             br.ReadByte()
 
-            Dim bytes_ticket As Byte() = br.ReadBytes(36)
+            Dim bytes_ticket As Byte() = br.ReadBytes(ENCODING_TICKET_LEN)
 
             Me.TicketId = System.Text.Encoding.Default.GetString(bytes_ticket).Replace(Chr(0), "")
 
