@@ -187,7 +187,7 @@ Public Class CardsManager
         For Each Subscriptor As ICardSubscriptor In Subscriptors
             ' The subscriber with Id &HFE is skipped here, but Register still sends its profile on
             ' bus channels.
-            If Subscriptor.Id <> &HFE Then SendCard(Subscriptor.GenerateProfileCard)
+            If Subscriptor.Id <> Card.GALRORO_OWNER Then SendCard(Subscriptor.GenerateProfileCard)
         Next
         Return True
     End Function

@@ -77,7 +77,7 @@ Public Class LinuxManager
                                                                        If Payload(0) = Card.CARD_TYPES.STM_ANSWER AndAlso Answer.DecodeBin(Payload) AndAlso Answer.Action = CardSTMAnswer.ACTIONS.UPLOAD_STM_FIRM Then Accepted.Set()
                                                                    End Sub
         AddHandler Manager.Channel.OnCardReceived, OnAnswer
-        Manager.SendCard(New CardSTMCommand With {.Owner = 254, .TicketId = TicketManager.GetTicket, .Action = CardSTMCommand.ACTIONS.UPLOAD_STM_FIRM, .Payload = New List(Of Byte)})
+        Manager.SendCard(New CardSTMCommand With {.Owner = Card.GALRORO_OWNER, .TicketId = TicketManager.GetTicket, .Action = CardSTMCommand.ACTIONS.UPLOAD_STM_FIRM, .Payload = New List(Of Byte)})
         Dim Answered = Accepted.Wait(10000)
         RemoveHandler Manager.Channel.OnCardReceived, OnAnswer
         If Answered Then Threading.Thread.Sleep(4000)
