@@ -149,7 +149,7 @@ Public Class EAMultimeter
                 Case IEnergyAnalyzer.MODELS.ELECTRIC_BUILDING, IEnergyAnalyzer.MODELS.ELECTRIC_BUILDING_EV
                     BuildingMeter = Meter
                 Case Else
-                    Select Case CType(Meter.Setup.Connection, IInstallation.CONNECTIONS)
+                    Select Case Meter.Setup.Connection
                         Case IInstallation.CONNECTIONS.R
                             PartialMeterR = Meter
                         Case IInstallation.CONNECTIONS.S

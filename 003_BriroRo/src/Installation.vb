@@ -213,10 +213,9 @@ Public Class Installation
                 InstallationPolling = 2500
             End If
         End If
-        Dim CpsPollingTime As Integer = InstallationPolling
 
         For Each c In cps
-            c.Setup.PollingInterval = CpsPollingTime
+            c.Setup.PollingInterval = InstallationPolling
         Next
     End Sub
 
