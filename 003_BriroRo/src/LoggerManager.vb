@@ -111,17 +111,15 @@ Public Class LoggerManager
         'delete log file old
 
         If Not Directory.Exists(LogPath) Then Exit Sub
-        Dim swl As String() = Directory.GetFiles(LogPath, "*.log")
+        Dim LogFiles As String() = Directory.GetFiles(LogPath, "*.log")
 
-        Dim ll As New List(Of String)
-
-        For i As Integer = 0 To swl.Count - 1
+        For i As Integer = 0 To LogFiles.Count - 1
             ' Names must begin with a yyyy-MM-dd date; in that format text order equals date
             ' order.
-            Dim fn As String = Left(Path.GetFileName(swl(i)), 10)
+            Dim fn As String = Left(Path.GetFileName(LogFiles(i)), 10)
             ' Files dated exactly at the cutoff are kept.
             If fn < Date.Now.AddDays(-LOGGER_DAYS).ToString("yyyy-MM-dd") Then
-                File.Delete(swl(i))
+                File.Delete(LogFiles(i))
             End If
         Next
 
