@@ -281,7 +281,7 @@ Public Class SectionDownloadProcess
             Case DOWNLOAD_SECTION_STATES.REQUESTING
                 'Invio la richiesta delle informazioni della sezione indicata
                 Dim SizeBytes() As Byte = BitConverter.GetBytes(Me.FileSize)
-                Cmd = New GenIOCommand(&H34, ActiveSection)
+                Cmd = New GenIOCommand(GenIOCommand.SECTIONS_COMMANDS.PRESENTATION_READ, ActiveSection)
                 ' The timer is started before the write, so a reply that arrives at once still
                 ' finds it running and its StopTimeout takes effect.
                 StartTimeout()
@@ -341,7 +341,7 @@ Public Class SectionDownloadProcess
                     ' State changes before the request goes out, so the reply is handled by the
                     ' RECEIVING branch.
                     State = DOWNLOAD_SECTION_STATES.RECEIVING
-                    Cmd = New GenIOCommand(CByte(&H35), ActiveSection, PacketsRead)
+                    Cmd = New GenIOCommand(GenIOCommand.SECTIONS_COMMANDS.TRANSFER_READ, ActiveSection, PacketsRead)
                     StartTimeout()
                     oDevice.Write(GenIOCommandsManager.Instance().DoPackage(Cmd))
 
@@ -362,7 +362,7 @@ Public Class SectionDownloadProcess
                     ' Packet indexes run from 0 to PacketsToRead - 1. The last packet is written
                     ' as received, without checking it against LastPacketSize.
                     If (PacketsRead < InfoSect.PacketsToRead) Then
-                        Cmd = New GenIOCommand(CByte(&H35), ActiveSection, PacketsRead)
+                        Cmd = New GenIOCommand(GenIOCommand.SECTIONS_COMMANDS.TRANSFER_READ, ActiveSection, PacketsRead)
                         StartTimeout()
                         oDevice.Write(GenIOCommandsManager.Instance().DoPackage(Cmd))
                     Else

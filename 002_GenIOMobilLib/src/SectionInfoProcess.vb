@@ -219,7 +219,7 @@ Public Class SectionInfoProcess
     Public Overrides Sub Run()
         Dim Cmd As GenIOCommand = Nothing
         ' One request for section Id. The process ends with the first reply or with a timeout.
-        Cmd = New GenIOCommand(&H33, Id)
+        Cmd = New GenIOCommand(GenIOCommand.SECTIONS_COMMANDS.INFORMATION, Id)
         StartTimeout()
         oDevice.Write(GenIOCommandsManager.Instance.DoPackage(Cmd))
 

@@ -231,7 +231,7 @@ Public Class SectionUploadProcess
                 Payload.AddRange(System.Text.Encoding.Default.GetBytes(IO.Path.GetFileName(FileName)))
                 Payload.Add(0)
 
-                ToTx = New GenIOCommand(180, ActiveSection, Payload.ToArray)
+                ToTx = New GenIOCommand(GenIOCommand.SECTIONS_COMMANDS.PRESENTATION_WRITE, ActiveSection, Payload.ToArray)
 
                 ' The timer starts before the write, so a lost reply ends in IsTimeout.
                 StartTimeout()
@@ -316,7 +316,7 @@ Public Class SectionUploadProcess
                     State = UPLOAD_SECTION_STATES.SENDING
                     ' Packets are read sequentially from the reader, so the packet index and the
                     ' file position advance together. Only an acknowledged packet moves both on.
-                    ToTx = New GenIOCommand(181, ActiveSection, PacketsWritten, Br.ReadBytes(CInt(Tmp)))
+                    ToTx = New GenIOCommand(GenIOCommand.SECTIONS_COMMANDS.TRANSFER_WRITE, ActiveSection, PacketsWritten, Br.ReadBytes(CInt(Tmp)))
                     StartTimeout()
                     Me.oDevice.Write(GenIOCommandsManager.Instance.DoPackage(ToTx))
 
@@ -342,7 +342,7 @@ Public Class SectionUploadProcess
                         Sent += Tmp
 
                         State = UPLOAD_SECTION_STATES.SENDING
-                        ToTx = New GenIOCommand(181, ActiveSection, PacketsWritten, Br.ReadBytes(CInt(Tmp)))
+                        ToTx = New GenIOCommand(GenIOCommand.SECTIONS_COMMANDS.TRANSFER_WRITE, ActiveSection, PacketsWritten, Br.ReadBytes(CInt(Tmp)))
                         StartTimeout()
                         Me.oDevice.Write(GenIOCommandsManager.Instance.DoPackage(ToTx))
                     Else
