@@ -694,7 +694,7 @@ Public Class StatusProcess
             Else
                 If Mode = STATUS_MODE.ONLINE Then
                     If Not StatisticsEnabled Then
-                        Command = New GenIOCommand(CByte(&H54), CByte(&H25))
+                        Command = New GenIOCommand(GenIOCommand.GENIO_COMMANDS.STATUS, GenIOCommand.PARAMETERS.STATUS_ONLINE)
                     Else
                         ' With statistics enabled, the incidence chain takes the place of the
                         ' plain status poll.
@@ -703,7 +703,7 @@ Public Class StatusProcess
                     End If
                 ElseIf Mode = STATUS_MODE.MANUAL Or Mode = STATUS_MODE.AUTOMATIC Then
                     If Not StatisticsEnabled Then
-                        Command = New GenIOCommand(CByte(&H54), CByte(&H1))
+                        Command = New GenIOCommand(GenIOCommand.GENIO_COMMANDS.STATUS, GenIOCommand.PARAMETERS.STATUS_OFFLINE)
                     Else
                         Incidence.RequestIncidences(Incidence.INCIDENCES_ACTIONS.READ)
                         Command = GenIOCommandsManager.Instance().Get()
