@@ -81,7 +81,7 @@ Public Class PeldevelAPI
 
     Public Function GetStatus() As Boolean
         Dim Lst As New List(Of Byte)
-        Lst.Add(&H1)    'Command
+        Lst.Add(COMMANDS.GET_STATE)    'Command
         ' Sends the host clock, with a two-digit year.
         Lst.Add(Date.Now.Year Mod 2000)
         Lst.Add(Date.Now.Month)
@@ -98,14 +98,14 @@ Public Class PeldevelAPI
 
     Public Function ToggleCharging(Mode As MODES) As Boolean
         Dim Lst As New List(Of Byte)
-        Lst.Add(&H2)    'Command
+        Lst.Add(COMMANDS.TOGGLE_CHARGING)    'Command
         Lst.Add(Mode)
         Return APIMgr.SendCommand(Lst)
     End Function
 
     Public Function GetCalendar() As Boolean
         Dim Lst As New List(Of Byte)
-        Lst.Add(&H3)    'Command
+        Lst.Add(COMMANDS.GET_CALENDAR)    'Command
         Return APIMgr.SendCommand(Lst)
     End Function
 
@@ -119,7 +119,7 @@ Public Class PeldevelAPI
 
     Public Function GetSettings() As Boolean
         Dim Lst As New List(Of Byte)
-        Lst.Add(&H5)    'Command
+        Lst.Add(COMMANDS.GET_SETTINGS)    'Command
         Return APIMgr.SendCommand(Lst)
     End Function
 
@@ -135,7 +135,7 @@ Public Class PeldevelAPI
 
     Public Function SendSettings(ByVal Connection As CONNECTION_TYPES, ByVal CompanyPower As Single, ByVal MaxPower As Byte) As Boolean
         Dim Lst As New List(Of Byte)
-        Lst.Add(&H6)    'Command
+        Lst.Add(COMMANDS.SET_SETTINGS)    'Command
         Lst.Add(Connection)
         ' Sent as a four-byte Int32 in thousandths: 3.45 becomes 3450. It must fit in Int32.
         Lst.AddRange(BitConverter.GetBytes( CInt( CompanyPower * 1000)))
@@ -146,7 +146,7 @@ Public Class PeldevelAPI
 
     Public Function SendCalendar(ByVal Calendar As List(Of String)) As Boolean
         Dim Lst As New List(Of Byte)
-        Lst.Add(&H4)    'Command
+        Lst.Add(COMMANDS.SET_CALENDAR)    'Command
         For Each CalDay In Calendar
             Dim UiDay As UInteger = 1
             Dim UnDay As UInteger = 0
