@@ -60,7 +60,7 @@ Public Class APIManager
 #End Region
 
 #Region "Timeout"
-    Public Sub StartTimeout(Optional TimeoutInterval As Integer = 1000)
+    Public Sub StartTimeout(Optional TimeoutInterval As Integer = DEFAULT_TO)
         tmrTimeout.Interval = TimeoutInterval
         ' Without AutoReset, OnTimeout fires once for each start.
         tmrTimeout.AutoReset = False
