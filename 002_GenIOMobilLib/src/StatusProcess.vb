@@ -446,13 +446,13 @@ Public Class StatusProcess
                 index += 1
                 ' Analog values are 16-bit with the high byte first, unlike counters. For example,
                 ' 0x01 then 0x2C gives 300.
-                AInput.Value = CType(((CType(Data(bytebuffer), UShort) << 8) + Data(bytebuffer + 1)), UShort)
+                AInput.Value = (CType(Data(bytebuffer), UShort) << 8) + Data(bytebuffer + 1)
                 bytebuffer += 2
             Next
             index = 0
             For Each AOutput As AnalogOutput In .AnalogOutputs
                 index += 1
-                AOutput.Value = CType(((CType(Data(bytebuffer), UShort) << 8) + Data(bytebuffer + 1)), UShort)
+                AOutput.Value = (CType(Data(bytebuffer), UShort) << 8) + Data(bytebuffer + 1)
                 bytebuffer += 2
             Next
 
@@ -460,7 +460,7 @@ Public Class StatusProcess
             ' skipped in any case.
             If Data(5) = 0 Then
                 If oDevice.BoardId = 0 Then
-                    oDevice.BoardId = CType(((CType(Data(bytebuffer), UShort) << 8) + Data(bytebuffer + 1)), UShort)
+                    oDevice.BoardId = (CType(Data(bytebuffer), UShort) << 8) + Data(bytebuffer + 1)
                 End If
                 bytebuffer += 2
             End If
