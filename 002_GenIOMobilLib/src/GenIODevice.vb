@@ -379,17 +379,17 @@ Implements INotifyPropertyChanged
         If Signal IsNot Nothing Then
             Return Signal
         End If
-        Dim Signald0 As DigitalOutput = DigitalOutputs.FirstOrDefault(Function(x) x.Name = SignalName)
-        If Signald0 IsNot Nothing Then
-            Return Signald0
+        Dim SignalDO As DigitalOutput = DigitalOutputs.FirstOrDefault(Function(x) x.Name = SignalName)
+        If SignalDO IsNot Nothing Then
+            Return SignalDO
         End If
-        Dim Signala0 As AnalogInput = AnalogInputs.FirstOrDefault(Function(x) x.Name = SignalName)
-        If Signala0 IsNot Nothing Then
-            Return Signala0
+        Dim SignalAI As AnalogInput = AnalogInputs.FirstOrDefault(Function(x) x.Name = SignalName)
+        If SignalAI IsNot Nothing Then
+            Return SignalAI
         End If
-        Dim Signalao As AnalogOutput = AnalogOutputs.FirstOrDefault(Function(x) x.Name = SignalName)
-        If Signalao IsNot Nothing Then
-            Return Signalao
+        Dim SignalAO As AnalogOutput = AnalogOutputs.FirstOrDefault(Function(x) x.Name = SignalName)
+        If SignalAO IsNot Nothing Then
+            Return SignalAO
         End If
         Return Nothing
     End Function
