@@ -97,16 +97,16 @@ Public Class BridgeDevice
         Try
 
             Client = New TcpClient
-            Dim MyTask1 As Task = Client.ConnectAsync(Ip, Port)
-            Dim MyTask2 As Task = Task.Delay(1000)
-            Dim MyTask As Task = Await Task.WhenAny(MyTask1, MyTask2)
-            If MyTask.Equals(MyTask2) Then
+            Dim ConnectTask As Task = Client.ConnectAsync(Ip, Port)
+            Dim DelayTask As Task = Task.Delay(1000)
+            Dim FirstDone As Task = Await Task.WhenAny(ConnectTask, DelayTask)
+            If FirstDone.Equals(DelayTask) Then
                 Globals.Log.Error("Timeout Connection")
                 Client.Close()
                 Exit Function
             End If
             ' A refused connection ends the connect task with its SocketException here.
-            Await MyTask1
+            Await ConnectTask
             Globals.Log.Info("Socket Connected")
             NetStream = Client.GetStream
             NetWriter = New IO.BinaryWriter(NetStream)
