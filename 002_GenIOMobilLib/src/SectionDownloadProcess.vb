@@ -296,7 +296,7 @@ Public Class SectionDownloadProcess
 
     Private Sub oDevice_IncommingData(Sender As Object, Data As List(Of Byte)) Handles oDevice.IncommingData
         Static Cmd As GenIOCommand = Nothing
-        Dim Xid As UInt16
+        Dim PacketLength As UInt16
         ' Any reply cancels the pending timeout. Each following request starts a new one.
         StopTimeout()
         Select Case State
@@ -320,7 +320,7 @@ Public Class SectionDownloadProcess
                     If (.LastPacketSize > 0) Then .PacketsToRead += 1
                     MaxProgress = .PacketsToRead
                     Progress = 0
-                    Xid = InfoSect.PacketSize
+                    PacketLength = InfoSect.PacketSize
                 End With
                 ' Any nonzero byte at index 2 converts to True.
                 If Not InfoSect.Enabled Then

@@ -249,7 +249,7 @@ Public Class SectionUploadProcess
 
     Private Sub oDevice_IncommingData(Sender As Object, Data As List(Of Byte)) Handles oDevice.IncommingData
 
-        Dim Tmp As UInt16
+        Dim PacketLength As UInt16
         ' Static keeps the last packet command across replies so a rejected packet can be resent
         ' as is.
         Static ToTx As GenIOCommand = Nothing
@@ -286,7 +286,7 @@ Public Class SectionUploadProcess
                 Sent = 0
 
 
-                Tmp = InfoSect.PacketSize
+                PacketLength = InfoSect.PacketSize
 
                 If InfoSect.Enabled = False Then
                     Log.Error(GenIOMsg.LogSecUpErrorWrite)
@@ -307,16 +307,16 @@ Public Class SectionUploadProcess
                     ' When the whole file fits in one packet, the first packet is already the
                     ' short last one.
                     If PacketsWritten = InfoSect.PacketsToWrite - 1 And (InfoSect.LastPacketSize <> 0) Then
-                        Tmp = InfoSect.LastPacketSize
+                        PacketLength = InfoSect.LastPacketSize
                     End If
 
                     ' Sent counts bytes, not packets.
-                    Sent += Tmp
+                    Sent += PacketLength
 
                     State = UPLOAD_SECTION_STATES.SENDING
                     ' Packets are read sequentially from the reader, so the packet index and the
                     ' file position advance together. Only an acknowledged packet moves both on.
-                    ToTx = New GenIOCommand(GenIOCommand.SECTIONS_COMMANDS.TRANSFER_WRITE, ActiveSection, PacketsWritten, Br.ReadBytes(CInt(Tmp)))
+                    ToTx = New GenIOCommand(GenIOCommand.SECTIONS_COMMANDS.TRANSFER_WRITE, ActiveSection, PacketsWritten, Br.ReadBytes(CInt(PacketLength)))
                     StartTimeout()
                     Me.oDevice.Write(GenIOCommandsManager.Instance.DoPackage(ToTx))
 
@@ -334,15 +334,15 @@ Public Class SectionUploadProcess
 
                     If PacketsWritten < InfoSect.PacketsToWrite Then
 
-                        Tmp = InfoSect.PacketSize
+                        PacketLength = InfoSect.PacketSize
 
                         If PacketsWritten = InfoSect.PacketsToWrite - 1 And (InfoSect.LastPacketSize <> 0) Then
-                            Tmp = InfoSect.LastPacketSize
+                            PacketLength = InfoSect.LastPacketSize
                         End If
-                        Sent += Tmp
+                        Sent += PacketLength
 
                         State = UPLOAD_SECTION_STATES.SENDING
-                        ToTx = New GenIOCommand(GenIOCommand.SECTIONS_COMMANDS.TRANSFER_WRITE, ActiveSection, PacketsWritten, Br.ReadBytes(CInt(Tmp)))
+                        ToTx = New GenIOCommand(GenIOCommand.SECTIONS_COMMANDS.TRANSFER_WRITE, ActiveSection, PacketsWritten, Br.ReadBytes(CInt(PacketLength)))
                         StartTimeout()
                         Me.oDevice.Write(GenIOCommandsManager.Instance.DoPackage(ToTx))
                     Else
