@@ -224,7 +224,7 @@ Public Class StatusProcess
                             ' pass.
                             Dim NewSize As Integer = Data(1) ' Num Errores
                             With oDevice
-                                Dim index2 As Integer = index
+                                Dim SlotsStart As Integer = index
                                 Dim Size As Integer = NewSize
                                 NewSize = 0
                                 For i As Integer = 0 To Size - 1
@@ -239,7 +239,7 @@ Public Class StatusProcess
                                     Next
                                 End If
                                 If NewSize > 0 Then ' Si solo retorno el cabecero no leo los datos
-                                    index = index2
+                                    index = SlotsStart
                                     Dim j As Integer = 0
                                     For i As Integer = 0 To Size - 1
                                         If BitConverter.ToInt16(Data.ToArray(), index + i * 2) > 0 Then
@@ -593,11 +593,11 @@ Public Class StatusProcess
                         OutOnTest += 1
                         ' The next output goes on after 500 ms on another thread. The lambda reads
                         ' the OutOnTest field when it runs.
-                        Dim Task1 As New Task(Sub()
-                                                  Threading.Thread.Sleep(500)
-                                                  oDevice.DigitalOutputs(OutOnTest).DoOn()
-                                              End Sub)
-                        Task1.Start()
+                        Dim NextOnTask As New Task(Sub()
+                                                       Threading.Thread.Sleep(500)
+                                                       oDevice.DigitalOutputs(OutOnTest).DoOn()
+                                                   End Sub)
+                        NextOnTask.Start()
                     End If
                 End If
             Case AUTOTEST_STAGES.ACTIONS
