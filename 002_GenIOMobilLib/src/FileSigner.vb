@@ -29,8 +29,8 @@ Public Class FileSigner
             CheckSum = CULng(OffsetApp(Array.IndexOf(Of String)(AppTypes, AppType)))
             OffsetPosition = dicArchitectures(CPUType)
             For i As Long = 0 To FileVars.Length - 64 - 1
-                Dim variable As Byte = Sr.ReadByte()
-                Dim X As UInt32 = Convert.ToUInt32((CULng(variable) + Increment))
+                Dim FileByte As Byte = Sr.ReadByte()
+                Dim X As UInt32 = Convert.ToUInt32((CULng(FileByte) + Increment))
                 Dim Y As UInt32 = Convert.ToUInt32((CULng(i) + OffsetPosition))
                 CheckSum = Convert.ToUInt64((CheckSum + (X * Y Mod 4294967296)))
                 CheckSum = Convert.ToUInt64((CheckSum Mod 4294967296))
