@@ -113,7 +113,7 @@ Module Program
         Dim proc As New StatusProcess(Dev) With {.Mode = StatusProcess.STATUS_MODE.ONLINE}
         Dim q = Replies(Dev)
         proc.Start()
-        If Not WaitFor(q, &H54) Then Return Fail("no status reply")
+        If Not WaitFor(q, GenIOCommand.GENIO_COMMANDS.STATUS) Then Return Fail("no status reply")
         PrintStatus(Dev)
         If Output < 1 OrElse Output > Dev.DigitalOutputs.Count Then Return Fail("the board has outputs 1 to " & Dev.DigitalOutputs.Count)
         Dim o = Dev.DigitalOutputs(Output - 1)
@@ -121,7 +121,7 @@ Module Program
         Console.WriteLine("switching {0} {1}", o.Name, If(turnOn, "on", "off"))
         ' As a bound button would: the command goes out ahead of the next poll.
         If turnOn Then o.OutputOn.Execute(Nothing) Else o.OutputOff.Execute(Nothing)
-        If Not (WaitFor(q, If(turnOn, &H53, &H73)) AndAlso WaitFor(q, &H54)) Then Return Fail("no poll after switching")
+        If Not (WaitFor(q, If(turnOn, GenIOCommand.GENIO_COMMANDS.OUTPUT_ON, GenIOCommand.GENIO_COMMANDS.OUTPUT_OFF)) AndAlso WaitFor(q, GenIOCommand.GENIO_COMMANDS.STATUS)) Then Return Fail("no poll after switching")
         PrintStatus(Dev)
         Return If(StopStatus(proc), 0, Fail("the status process did not end"))
     End Function
@@ -133,9 +133,9 @@ Module Program
         proc.Start()
         ' The first status reply gives the board and its description; statistics then take the
         ' place of the status poll: fault records, faults per code, counters, and round again.
-        If Not WaitFor(q, &H54) Then Return Fail("no status reply")
+        If Not WaitFor(q, GenIOCommand.GENIO_COMMANDS.STATUS) Then Return Fail("no status reply")
         proc.StatisticsEnabled = True
-        Dim gotCounters = WaitFor(q, &H43)
+        Dim gotCounters = WaitFor(q, GenIOCommand.GENIO_COMMANDS.CONTADORES)
         If Not StopStatus(proc) Then Return Fail("the status process did not end")
         If Not gotCounters Then Return Fail("no counters reply")
         Console.WriteLine(Dev.DataTimeStamp)
@@ -248,7 +248,7 @@ Module Program
             If relay.ID Is Nothing Then Return Fail("the peer did not name the board")
             Dim request As New ProtocolDorrerix
             request.SetAddress(250)
-            peer.Send(request.Encode(New List(Of Byte) From {&H54, &H25}))
+            peer.Send(request.Encode(New List(Of Byte) From {GenIOCommand.GENIO_COMMANDS.STATUS, GenIOCommand.PARAMETERS.STATUS_ONLINE}))
             Dim reply = peer.ReadFrame(WaitMs)
             If reply Is Nothing Then Return Fail("no reply through the bridge")
             Console.WriteLine("bridge for board {0}: the peer got {1}", relay.ID, BitConverter.ToString(reply.ToArray()))
