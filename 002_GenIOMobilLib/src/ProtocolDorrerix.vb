@@ -95,22 +95,22 @@ Public Class ProtocolDorrerix
                         Exit Select
 
                     Case 10
-                        InAddress = CUShort((d And &HFFUS) << 8)
+                        InAddress = (d And &HFFUS) << 8
                         State += 1
                         Exit Select
 
                     Case 11
-                        InAddress = CUShort(InAddress Or (d And &HFFUS))
+                        InAddress = InAddress Or (d And &HFFUS)
                         State += 1
                         Exit Select
 
                     Case 12
-                        InLen = CUShort((d And &HFFUS) << 8)
+                        InLen = (d And &HFFUS) << 8
                         State += 1
                         Exit Select
 
                     Case 13
-                        InLen = CUShort(InLen Or (d And &HFFUS))
+                        InLen = InLen Or (d And &HFFUS)
                         State += 1
                         Payload = New List(Of Byte)
                         InCrc = Customer.GetMask
@@ -171,13 +171,13 @@ Public Class ProtocolDorrerix
         Dim tmpNew As New List(Of Byte)
 
         For Each d In Payload
-            tmpNew.Add(CByte(d Xor ToMask))
+            tmpNew.Add(d Xor ToMask)
             If (ToMask And &H80) = &H80 Then
                 OutCarry = 1
             End If
 
             ToMask <<= 1
-            ToMask = CByte(ToMask Or OutCarry)
+            ToMask = ToMask Or OutCarry
         Next
         Payload = tmpNew
 
@@ -215,10 +215,10 @@ Public Class ProtocolDorrerix
             End If
 
             ToMask <<= 1
-            ToMask = CByte(ToMask Or OutCarry)
+            ToMask = ToMask Or OutCarry
 
             ' The checksum covers the masked bytes, not the plain data.
-            CRC = CByte(CRC Xor tmp)
+            CRC = CRC Xor tmp
             DataOut.Add(tmp)
 
         Next

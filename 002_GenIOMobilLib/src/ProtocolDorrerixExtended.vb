@@ -48,9 +48,9 @@ Public Class ProtocolDorrerixExtended
             End If
 
             ToMask <<= 1
-            ToMask = CByte(ToMask Or OutCarry)
+            ToMask = ToMask Or OutCarry
 
-            CRC = CByte(CRC Xor tmp)
+            CRC = CRC Xor tmp
             DataOut.Add(tmp)
         Next
 
