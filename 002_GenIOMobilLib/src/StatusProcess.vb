@@ -224,7 +224,7 @@ Public Class StatusProcess
                             ' pass.
                             Dim NewSize As Integer = Data(1) ' Num Errores
                             With oDevice
-                                Dim index2 As Integer = index
+                                Dim SlotsStart As Integer = index
                                 Dim Size As Integer = NewSize
                                 NewSize = 0
                                 For i As Integer = 0 To Size - 1
@@ -239,7 +239,7 @@ Public Class StatusProcess
                                     Next
                                 End If
                                 If NewSize > 0 Then ' Si solo retorno el cabecero no leo los datos
-                                    index = index2
+                                    index = SlotsStart
                                     Dim j As Integer = 0
                                     For i As Integer = 0 To Size - 1
                                         If BitConverter.ToInt16(Data.ToArray(), index + i * 2) > 0 Then
@@ -446,13 +446,13 @@ Public Class StatusProcess
                 index += 1
                 ' Analog values are 16-bit with the high byte first, unlike counters. For example,
                 ' 0x01 then 0x2C gives 300.
-                AInput.Value = CType(((CType(Data(bytebuffer), UShort) << 8) + Data(bytebuffer + 1)), UShort)
+                AInput.Value = (CType(Data(bytebuffer), UShort) << 8) + Data(bytebuffer + 1)
                 bytebuffer += 2
             Next
             index = 0
             For Each AOutput As AnalogOutput In .AnalogOutputs
                 index += 1
-                AOutput.Value = CType(((CType(Data(bytebuffer), UShort) << 8) + Data(bytebuffer + 1)), UShort)
+                AOutput.Value = (CType(Data(bytebuffer), UShort) << 8) + Data(bytebuffer + 1)
                 bytebuffer += 2
             Next
 
@@ -460,7 +460,7 @@ Public Class StatusProcess
             ' skipped in any case.
             If Data(5) = 0 Then
                 If oDevice.BoardId = 0 Then
-                    oDevice.BoardId = CType(((CType(Data(bytebuffer), UShort) << 8) + Data(bytebuffer + 1)), UShort)
+                    oDevice.BoardId = (CType(Data(bytebuffer), UShort) << 8) + Data(bytebuffer + 1)
                 End If
                 bytebuffer += 2
             End If
@@ -593,11 +593,11 @@ Public Class StatusProcess
                         OutOnTest += 1
                         ' The next output goes on after 500 ms on another thread. The lambda reads
                         ' the OutOnTest field when it runs.
-                        Dim Task1 As New Task(Sub()
-                                                  Threading.Thread.Sleep(500)
-                                                  oDevice.DigitalOutputs(OutOnTest).DoOn()
-                                              End Sub)
-                        Task1.Start()
+                        Dim NextOnTask As New Task(Sub()
+                                                       Threading.Thread.Sleep(500)
+                                                       oDevice.DigitalOutputs(OutOnTest).DoOn()
+                                                   End Sub)
+                        NextOnTask.Start()
                     End If
                 End If
             Case AUTOTEST_STAGES.ACTIONS
@@ -694,7 +694,7 @@ Public Class StatusProcess
             Else
                 If Mode = STATUS_MODE.ONLINE Then
                     If Not StatisticsEnabled Then
-                        Command = New GenIOCommand(CByte(&H54), CByte(&H25))
+                        Command = New GenIOCommand(GenIOCommand.GENIO_COMMANDS.STATUS, GenIOCommand.PARAMETERS.STATUS_ONLINE)
                     Else
                         ' With statistics enabled, the incidence chain takes the place of the
                         ' plain status poll.
@@ -703,7 +703,7 @@ Public Class StatusProcess
                     End If
                 ElseIf Mode = STATUS_MODE.MANUAL Or Mode = STATUS_MODE.AUTOMATIC Then
                     If Not StatisticsEnabled Then
-                        Command = New GenIOCommand(CByte(&H54), CByte(&H1))
+                        Command = New GenIOCommand(GenIOCommand.GENIO_COMMANDS.STATUS, GenIOCommand.PARAMETERS.STATUS_OFFLINE)
                     Else
                         Incidence.RequestIncidences(Incidence.INCIDENCES_ACTIONS.READ)
                         Command = GenIOCommandsManager.Instance().Get()
